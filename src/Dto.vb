@@ -1,0 +1,3 @@
+Imports System.Data.OleDb
+Imports System.Data.Odbc
+Imports System.Data.SqlClient
