@@ -56,7 +56,13 @@ Friend NotInheritable Class DbProviderList
 	Friend Shared Function OleDbProviderDictionary() As IDictionary(Of String, String)
 		Dim dict As New Dictionary(Of String, String)()
 		Dim oleDbEnumerator As New System.Data.OleDb.OleDbEnumerator()
-		Dim data As DataTable = oleDbEnumerator.GetElements()
+		Dim data As DataTable
+		Try
+			data = oleDbEnumerator.GetElements()
+		Catch ex As NotImplementedException
+			' A machine without OLE DB (Mono) lists no OLE DB provider.
+			Return dict
+		End Try
 		For Each row As DataRow In data.Rows
 			' OLE DB SOURCES_TYPE 1 marks a data provider; enumerators and other source types
 			' are skipped.
