@@ -241,6 +241,8 @@ Public Class FormCreateSqlServerCeDatabase
             Return
         End If
 
+        ' The text box is written directly so that closing, which validates it, keeps the full name.
+        TextBoxFileName.Text = FileName
         DialogResult = Windows.Forms.DialogResult.OK
         Close()
     End Sub

@@ -1,0 +1,101 @@
+' P8 and L8 on the SQL Server Compact stand-in (stubs/System.Data.SqlServerCe, on SQLite): the
+' create dialog and DbSqlCeHelper make a database file that the provider then opens.
+Public Class SqlServerCeTests
+
+    Private Shared Function NewDirectory() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "sqlce-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ' Clicks OK while a timer closes the message box it shows; returns how many were shown.
+    Private Shared Function ClickOkClosingMessages(ByVal form As FormCreateSqlServerCeDatabase) As Integer
+        Dim shown As Integer = 0
+        Using timer As New Timer With {.Interval = 200}
+            AddHandler timer.Tick, Sub()
+                                       For Each open As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                           If open IsNot form AndAlso open.Modal Then shown += 1 : open.Close()
+                                       Next
+                                   End Sub
+            timer.Start()
+            form.ButtonOK.PerformClick()
+        End Using
+        Return shown
+    End Function
+
+    <Fact>
+    Public Sub DialogCreatesDatabaseThatOpens()
+        Dim dir As String = NewDirectory()
+        Using form As New FormCreateSqlServerCeDatabase()
+            form.Provider = DbProviders.SqlServerCeNetProvider
+            form.InitialDirectory = dir
+            form.FileName = "data"
+            form.Password = "secret"
+            form.Show()
+            form.TextBoxConfirmPassword.Text = "secret"
+            form.ButtonOK.Focus()
+            form.ButtonOK.PerformClick()
+            Assert.Equal(DialogResult.OK, form.DialogResult)
+            Assert.Equal(Path.Combine(dir, "data.sdf"), form.FileName)
+            Assert.True(IO.File.Exists(form.FileName))
+            Dim encrypt As Boolean = False, trust As Boolean = False
+            Assert.Equal(DbExecuteStatus.Ok, DbSqlConnect.TestConnection(form.Provider, form.ConnectionString, encrypt, trust, True, -1,
+                                                                         New DbServerQueriesSqlServerCE().GetDatabaseName()))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DialogRefusesEmptyNameAndMismatchedPassword()
+        Dim dir As String = NewDirectory()
+        Using form As New FormCreateSqlServerCeDatabase()
+            form.Provider = DbProviders.SqlServerCeNetProvider
+            form.InitialDirectory = dir
+            form.Show()
+            Assert.Equal(1, ClickOkClosingMessages(form))
+            form.TextBoxFileName.Text = "data"
+            form.FileName = "data"
+            form.TextBoxPassword.Text = "secret"
+            form.TextBoxConfirmPassword.Text = "Secret"
+            Assert.Equal(1, ClickOkClosingMessages(form))
+            Assert.NotEqual(DialogResult.OK, form.DialogResult)
+            Assert.Empty(Directory.GetFiles(dir))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionStringAddsEncryptionOnlyWithPassword()
+        Using form As New FormCreateSqlServerCeDatabase()
+            form.FileName = "/db/a.sdf"
+            form.Collation = 1033
+            Assert.Equal("Data Source='/db/a.sdf';LCID=1033;Case Sensitive=False", form.ConnectionString)
+            form.Password = "pw"
+            form.EncryptionMode = "Platform Default"
+            form.IsCaseSensitive = True
+            Assert.Equal("Data Source='/db/a.sdf';LCID=1033;Case Sensitive=True;Encrypt=True;Encryption mode=Platform Default;Password=pw", form.ConnectionString)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HelperCreatesAndCompactsDatabase()
+        Dim file As String = Path.Combine(NewDirectory(), "helper.sdf")
+        Dim connectionString As String = "Data Source='" & file & "';LCID=1033"
+        Dim message As String = Nothing
+        Assert.True(DbSqlCeHelper.CreateDatabase("System.Data.SqlServerCe.4.0", connectionString, message), message)
+        Assert.True(IO.File.Exists(file))
+        Assert.True(DbSqlCeHelper.ExecuteEngineCommand("System.Data.SqlServerCe.4.0", connectionString, "Compact", message), message)
+    End Sub
+
+    <Fact>
+    Public Sub HelperReportsFailures()
+        Dim file As String = Path.Combine(NewDirectory(), "twice.sdf")
+        Dim connectionString As String = "Data Source='" & file & "'"
+        Dim message As String = Nothing
+        Assert.True(DbSqlCeHelper.CreateDatabase("System.Data.SqlServerCe.4.0", connectionString, message), message)
+        Assert.False(DbSqlCeHelper.CreateDatabase("System.Data.SqlServerCe.4.0", connectionString, message))
+        Assert.Contains("already exists", message)
+        message = Nothing
+        Assert.False(DbSqlCeHelper.CreateDatabase("No.Such.Provider", connectionString, message))
+        Assert.False(String.IsNullOrEmpty(message))
+    End Sub
+
+End Class
