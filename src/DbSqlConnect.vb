@@ -1,4 +1,4 @@
-Option Explicit On
+﻿Option Explicit On
 
 Imports System.Collections.Generic
 Imports System.Data
@@ -791,6 +791,8 @@ Public NotInheritable Class DbSqlConnect
                 Case "MySql.Data.MySqlClient.MySqlException"
 
                     Dim exNumber As Integer = CallByName(ex, "Number", CallType.Get)
+                    ' MySql.Data 8 reports a failed logon as number 0 around the server's error.
+                    If exNumber = 0 AndAlso TypeOf ex.InnerException Is DbException Then exNumber = CallByName(ex.InnerException, "Number", CallType.Get)
 
                     Dim exMessage = ex.Message
                     DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, exNumber, exMessage,
@@ -964,7 +966,7 @@ Public NotInheritable Class DbSqlConnect
 
             Case DbProviderType.MySqlNet, DbProviderType.MySqlOleDb, DbProviderType.MySqlOdbc
                 Select Case errorCode
-                    Case 2005, 2017 ' Unknown MySQL server host, Can't connect to server
+                    Case 2005, 2017, 1042 ' Unknown MySQL server host, Can't connect to server, Unable to connect to any host
                         Return DbExecuteStatus.ServerNotFound
                     Case 1049 ' Unknown database
                         Return DbExecuteStatus.DatabaseNotFound
