@@ -87,8 +87,8 @@ Public NotInheritable Class DbSqlParser
             cmdText = cmdText.Substring(cmdText.IndexOf(" "c) + 1).TrimStart()
             Dim index As Integer = cmdText.IndexOf(" "c)
             ' A bracketed procedure name containing spaces is kept whole.
-            If (cmdText.IndexOf("["c) < index) AndAlso (cmdText.IndexOf("]"c) > index) Then
-                index = cmdText.IndexOf(" "c, cmdText.IndexOf("]"c))
+            If (cmdText.IndexOf("["c) < index) AndAlso (cmdText.IndexOf("]"c, index) > index) Then
+                index = cmdText.IndexOf(" "c, cmdText.IndexOf("]"c, index))
             End If
             If index > 0 Then
                 cmdText = cmdText.Substring(0, index)

@@ -94,6 +94,9 @@ Public NotInheritable Class DbSqlScriptParser
 
         If String.IsNullOrEmpty(internalMessageCommand) Then internalMessageCommand = "-- print"
 
+        ' The batch parser needs a line end after a final terminator to split it off.
+        If Not query.EndsWith(ControlChars.Lf, StringComparison.Ordinal) Then query &= ControlChars.CrLf
+
         Dim cmdList = New List(Of String)()
 
         Dim sqlBatch = New DbSqlScriptBatchParser(query, batchTerminator)
