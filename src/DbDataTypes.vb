@@ -135,7 +135,7 @@ Public Class DbDataTypes
                             Return Me.GetDataTypeProperties("RAW", "16", Nothing, Nothing)
                         Case DbServerType.DB2
                             Return Me.GetDataTypeProperties("CHARACTER", "36", Nothing, Nothing)
-                        Case DbServerType.MySql
+                        Case DbServerType.MySql, DbServerType.NuoDB
                             Return Me.GetDataTypeProperties("CHAR", "36", Nothing, Nothing)
                     End Select
             End Select

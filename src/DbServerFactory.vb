@@ -48,6 +48,18 @@ Friend NotInheritable Class DbServerSqlServer : Inherits DbServer
         ObjectNameFormat = "[{0}]"
         ColumnNameFormat = "[{0}]"
         ScriptBatchTerminator = "GO"
+        DataTypes.AddDataType("nvarchar", DbExcelType.StringType, DbType.String, "{0}({1})", ColumnNameFormat, True, "N'{0}'", Nothing)
+        DataTypes.AddDataType("varchar", DbExcelType.StringType, DbType.AnsiString, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
+        DataTypes.AddDataType("nvarchar(max)", DbExcelType.StringType, DbType.String, "nvarchar(max)", ColumnNameFormat, True, "N'{0}'", Nothing)
+        DataTypes.AddDataType("varchar(max)", DbExcelType.StringType, DbType.AnsiString, "varchar(max)", ColumnNameFormat, True, "'{0}'", Nothing)
+        DataTypes.AddDataType("int", DbExcelType.IntegerType, DbType.Int32, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("float", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("bit", DbExcelType.BooleanType, DbType.Boolean, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("datetime", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd'T'HH:mm:ss.fff")
+        DataTypes.AddDataType("date", DbExcelType.DateType, DbType.Date, "{0}", ColumnNameFormat, True, "'{0}'", "yyyyMMdd")
+        DataTypes.AddDataType("time", DbExcelType.TimeType, DbType.Time, "{0}", ColumnNameFormat, True, "'{0}'", "HH:mm:ss.fff")
+        DataTypes.AddDataType("datetimeoffset", DbExcelType.DateTimeOffsetType, DbType.DateTimeOffset, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd'T'HH:mm:ss.fffffffzzz")
+        DataTypes.AddDataType("uniqueidentifier", DbExcelType.GuidType, DbType.Guid, "{0}", ColumnNameFormat, True, "'{0}'", Nothing)
         RegisterVariantDataType()
     End Sub
 End Class
@@ -71,6 +83,12 @@ Friend NotInheritable Class DbServerSqlServerCE : Inherits DbServer
         FileNameFilter = "Microsoft SQL Server Compact Databases (*.sdf)|*.sdf|All files (*.*)|*.*"
         ObjectNameFormat = "[{0}]"
         ColumnNameFormat = "[{0}]"
+        DataTypes.AddDataType("nvarchar", DbExcelType.StringType, DbType.String, "{0}({1})", ColumnNameFormat, True, "N'{0}'", Nothing)
+        DataTypes.AddDataType("int", DbExcelType.IntegerType, DbType.Int32, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("float", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("bit", DbExcelType.BooleanType, DbType.Boolean, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("datetime", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd HH:mm:ss.fff")
+        DataTypes.AddDataType("uniqueidentifier", DbExcelType.GuidType, DbType.Guid, "{0}", ColumnNameFormat, True, "'{0}'", Nothing)
         RegisterVariantDataType()
     End Sub
 End Class
@@ -87,6 +105,13 @@ Friend NotInheritable Class DbServerOracle : Inherits DbServer
         IsIntegratedSecurityByDefault = False
         ObjectNameFormat = """{0}"""
         ColumnNameFormat = """{0}"""
+        DataTypes.AddDataType("VARCHAR2", DbExcelType.StringType, DbType.AnsiString, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
+        DataTypes.AddDataType("INTEGER", DbExcelType.IntegerType, DbType.Int32, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("NUMBER", DbExcelType.DoubleType, DbType.Decimal, "{0}({2},{3})", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("NUMBER(1,0)", DbExcelType.BooleanType, DbType.Boolean, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("DATE", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "TO_DATE('{0}', 'YYYY-MM-DD HH24:MI:SS')", "yyyy-MM-dd HH:mm:ss")
+        DataTypes.AddDataType("TIMESTAMP", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "TIMESTAMP '{0}'", "yyyy-MM-dd HH:mm:ss.fffffff")
+        DataTypes.AddDataType("TIMESTAMP WITH TIME ZONE", DbExcelType.DateTimeOffsetType, DbType.DateTimeOffset, "{0}", ColumnNameFormat, True, "TIMESTAMP '{0}'", "yyyy-MM-dd HH:mm:ss.fffffff zzz")
         DataTypes.AddDataType("RAW", DbExcelType.GuidType, DbType.Binary, "{0}({1})", ColumnNameFormat, True, "HEXTORAW('{0}')", Nothing)
         RegisterVariantDataType()
     End Sub
@@ -105,6 +130,13 @@ Friend NotInheritable Class DbServerDB2 : Inherits DbServer
         ObjectNameFormat = """{0}"""
         ColumnNameFormat = """{0}"""
         ExecuteProcedureFormat = "CALL {0}({1});" & vbCrLf
+        DataTypes.AddDataType("VARCHAR", DbExcelType.StringType, DbType.AnsiString, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
+        DataTypes.AddDataType("INTEGER", DbExcelType.IntegerType, DbType.Int32, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("DOUBLE", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("BOOLEAN", DbExcelType.BooleanType, DbType.Boolean, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("TIMESTAMP", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "TIMESTAMP('{0}')", "yyyy-MM-dd-HH.mm.ss.ffffff")
+        DataTypes.AddDataType("DATE", DbExcelType.DateType, DbType.Date, "{0}", ColumnNameFormat, True, "DATE('{0}')", "yyyy-MM-dd")
+        DataTypes.AddDataType("TIME", DbExcelType.TimeType, DbType.Time, "{0}", ColumnNameFormat, True, "TIME('{0}')", "HH.mm.ss")
         DataTypes.AddDataType("CHARACTER", DbExcelType.StringType, DbType.AnsiStringFixedLength, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
         RegisterVariantDataType()
     End Sub
@@ -125,13 +157,21 @@ Friend NotInheritable Class DbServerMySql : Inherits DbServer
         ObjectNameFormat = "`{0}`"
         ColumnNameFormat = "`{0}`"
         ExecuteProcedureFormat = "CALL {0}({1});" & vbCrLf
+        DataTypes.AddDataType("VARCHAR", DbExcelType.StringType, DbType.String, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
+        DataTypes.AddDataType("INT", DbExcelType.IntegerType, DbType.Int32, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("DOUBLE", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("TINYINT(1)", DbExcelType.BooleanType, DbType.Boolean, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("DATETIME", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "TIMESTAMP '{0}'", "yyyy-MM-dd HH:mm:ss")
+        DataTypes.AddDataType("DATE", DbExcelType.DateType, DbType.Date, "{0}", ColumnNameFormat, True, "DATE '{0}'", "yyyy-MM-dd")
+        DataTypes.AddDataType("TIME", DbExcelType.TimeType, DbType.Time, "{0}", ColumnNameFormat, True, "TIME '{0}'", "HH:mm:ss")
         DataTypes.AddDataType("CHAR", DbExcelType.StringType, DbType.AnsiStringFixedLength, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
         RegisterVariantDataType()
     End Sub
 End Class
 
 ''' <summary>
-''' NuoDB: user and password logon, an optional server, and a database that is typed.
+''' NuoDB: user and password logon, an optional server, and a database that is typed. A GUID is
+''' kept in CHAR(36).
 ''' </summary>
 Friend NotInheritable Class DbServerNuoDB : Inherits DbServer
     Friend Sub New()
@@ -142,6 +182,14 @@ Friend NotInheritable Class DbServerNuoDB : Inherits DbServer
         IsIntegratedSecuritySupported = False
         ObjectNameFormat = """{0}"""
         ColumnNameFormat = """{0}"""
+        DataTypes.AddDataType("STRING", DbExcelType.StringType, DbType.String, "{0}", ColumnNameFormat, True, "'{0}'", Nothing)
+        DataTypes.AddDataType("INTEGER", DbExcelType.IntegerType, DbType.Int32, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("DOUBLE", DbExcelType.DoubleType, DbType.Double, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("BOOLEAN", DbExcelType.BooleanType, DbType.Boolean, "{0}", ColumnNameFormat, True, "{0}", Nothing)
+        DataTypes.AddDataType("TIMESTAMP", DbExcelType.DateTimeType, DbType.DateTime, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd HH:mm:ss")
+        DataTypes.AddDataType("DATE", DbExcelType.DateType, DbType.Date, "{0}", ColumnNameFormat, True, "'{0}'", "yyyy-MM-dd")
+        DataTypes.AddDataType("TIME", DbExcelType.TimeType, DbType.Time, "{0}", ColumnNameFormat, True, "'{0}'", "HH:mm:ss")
+        DataTypes.AddDataType("CHAR", DbExcelType.StringType, DbType.AnsiStringFixedLength, "{0}({1})", ColumnNameFormat, True, "'{0}'", Nothing)
         RegisterVariantDataType()
     End Sub
 End Class
