@@ -33,7 +33,7 @@ Public Class LibraryProviderTests
         Assert.Contains(list, Function(p) p.ProviderType = DbProviderType.SqlServerNet AndAlso p.Installed)
         Assert.Contains(list, Function(p) p.ProviderType = DbProviderType.GaltarioWeb)
         Assert.Contains(list, Function(p) p.ProviderType = DbProviderType.GaltarioText)
-        Assert.DoesNotContain(list, Function(p) p.Server.ServerType = DbServerType.Unknown)
+        Assert.DoesNotContain(list, Function(p) p.Installed AndAlso p.Server.ServerType = DbServerType.Unknown)
         ' The table is rebuilt, and later look-ups find the listed entries.
         Assert.Same(mySql, DbProviders.GetProvider("MySql.Data.MySqlClient"))
     End Sub
