@@ -118,10 +118,13 @@ Public NotInheritable Class ConnectionConfiguration
                 ' Walks backwards because RemoveAt shifts the indexes of later entries.
                 For i = csParty.ConnectionStrings.Count - 1 To 0 Step -1
                     csSetting = csParty.ConnectionStrings(i)
-                    If String.IsNullOrEmpty(csSetting.ElementInformation.Source) Then
+                    If String.IsNullOrEmpty(csSetting.ElementInformation.Source) AndAlso Not csSetting.ElementInformation.IsPresent Then
                         ' Este elemento lo hemos heredado de un fichero de configuración de nivel superior en la jerarquía de la aplicación
                         Continue For
                     End If
+                    ' Mono writes a loaded section only when one of its entries is set, so an
+                    ' untouched section would be dropped from the file.
+                    csSetting.Name = csSetting.Name
                     Dim uoRow As DataRow = Nothing
                     ' An entry with no matching row is kept as it is.
                     If Not rowsUpdated.TryGetValue("" & sectionName & "+" & csSetting.Name, uoRow) Then
@@ -239,7 +242,7 @@ Public NotInheritable Class ConnectionConfiguration
         End If
         For Each csTemp In section.ConnectionStrings
             ' Sólo nos interesan las conexiones que vienen desde el fichero de configuración de la aplicación
-            If String.IsNullOrEmpty(csTemp.ElementInformation.Source) Then
+            If String.IsNullOrEmpty(csTemp.ElementInformation.Source) AndAlso Not csTemp.ElementInformation.IsPresent Then
                 Continue For
             End If
             dr = dt.NewRow
