@@ -64,7 +64,8 @@ Public Class FormConnectionManager
             Continue For
             End If
 
-            If argv(index).StartsWith("/", StringComparison.Ordinal) OrElse _
+            ' An existing file is a file name even when its path starts with "/", as on Linux.
+            If Not File.Exists(argv(index)) AndAlso argv(index).StartsWith("/", StringComparison.Ordinal) OrElse _
                 argv(index).StartsWith("-", StringComparison.Ordinal) Then
                 switches.Add(argv(index))
             Else
@@ -126,7 +127,7 @@ Public Class FormConnectionManager
         TableConnections.DataSource = ConnectionStrings
 
         For Each col As DataGridViewColumn In TableConnections.Columns
-            col.Width = col.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, False)
+            TableConnections.AutoResizeColumn(col.Index, DataGridViewAutoSizeColumnMode.AllCells)
         Next
 
         Try
@@ -300,7 +301,11 @@ Public Class FormConnectionManager
             End If
         End If
 
+        ' Mono's grid loses rows when its bound table is refilled, so it is bound again after.
+        Dim source As Object = TableConnections.DataSource
+        TableConnections.DataSource = Nothing
         ConnectionConfiguration.OpenConfiguration(FileName, ConnectionStrings, ProtectionProviderName)
+        TableConnections.DataSource = source
 
         ' Setting this property also refreshes the protection combo box.
         Me.ProtectionProviderNameAtOpen = ProtectionProviderName
@@ -344,7 +349,10 @@ Public Class FormConnectionManager
         ' The custom entry reuses the provider name read at open, so a custom provider can be kept
         ' but not chosen anew.
         Dim providerName As String = GetProtectionProviderName(ToolStripComboBoxProtection.SelectedIndex, ProtectionProviderNameAtOpen)
+        ' The save reloads the table, so the grid is bound again after it as in OpenFile.
+        TableConnections.DataSource = Nothing
         ConnectionConfiguration.SaveConfiguration(FileName, ConnectionStrings, providerName)
+        TableConnections.DataSource = ConnectionStrings
         ' Only the current provider is updated. ProtectionProviderNameAtOpen stays, so the custom
         ' item remains in the list after saving.
         Me.ProtectionProviderName = providerName
@@ -652,7 +660,8 @@ Public Class FormConnectionManager
             For Each row As DataGridViewRow In TableConnections.SelectedRows
                 ' The placeholder row cannot be removed, so it is skipped.
                 If Not row.IsNewRow Then
-                    TableConnections.Rows.Remove(row)
+                    ' Mono's grid removes only its own row, so the bound row is deleted instead.
+                    DirectCast(row.DataBoundItem, DataRowView).Delete()
                 End If
             Next
             TableConnections.ClearSelection()
