@@ -791,6 +791,8 @@ Public NotInheritable Class DbSqlConnect
                 Case "MySql.Data.MySqlClient.MySqlException"
 
                     Dim exNumber As Integer = CallByName(ex, "Number", CallType.Get)
+                    ' MySql.Data 8 wraps a server error met while logging on in one of number 0.
+                    If exNumber = 0 AndAlso TypeOf ex.InnerException Is DbException Then exNumber = CallByName(ex.InnerException, "Number", CallType.Get)
 
                     Dim exMessage = ex.Message
                     DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, exNumber, exMessage,

@@ -359,6 +359,14 @@ Public Class FormConnectionManager
             Return False
         End If
 
+        ' Mono enters the new row before it adds the row to the list, so it is added here; the
+        ' flag keeps CellEnter from opening the dialog again for the added row.
+        If rowIndex = TableConnections.NewRowIndex AndAlso TableConnections.Rows(rowIndex).DataBoundItem Is Nothing Then
+            DoNotShowConnectionWizard = True
+            DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager).AddNew()
+            DoNotShowConnectionWizard = False
+        End If
+
         TableConnections.Rows(rowIndex).Cells(ColumnProviderName.Index).Value = providerName
         TableConnections.Rows(rowIndex).Cells(ColumnConnectionString.Index).Value = connectionString
         ' A row set through the dialog is always enabled.
