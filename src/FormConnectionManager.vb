@@ -474,7 +474,8 @@ Public Class FormConnectionManager
                  ColumnConnectionString.Index
                 ' Run the connection dialog when adding new row.
                 ' If the row added via drag'n'drop or copy and paste, the row will not in edit mode.
-                If (e.RowIndex = TableConnections.NewRowIndex OrElse DirectCast(TableConnections.Rows(e.RowIndex).DataBoundItem, DataRowView).IsNew) _
+                ' Mono enters a row while it removes it, when it has no data item any more.
+                If (e.RowIndex = TableConnections.NewRowIndex OrElse TypeOf TableConnections.Rows(e.RowIndex).DataBoundItem Is DataRowView AndAlso DirectCast(TableConnections.Rows(e.RowIndex).DataBoundItem, DataRowView).IsNew) _
                     AndAlso Not DoNotShowConnectionWizard Then
                     RunChangeConnectionForm(e.RowIndex)
                 End If
