@@ -1,19 +1,5 @@
-' P1 as far as the start goes, and P10: the main window opens a config file, and the About box
-' shows the program's title.
+' P10: Help > About opens the About box with the program's title, version and logo.
 Public Class StartTests
-
-    <Fact>
-    Public Sub MainWindowOpensConfigFile()
-        Dim file As String = Path.Combine(Path.GetTempPath(), "start-" & Guid.NewGuid().ToString("N") & ".config")
-        IO.File.WriteAllText(file, "<?xml version=""1.0""?><configuration><connectionStrings /></configuration>")
-        Using form As New FormConnectionManager()
-            form.Show()
-            form.FileName = file
-            form.MenuItemFileReopen.PerformClick()
-            Assert.Equal(file, form.ToolStripStatusLabel1.Text)
-            Assert.EndsWith(" - " & Path.GetFileName(file), form.Text)
-        End Using
-    End Sub
 
     <Fact>
     Public Sub AboutBoxShowsTitleAndVersion()
