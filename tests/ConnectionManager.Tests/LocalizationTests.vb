@@ -12,7 +12,7 @@ End Class
 <Collection("Language and help")>
 Public Class LocalizationTests
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "lang-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder

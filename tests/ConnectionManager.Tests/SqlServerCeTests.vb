@@ -2,12 +2,6 @@
 ' create dialog and DbSqlCeHelper make a database file that the provider then opens.
 Public Class SqlServerCeTests
 
-    Private Shared Function NewDirectory() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "sqlce-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
-    End Function
-
     ' Clicks OK while a timer closes the message box it shows; returns how many were shown.
     Private Shared Function ClickOkClosingMessages(ByVal form As FormCreateSqlServerCeDatabase) As Integer
         Dim shown As Integer = 0
@@ -25,7 +19,7 @@ Public Class SqlServerCeTests
 
     <Fact>
     Public Sub DialogCreatesDatabaseThatOpens()
-        Dim dir As String = NewDirectory()
+        Dim dir As String = LocalizationTests.NewFolder()
         Using form As New FormCreateSqlServerCeDatabase()
             form.Provider = DbProviders.SqlServerCeNetProvider
             form.InitialDirectory = dir
@@ -46,7 +40,7 @@ Public Class SqlServerCeTests
 
     <Fact>
     Public Sub DialogRefusesEmptyNameAndMismatchedPassword()
-        Dim dir As String = NewDirectory()
+        Dim dir As String = LocalizationTests.NewFolder()
         Using form As New FormCreateSqlServerCeDatabase()
             form.Provider = DbProviders.SqlServerCeNetProvider
             form.InitialDirectory = dir
@@ -77,7 +71,7 @@ Public Class SqlServerCeTests
 
     <Fact>
     Public Sub HelperCreatesAndCompactsDatabase()
-        Dim file As String = Path.Combine(NewDirectory(), "helper.sdf")
+        Dim file As String = Path.Combine(LocalizationTests.NewFolder(), "helper.sdf")
         Dim connectionString As String = "Data Source='" & file & "';LCID=1033"
         Dim message As String = Nothing
         Assert.True(DbSqlCeHelper.CreateDatabase("System.Data.SqlServerCe.4.0", connectionString, message), message)
@@ -87,7 +81,7 @@ Public Class SqlServerCeTests
 
     <Fact>
     Public Sub HelperReportsFailures()
-        Dim file As String = Path.Combine(NewDirectory(), "twice.sdf")
+        Dim file As String = Path.Combine(LocalizationTests.NewFolder(), "twice.sdf")
         Dim connectionString As String = "Data Source='" & file & "'"
         Dim message As String = Nothing
         Assert.True(DbSqlCeHelper.CreateDatabase("System.Data.SqlServerCe.4.0", connectionString, message), message)
