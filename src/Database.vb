@@ -257,7 +257,8 @@ Public Class DbBatchCommand
       ' the first dimension.
       If (_RowCount = 0) Then
          ReDim _Data(_Parameters.Count - 1, _Capacity - 1)
-      ElseIf (_RowCount + 1 = _Capacity) Then
+      End If
+      If (_RowCount = _Capacity) Then
          _Capacity = _Capacity + 100
          ReDim Preserve _Data(_Parameters.Count - 1, _Capacity - 1)
       End If

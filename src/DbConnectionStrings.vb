@@ -299,7 +299,7 @@ Friend NotInheritable Class DbConnectionStrings
         If String.IsNullOrEmpty(connectionString) Then
             Return False
         Else
-            For Each s As String In New String() {"Encrypt="}
+            For Each s As String In New String() {"Encrypt=", "Encrypt Database="}
                 Dim sEncrypt As String = GetTerm(connectionString, s)
                 If Not String.IsNullOrEmpty(sEncrypt) Then
                     Select Case UCase(sEncrypt)

@@ -330,7 +330,8 @@ Public Class FormConnectionManager
             Case MsgBoxResult.Cancel
                 Return False
             Case MsgBoxResult.Yes
-                SaveFile()
+                ' Saves as File > Save does, asking for a name when there is none.
+                MenuItemFileSave_Click(Me, EventArgs.Empty)
         End Select
 
         Return True
@@ -784,7 +785,7 @@ Public Class FormConnectionManager
 
             ' Pasted rows without a name get a generated one, the same as rows made through the
             ' dialog.
-            If IsDBNull(table(ColumnName.Index, activeCell.RowIndex + rowIndex).Value) Then
+            If String.IsNullOrEmpty(GetCellStringValue(table(ColumnName.Index, activeCell.RowIndex + rowIndex).Value)) Then
                 table(ColumnName.Index, activeCell.RowIndex + rowIndex).Value = ConnectionConfiguration.GetNewName(dataTable, "Name", "New")
             End If
         Next

@@ -29,7 +29,7 @@ Public Class FormConnectionManagerTests
                 For Each f As Form In Application.OpenForms
                     If Not f.Modal OrElse queue.Count = 0 Then Continue For
                     Dim text As String = queue.Dequeue()
-                    Dim name As ComboBox = FindControl(Of ComboBox)(f, Function(c) c.Text.EndsWith(".config"))
+                    Dim name As ComboBox = If(text.EndsWith(".config"), FindControl(Of ComboBox)(f, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown), Nothing)
                     If name IsNot Nothing Then
                         name.Text = text
                         text = If(FindControl(Of Button)(f, Function(b) b.Text = "Save") IsNot Nothing, "Save", "Open")
@@ -109,6 +109,29 @@ Public Class FormConnectionManagerTests
             Assert.Null(form.FileName)
             Assert.Equal(0, form.ConnectionStrings.Rows.Count)
             Assert.DoesNotContain("Main3", IO.File.ReadAllText(file))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P5YesWithoutAFileAsksForANameAndSaves()
+        Dim file As String = Path.Combine(Path.GetTempPath(), "new-" & Guid.NewGuid().ToString("N") & ".config")
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            form.MenuItemFileNew.PerformClick()
+            form.ConnectionStrings.Rows.Add(Nothing, True, "Added", "System.Data.Odbc", "Dsn=x")
+            Answer("Yes", file)
+            form.MenuItemFileExit.PerformClick()
+        End Using
+        Assert.Contains("Added", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub P6PastedRowsWithAnEmptyNameGetNewNames()
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            Clipboard.SetText("True" & vbTab & vbTab & "System.Data.SqlClient" & vbTab & "Data Source=x1" & vbCrLf & "True" & vbTab & vbTab & "System.Data.SqlClient" & vbTab & "Data Source=x2" & vbCrLf)
+            form.TableConnections.ClearSelection()
+            form.TableConnections(form.ColumnEnable.Index, 0).Selected = True
+            form.MenuItemEditPaste.PerformClick()
+            Assert.Equal({"True New1 System.Data.SqlClient Data Source=x1", "True New2 System.Data.SqlClient Data Source=x2", "False Old System.Data.SqlClient Server=c"}, ConnectionConfigurationTests.Rows(form.ConnectionStrings))
         End Using
     End Sub
 

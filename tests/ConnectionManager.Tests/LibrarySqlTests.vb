@@ -55,6 +55,20 @@ Public Class LibrarySqlTests
     End Sub
 
     <Fact>
+    Public Sub BatchBufferGrowsWhenFull()
+        For Each capacity As Integer In {0, 1}
+            Dim batch As New DbBatchCommand(Provider().Server, capacity)
+            batch.SqlCommandFormat = "INSERT INTO t VALUES ({0})"
+            batch.AddParameter("id", batch.Server.DataTypes.GetDataTypeProperties(DbExcelType.IntegerType), 0)
+            Dim data As Object(,) = {{1}, {2}, {3}}
+            For row As Integer = 0 To 2
+                batch.AddData(data, row)
+            Next
+            Assert.Equal("INSERT INTO t VALUES (3)", batch.GetSqlCommand(2))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FailingStatementGivesClassifiedStatusAndMessage()
         Dim p = Provider()
         Assert.False(DbSqlConnect.DbExecuteNonQuery(p, Cs, "SELECT * FROM no_such_table_l3"))

@@ -70,6 +70,14 @@ Public Class SqlServerCeTests
     End Sub
 
     <Fact>
+    Public Sub EncryptionThatTheLibraryWritesReadsBack()
+        Dim connection As New DbObjectConnection()
+        connection.SetConnectionString("System.Data.SqlServerCe.4.0", "Data Source=a.sdf;Password=pw;Encrypt Database=True")
+        Assert.True(connection.Encrypt)
+        Assert.Contains("Encrypt Database=True", connection.DatabaseConnectionString)
+    End Sub
+
+    <Fact>
     Public Sub HelperCreatesAndCompactsDatabase()
         Dim file As String = Path.Combine(LocalizationTests.NewFolder(), "helper.sdf")
         Dim connectionString As String = "Data Source='" & file & "';LCID=1033"
