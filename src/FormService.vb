@@ -74,7 +74,7 @@ Public NotInheritable Class FormService
 
         For i As Integer = 0 To table.ColumnCount - 1
             table.Columns(i).AutoSizeMode = DataGridViewAutoSizeColumnMode.AllCells
-            Dim width As Integer = table.Columns(i).GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
+            Dim width As Integer = PreferredWidth(table.Columns(i))
             If width > maxWidth Then
                 maxWidth = width
                 maxCol = i
@@ -83,7 +83,7 @@ Public NotInheritable Class FormService
         Next
 
         Dim workingArea As Rectangle = Screen.PrimaryScreen.WorkingArea
-        Dim requiredHeight As Integer = form.Height - table.Height + table.PreferredSize.Height
+        Dim requiredHeight As Integer = form.Height - table.Height + PreferredSize(table).Height
 
         If requiredHeight < workingArea.Height - 100 Then
             form.Height = requiredHeight
@@ -101,7 +101,7 @@ Public NotInheritable Class FormService
 
             Dim expand As Boolean = False
             For i As Integer = 0 To table.ColumnCount - 1
-                Dim w As Integer = table.Columns(i).GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
+                Dim w As Integer = PreferredWidth(table.Columns(i))
                 If w >= 150 Then
                     table.Columns(i).AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill
                     expand = True
@@ -120,7 +120,7 @@ Public NotInheritable Class FormService
     Public Shared Sub ResizeFormByDataGridView(ByVal form As Form, ByVal table As DataGridView, ByVal maxRows As Integer)
         If form Is Nothing OrElse table Is Nothing Then Return
 
-        Dim newHeight As Integer = table.PreferredSize.Height
+        Dim newHeight As Integer = PreferredSize(table).Height
         Dim newWidth As Integer = 5
         ' maxRows 0 means no limit. Example: 20 rows, maxRows 8, rows 22 px with no divider, so 12
         ' * 22 = 264 px is taken off. The extra 15 px leaves room for the vertical scroll bar.
@@ -134,7 +134,7 @@ Public NotInheritable Class FormService
 
         For Each column As DataGridViewColumn In table.Columns
             If column.Visible Then
-                Dim iWidth As Integer = column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
+                Dim iWidth As Integer = PreferredWidth(column)
                 If iWidth < column.MinimumWidth Then iWidth = column.MinimumWidth
                 newWidth += iWidth
             End If
@@ -142,7 +142,8 @@ Public NotInheritable Class FormService
 
         ' A sum that is wider than the grid but below its preferred width is raised to the
         ' preferred width.
-        If newWidth < table.PreferredSize.Width AndAlso newWidth > table.Width Then newWidth = table.PreferredSize.Width
+        Dim preferred As Size = PreferredSize(table)
+        If newWidth < preferred.Width AndAlso newWidth > table.Width Then newWidth = preferred.Width
         If newWidth > table.Width Then form.Width += newWidth - table.Width
 
         table.AutoResizeColumns()
@@ -150,6 +151,20 @@ Public NotInheritable Class FormService
         FitToScreen(form)
         CenterIfNotVisible(form)
     End Sub
+
+    ' Mono's GetPreferredWidth returns 5 for every column; its AutoResizeColumn measures the cells.
+    Private Shared Function PreferredWidth(ByVal column As DataGridViewColumn) As Integer
+        column.DataGridView.AutoResizeColumn(column.Index, DataGridViewAutoSizeColumnMode.AllCells)
+        Return column.Width
+    End Function
+
+    ' Mono's grid keeps its default PreferredSize, so it is added up from the bands it measures,
+    ' with room for the scroll bars as the grid's ScrollBars allow them.
+    Private Shared Function PreferredSize(ByVal table As DataGridView) As Size
+        Dim border As Integer = If(table.BorderStyle = BorderStyle.None, 0, 2)
+        Return New Size(border + If(table.ScrollBars And ScrollBars.Vertical, SystemInformation.VerticalScrollBarWidth, 0) + If(table.RowHeadersVisible, table.RowHeadersWidth, 0) + table.Columns.Cast(Of DataGridViewColumn)().Where(Function(c) c.Visible).Sum(Function(c) PreferredWidth(c)), _
+                        border + If(table.ScrollBars And ScrollBars.Horizontal, SystemInformation.HorizontalScrollBarHeight, 0) + If(table.ColumnHeadersVisible, table.ColumnHeadersHeight, 0) + table.Rows.GetRowsHeight(DataGridViewElementStates.Visible))
+    End Function
 
     Friend Shared Sub FitToScreen(ByVal form As Form)
         ' Height is capped 100 px below the working area and moved down 50 px, leaving equal gaps

@@ -91,8 +91,8 @@ Public Class HelpAndLayoutTests
         End Try
     End Sub
 
-    ' L9: grids of mixed values aligned, and forms sized to their grids. Mono's
-    ' GetPreferredWidth gives a column's MinimumWidth, so widths are set through it.
+    ' L9: grids of mixed values aligned, and forms sized to their grids. A column's MinimumWidth
+    ' widens it past its cells.
     Private Shared Function NewGridForm(rows As Integer, nameWidth As Integer) As Form
         Dim table As New DataTable()
         table.Columns.Add("Name", GetType(String))
@@ -111,7 +111,8 @@ Public Class HelpAndLayoutTests
     End Function
 
     Private Shared Function PreferredWidth(column As DataGridViewColumn) As Integer
-        Return column.GetPreferredWidth(DataGridViewAutoSizeColumnMode.AllCells, True)
+        column.DataGridView.AutoResizeColumn(column.Index, DataGridViewAutoSizeColumnMode.AllCells)
+        Return column.Width
     End Function
 
     <Fact>
@@ -166,6 +167,18 @@ Public Class HelpAndLayoutTests
             Next
             FormService.SetDataGridViewAlignment(grid)
             Assert.Equal(DataGridViewContentAlignment.MiddleRight, grid.Columns("Price").DefaultCellStyle.Alignment)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormGrowsToShowEveryColumn()
+        Using form As Form = NewGridForm(20, 5)
+            Dim grid As DataGridView = CType(form.Controls(0), DataGridView)
+            form.Width = 150
+            FormService.ResizeFormByDataGridView(form, grid, 8)
+            Application.DoEvents()
+            Assert.Equal(grid.ColumnCount, grid.DisplayedColumnCount(False))
+            Assert.Equal(8, grid.DisplayedRowCount(False))
         End Using
     End Sub
 
