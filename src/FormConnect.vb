@@ -74,6 +74,8 @@ Partial Public Class FormConnect
     Private ResizedTabs As New HashSet(Of String)
 
     Private Sub Form_Load(sender As Object, e As EventArgs) Handles Me.Load
+        ' Mono scales the form but not its MinimumSize, to which the connect page shrinks it.
+        MinimumSize = Size
 
         LoadPages()
         ' This must follow LoadPages; the pages are already hosted hidden and only now get their

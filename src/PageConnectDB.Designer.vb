@@ -254,6 +254,8 @@ Partial Class PageConnectDB
         Me.Controls.Add(Me.RadioButtonWindowsAuth)
         Me.Controls.Add(Me.LabelLogonCredentials)
         Me.Name = "PageConnectDB"
+        ' Mono scales PageBase's size, already scaled, once more with these controls, so the page sets its own.
+        Me.Size = New System.Drawing.Size(509, 280)
         Me.PanelDatabaseLabels.ResumeLayout(False)
         Me.PanelDatabaseLabels.PerformLayout()
         Me.ResumeLayout(False)

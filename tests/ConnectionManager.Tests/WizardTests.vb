@@ -62,6 +62,20 @@ Public Class WizardTests
         End Using
     End Sub
 
+    ' P7, P8: under Mono's font scaling the bottom buttons stay below the file row.
+    <Fact>
+    Public Sub ConnectPageButtonsLeaveTheFileRowFree()
+        Using form As New FormConnect()
+            form.ConnectionData.Connection.SetConnectionString("System.Data.SqlServerCe.4.0", "Data Source=" & Path.Combine(Path.GetTempPath(), "layout.sdf"))
+            form.Show()
+            Dim page = form.PanelMiddle.Controls.OfType(Of PageConnectDB)().Single()
+            Dim fileRadio As Drawing.Rectangle = page.RadioButtonFileName.Bounds
+            fileRadio.Offset(page.PanelDatabaseLabels.Location)
+            Assert.False(page.ButtonTestConnection.Bounds.IntersectsWith(page.TextBoxFileName.Bounds))
+            Assert.False(page.ButtonTestConnection.Bounds.IntersectsWith(fileRadio))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TestConnectionReportsTheServersStatus()
         Assert.Equal(DbExecuteStatus.Ok, DbLoader.TestConnection(MySqlConnection("cmtest-pw", "cmtest"), True, 5))
