@@ -729,7 +729,9 @@ Public Class PageConnectDB
 
     Private Sub ComboBoxDatabase_DropDown(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComboBoxDatabase.DropDown
         If Not ConnectionData.Connection.Provider.Server.IsDatabaseDiscoverable Then Exit Sub
-        FillDatabaseList()
+        ' Mono opens no list for an empty combo and sizes an open one before this event fills it, so
+        ' a filled list is opened again.
+        If FillDatabaseList() AndAlso ComboBoxDatabase.Items.Count > 0 Then ComboBoxDatabase.DroppedDown = True
         If ComboBoxDatabase.Items.Count = 0 AndAlso DbLoader.LastStatus <> DbExecuteStatus.Ok Then
             ' BeginInvoke defers the message box until the DropDown event has finished.
             ComboBoxDatabase.BeginInvoke(New InvokeDelegate(AddressOf DatabaseError))

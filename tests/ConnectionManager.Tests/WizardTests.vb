@@ -77,6 +77,19 @@ Public Class WizardTests
     End Sub
 
     <Fact>
+    Public Sub FirstClickOnTheDatabaseArrowListsTheDatabases()
+        Using form As New FormConnect()
+            form.ConnectionData.Connection.SetConnectionString(Provider, "Server=localhost;User ID=cmtest;Password=cmtest-pw")
+            form.Show()
+            Dim combo As ComboBox = form.PanelMiddle.Controls.OfType(Of PageConnectDB)().Single().ComboBoxDatabase
+            GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(combo, {New MouseEventArgs(MouseButtons.Left, 1, combo.Width - 5, combo.Height \ 2, 0)})
+            Assert.True(combo.DroppedDown)
+            Assert.Contains("cmtest", combo.Items.Cast(Of String)())
+            combo.DroppedDown = False
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TestConnectionReportsTheServersStatus()
         Assert.Equal(DbExecuteStatus.Ok, DbLoader.TestConnection(MySqlConnection("cmtest-pw", "cmtest"), True, 5))
 
