@@ -364,16 +364,11 @@ Public Class FormConnectionManager
         Dim providerName = GetCellStringValue(TableConnections.Rows(rowIndex).Cells(ColumnProviderName.Index).Value)
         Dim connectionString = GetCellStringValue(TableConnections.Rows(rowIndex).Cells(ColumnConnectionString.Index).Value)
 
+        Dim view As DataRowView = TryCast(TableConnections.Rows(rowIndex).DataBoundItem, DataRowView)
         If Not RunChangeConnectionForm(providerName, connectionString) Then
+            ' A new row left without a connection is emptied, so it is dropped when it is left.
+            If view IsNot Nothing AndAlso view.IsNew Then view("Name") = DBNull.Value
             Return False
-        End If
-
-        ' Mono enters the new row before it adds the row to the list, so it is added here; the
-        ' flag keeps CellEnter from opening the dialog again for the added row.
-        If rowIndex = TableConnections.NewRowIndex AndAlso TableConnections.Rows(rowIndex).DataBoundItem Is Nothing Then
-            DoNotShowConnectionWizard = True
-            DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager).AddNew()
-            DoNotShowConnectionWizard = False
         End If
 
         TableConnections.Rows(rowIndex).Cells(ColumnProviderName.Index).Value = providerName
@@ -386,10 +381,14 @@ Public Class FormConnectionManager
             TableConnections.Rows(rowIndex).Cells(ColumnName.Index).Value = ConnectionConfiguration.GetNewName(ConnectionStrings, "Name", "New")
         End If
 
-        ' New row will not automatically added till the row is committed
-        If rowIndex = TableConnections.NewRowIndex Then
+        ' New row will not automatically added till the row is committed. Mono's grid then adds
+        ' the committed row once more, so its rows are read again.
+        If view IsNot Nothing AndAlso view.IsNew Then
             Dim manager As CurrencyManager = DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager)
+            DoNotShowConnectionWizard = True
             manager.EndCurrentEdit()
+            manager.Refresh()
+            DoNotShowConnectionWizard = False
         End If
 
         Return True
@@ -470,6 +469,18 @@ Public Class FormConnectionManager
             Return
         End If
 
+        ' Mono enters its new row before it adds the row to the list, and its own adding commits
+        ' blank rows, so the row is added here while the grid's new row is off; the flag keeps
+        ' CellEnter from opening the dialog for the added row.
+        If e.RowIndex = TableConnections.NewRowIndex AndAlso TableConnections.Rows(e.RowIndex).DataBoundItem Is Nothing AndAlso TableConnections.DataSource IsNot Nothing Then
+            Dim doNotShow As Boolean = DoNotShowConnectionWizard
+            DoNotShowConnectionWizard = True
+            TableConnections.AllowUserToAddRows = False
+            DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager).AddNew()
+            TableConnections.AllowUserToAddRows = True
+            DoNotShowConnectionWizard = doNotShow
+        End If
+
         Select Case e.ColumnIndex
             Case ColumnProviderName.Index,
                  ColumnConnectionString.Index
@@ -536,15 +547,27 @@ Public Class FormConnectionManager
         row.SetColumnError(cell.OwningColumn.DataPropertyName, Nothing)
     End Sub
 
+    ' Mono commits a new row when it is left, so one that is still empty is cancelled first,
+    ' while the grid's new row is off.
+    Private Sub TableConnections_RowLeave(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles TableConnections.RowLeave
+        Dim view As DataRowView = TryCast(TableConnections.Rows(e.RowIndex).DataBoundItem, DataRowView)
+        If view IsNot Nothing AndAlso view.IsNew AndAlso IsDBNull(view("Name")) AndAlso IsDBNull(view("ProviderName")) AndAlso IsDBNull(view("ConnectionString")) Then
+            TableConnections.AllowUserToAddRows = False
+            view.CancelEdit()
+            TableConnections.AllowUserToAddRows = True
+        End If
+    End Sub
+
     Private Sub TableConnections_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TableConnections.SelectionChanged
         UpdateControls()
     End Sub
 
-    Private Sub TableConnections_CurrentCellDirtyStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TableConnections.CurrentCellDirtyStateChanged
+    Private Sub TableConnections_CurrentCellDirtyStateChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TableConnections.CurrentCellDirtyStateChanged, TableConnections.CellContentClick
         Dim dataGrid = DirectCast(sender, DataGridView)
         ' Check box changes are committed at once instead of when the cell is left. This lets
-        ' UpdateControls and the data row see the new state.
-        If dataGrid.IsCurrentCellDirty AndAlso
+        ' UpdateControls and the data row see the new state. Mono's check box raises no dirty
+        ' state change and is never dirty, so its content click commits it.
+        If (dataGrid.IsCurrentCellDirty OrElse TypeOf e Is DataGridViewCellEventArgs) AndAlso
             TypeOf dataGrid.Columns(dataGrid.CurrentCell.ColumnIndex) Is DataGridViewCheckBoxColumn Then
             dataGrid.CommitEdit(DataGridViewDataErrorContexts.Commit)
 
@@ -708,7 +731,10 @@ Public Class FormConnectionManager
                 textBox.SelectAll()
             End If
         Else
-            TableConnections.SelectAll()
+            ' Mono's SelectAll selects the cells but no row in this selection mode.
+            For Each row As DataGridViewRow In TableConnections.Rows
+                row.Selected = True
+            Next
         End If
     End Sub
 
@@ -751,6 +777,9 @@ Public Class FormConnectionManager
         Dim maxColumnsOfData = 0
         Dim dataTextLines As List(Of List(Of String)) = ParseClipboardText(Clipboard.GetText(), maxColumnsOfData)
         Dim activeCell = GetTopLeftCell(table)
+        ' Mono's AddNew puts the row above its empty one, which moves that cell, so the row is kept
+        ' by number.
+        Dim activeRow As Integer = activeCell.RowIndex
 
         ' Rejects data that would run past the last grid column. With 5 columns, 2 pasted columns
         ' starting at column 3 fit (3 + 2 = 5), but starting at column 4 they do not (4 + 2 = 6).
@@ -773,20 +802,20 @@ Public Class FormConnectionManager
         Me.DoNotShowConnectionWizard = True
 
         For rowIndex As Integer = 0 To dataTextLines.Count - 1
-            ' Add a new row if require
-            If activeCell.RowIndex + rowIndex = table.Rows.Count - 1 AndAlso dataTextLines.Count > 1 Then
+            ' Add a new row if require. Mono's empty row has no data item to take the values.
+            If table.Rows(activeRow + rowIndex).DataBoundItem Is Nothing Then
                 manager.AddNew()
             End If
 
             For columnIndex As Integer = 0 To dataTextLines(rowIndex).Count - 1
-                Dim cell = table(activeCell.ColumnIndex + columnIndex, activeCell.RowIndex + rowIndex)
+                Dim cell = table(activeCell.ColumnIndex + columnIndex, activeRow + rowIndex)
                 cell.Value = dataTextLines(rowIndex)(columnIndex)
             Next
 
             ' Pasted rows without a name get a generated one, the same as rows made through the
             ' dialog.
-            If String.IsNullOrEmpty(GetCellStringValue(table(ColumnName.Index, activeCell.RowIndex + rowIndex).Value)) Then
-                table(ColumnName.Index, activeCell.RowIndex + rowIndex).Value = ConnectionConfiguration.GetNewName(dataTable, "Name", "New")
+            If String.IsNullOrEmpty(GetCellStringValue(table(ColumnName.Index, activeRow + rowIndex).Value)) Then
+                table(ColumnName.Index, activeRow + rowIndex).Value = ConnectionConfiguration.GetNewName(dataTable, "Name", "New")
             End If
         Next
 
@@ -796,13 +825,16 @@ Public Class FormConnectionManager
             MsgBox(ex.Message, MsgBoxStyle.Critical, InitialText)
         End Try
 
-        If dataTextLines.Count = 1 Then
+        ' The last pasted row may still be new, and it is committed too unless it is empty.
+        If Not IsDBNull(DirectCast(manager.Current, DataRowView)("Name")) Then
             Try
                 manager.EndCurrentEdit()
             Catch ex As DataException
                 MsgBox(ex.Message, MsgBoxStyle.Critical, InitialText)
             End Try
         End If
+        ' Mono's grid adds the rows that the paste commits once more, so its rows are read again.
+        manager.Refresh()
 
         Me.DoNotShowConnectionWizard = False
     End Sub

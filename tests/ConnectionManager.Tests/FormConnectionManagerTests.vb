@@ -20,27 +20,30 @@ Public Class FormConnectionManagerTests
     End Function
 
     ' Each modal window that opens, in turn, gets the next answer: a button's text, or for the
-    ' open dialog the file to open.
-    Private Shared Sub Answer(ByVal ParamArray answers As String())
+    ' open dialog the file to open; Finish in the connection wizard first picks MariaDB. The
+    ' answers left over are returned.
+    Private Shared Function Answer(ByVal ParamArray answers As String()) As Queue(Of String)
         Dim queue As New Queue(Of String)(answers)
         Dim timer As New Timer With {.Interval = 300}
         AddHandler timer.Tick,
             Sub()
                 For Each f As Form In Application.OpenForms
-                    If Not f.Modal OrElse queue.Count = 0 Then Continue For
+                    If Not f.Modal OrElse f.DialogResult <> DialogResult.None OrElse queue.Count = 0 Then Continue For
                     Dim text As String = queue.Dequeue()
                     Dim name As ComboBox = If(text.EndsWith(".config"), FindControl(Of ComboBox)(f, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown), Nothing)
                     If name IsNot Nothing Then
                         name.Text = text
                         text = If(FindControl(Of Button)(f, Function(b) b.Text = "Save") IsNot Nothing, "Save", "Open")
                     End If
+                    If TypeOf f Is FormConnect AndAlso text = "Finish" Then WizardTests.ChooseMariaDb(DirectCast(f, FormConnect))
                     FindControl(Of Button)(f, Function(b) b.Text.Replace("&", "") = text).PerformClick()
                     Exit For
                 Next
                 If queue.Count = 0 Then timer.Dispose()
             End Sub
         timer.Start()
-    End Sub
+        Return queue
+    End Function
 
     <Fact>
     Public Sub P1ListsBothSectionsEnabledAndDisabled()
@@ -159,6 +162,112 @@ Public Class FormConnectionManagerTests
             grid(form.ColumnProviderName.Index, 0).Selected = True
             form.MenuItemEditPaste.PerformClick()
             Assert.Equal({"True Main System.Data.Odbc Dsn=a", "True Lite System.Data.Odbc Dsn=b"}, ConnectionConfigurationTests.Rows(form.ConnectionStrings))
+        End Using
+    End Sub
+
+    ' Issue 9: the grid's empty last row, check boxes and Select All, driven as keys and clicks do.
+    <Fact>
+    Public Sub P3NameTypedInTheEmptyRowThenTabOpensTheWizard()
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            Dim grid = form.TableConnections
+            For Each button In {"Cancel", "Finish"}
+                grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
+                grid.BeginEdit(True)
+                grid.EditingControl.Text = "Typed"
+                Answer(button)
+                grid.CurrentCell = grid(form.ColumnProviderName.Index, grid.CurrentCell.RowIndex)
+                grid.CurrentCell = grid(form.ColumnName.Index, 0)
+            Next
+            Dim rows = ConnectionConfigurationTests.Rows(form.ConnectionStrings)
+            Assert.Equal(4, rows.Length)
+            Assert.StartsWith("True Typed MySql.Data.MySqlClient Server=localhost", rows(3))
+            Assert.Equal(4, grid.NewRowIndex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P7WizardFromTheEmptyRowAddsOneRowAndOpensOnce()
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            Dim grid = form.TableConnections
+            Dim left = Answer("Cancel", "Finish", "Cancel")
+            For Each i In {1, 2}
+                grid.CurrentCell = grid(form.ColumnProviderName.Index, grid.NewRowIndex)
+                grid.CurrentCell = grid(form.ColumnName.Index, 0)
+            Next
+            Assert.Equal({"Cancel"}, left)
+            left.Clear()
+            form.MenuItemFileSave.PerformClick()
+            Assert.Equal({"Main", "Lite", "New1", "Old"}, Enumerable.Range(0, grid.NewRowIndex).Select(Function(r) CStr(grid(form.ColumnName.Index, r).Value)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P3LastRowEditedThenEnter()
+        Dim file As String = ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample)
+        Using form = NewForm(file)
+            Dim grid = form.TableConnections
+            grid.CurrentCell = grid(form.ColumnName.Index, 2)
+            grid.BeginEdit(True)
+            grid.EditingControl.Text = "Old2"
+            grid.CurrentCell = grid(form.ColumnName.Index, 3)
+            grid.CurrentCell = grid(form.ColumnName.Index, 0)
+            form.MenuItemFileSave.PerformClick()
+            Assert.Equal(3, form.ConnectionStrings.Rows.Count)
+        End Using
+        Assert.Contains("""Old2""", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub P5RowAddedToAnEmptyGridIsSavedAs()
+        Dim file As String = Path.Combine(Path.GetTempPath(), "empty-" & Guid.NewGuid().ToString("N") & ".config")
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            form.MenuItemFileNew.PerformClick()
+            Answer("Finish")
+            form.TableConnections.CurrentCell = form.TableConnections(form.ColumnConnectionString.Index, 0)
+            Answer(file)
+            form.MenuItemFileSaveAs.PerformClick()
+        End Using
+        Assert.Contains("name=""New1"" providerName=""MySql.Data.MySqlClient"" connectionString=""Server=localhost", IO.File.ReadAllText(file))
+    End Sub
+
+    <Fact>
+    Public Sub P6RowsPastedIntoTheEmptyRowSelectedByItsHeader()
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            Dim grid = form.TableConnections
+            grid.ClearSelection()
+            grid.Rows(0).Selected = True
+            grid.Rows(1).Selected = True
+            form.MenuItemEditCopy.PerformClick()
+            grid.ClearSelection()
+            grid.Rows(grid.NewRowIndex).Selected = True
+            form.MenuItemEditPaste.PerformClick()
+            Assert.Equal({"Main", "Lite", "Old", "Main", "Lite"}, form.ConnectionStrings.Select().Select(Function(r) CStr(r("Name"))))
+            Assert.Equal(5, grid.NewRowIndex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P5CheckBoxChangeIsAskedForOnExit()
+        Dim file As String = ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample)
+        Using form = NewForm(file)
+            form.TableConnections.CurrentCell = form.TableConnections(form.ColumnEnable.Index, 0)
+            GetType(DataGridView).GetMethod("OnCellContentClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(form.TableConnections, {New DataGridViewCellEventArgs(form.ColumnEnable.Index, 0)})
+            Answer("Yes")
+            form.MenuItemFileExit.PerformClick()
+        End Using
+        Dim text As String = IO.File.ReadAllText(file)
+        Assert.True(text.IndexOf("""Main""") > text.IndexOf("<disabledConnectionStrings>"))
+    End Sub
+
+    <Fact>
+    Public Sub P6SelectAllThenCopyOrCutTakesEveryRow()
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            form.MenuItemSelectAll.PerformClick()
+            form.MenuItemEditCopy.PerformClick()
+            Assert.Equal(3, Clipboard.GetText().Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+            form.MenuItemSelectAll.PerformClick()
+            form.MenuItemEditCut.PerformClick()
+            Assert.Equal(0, form.ConnectionStrings.Select().Length)
         End Using
     End Sub
 

@@ -11,6 +11,21 @@ Public Class WizardTests
         Return connection
     End Function
 
+    ' Picks MariaDB on a new connection's pages as a user does, up to an enabled Finish.
+    Friend Shared Sub ChooseMariaDb(ByVal form As FormConnect)
+        Dim providers = form.PanelMiddle.Controls.OfType(Of PageProvider)().Single()
+        providers.TableProviders.Rows(providers.ProviderList.ToList().FindIndex(Function(p) p.Provider.ProviderName = Provider)).Selected = True
+        form.ButtonNext.PerformClick()
+        Dim connectPage = form.PanelMiddle.Controls.OfType(Of PageConnectDB)().Single()
+        form.ConnectionData.Connection.UserName = "cmtest"
+        form.ConnectionData.Connection.Password = "cmtest-pw"
+        connectPage.TextBoxUserName.Text = "cmtest"
+        connectPage.TextBoxPassword.Text = "cmtest-pw"
+        connectPage.FillDatabaseList()
+        connectPage.ComboBoxDatabase.SelectedItem = "cmtest"
+        GetType(ComboBox).GetMethod("OnSelectionChangeCommitted", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(connectPage.ComboBoxDatabase, {EventArgs.Empty})
+    End Sub
+
     <Fact>
     Public Sub NewRowGetsMySqlProviderAndConnectionString()
         ' As FormConnectionManager.RunChangeConnectionForm does for a new row.
