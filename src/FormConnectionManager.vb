@@ -366,8 +366,6 @@ Public Class FormConnectionManager
 
         Dim view As DataRowView = TryCast(TableConnections.Rows(rowIndex).DataBoundItem, DataRowView)
         If Not RunChangeConnectionForm(providerName, connectionString) Then
-            ' A new row left without a connection is emptied, so it is dropped when it is left.
-            If view IsNot Nothing AndAlso view.IsNew Then view("Name") = DBNull.Value
             Return False
         End If
 
@@ -469,15 +467,14 @@ Public Class FormConnectionManager
             Return
         End If
 
-        ' Mono enters its new row before it adds the row to the list, and its own adding commits
-        ' blank rows, so the row is added here while the grid's new row is off; the flag keeps
-        ' CellEnter from opening the dialog for the added row.
+        ' Mono enters its new row before it adds the row to the list, so the row is added here; the
+        ' flag keeps CellEnter from opening the dialog for the added row.
         If e.RowIndex = TableConnections.NewRowIndex AndAlso TableConnections.Rows(e.RowIndex).DataBoundItem Is Nothing AndAlso TableConnections.DataSource IsNot Nothing Then
             Dim doNotShow As Boolean = DoNotShowConnectionWizard
             DoNotShowConnectionWizard = True
-            TableConnections.AllowUserToAddRows = False
-            DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager).AddNew()
-            TableConnections.AllowUserToAddRows = True
+            AddNewRow(DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager))
+            ' The first row of a list is entered in its first column, so the entered cell is set again.
+            TableConnections.CurrentCell = TableConnections(e.ColumnIndex, e.RowIndex)
             DoNotShowConnectionWizard = doNotShow
         End If
 
@@ -547,15 +544,39 @@ Public Class FormConnectionManager
         row.SetColumnError(cell.OwningColumn.DataPropertyName, Nothing)
     End Sub
 
-    ' Mono commits a new row when it is left, so one that is still empty is cancelled first,
-    ' while the grid's new row is off.
+    ''' <summary>
+    ''' Mono's grid adds a row of its own when its new row is entered, and commits blank rows so,
+    ''' so a row is added while the grid's new row is off.
+    ''' </summary>
+    Private Sub AddNewRow(ByVal manager As CurrencyManager)
+        TableConnections.AllowUserToAddRows = False
+        manager.AddNew()
+        TableConnections.AllowUserToAddRows = True
+    End Sub
+
+    ' Mono commits a new row when it is left, so one that is not complete is let in without its
+    ' values until the move is done, and then removed; a move within the row keeps it. Rows that
+    ' the program adds itself, under the flag, are left to it.
     Private Sub TableConnections_RowLeave(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles TableConnections.RowLeave
         Dim view As DataRowView = TryCast(TableConnections.Rows(e.RowIndex).DataBoundItem, DataRowView)
-        If view IsNot Nothing AndAlso view.IsNew AndAlso IsDBNull(view("Name")) AndAlso IsDBNull(view("ProviderName")) AndAlso IsDBNull(view("ConnectionString")) Then
-            TableConnections.AllowUserToAddRows = False
-            view.CancelEdit()
-            TableConnections.AllowUserToAddRows = True
+        If view IsNot Nothing AndAlso view.IsNew AndAlso view.Row.ItemArray.Contains(DBNull.Value) AndAlso Not DoNotShowConnectionWizard Then
+            SetAllowDBNull(True)
+            BeginInvoke(New MethodInvoker(
+                Sub()
+                    Dim incompleteRows As DataRow() = ConnectionStrings.Select("Name IS NULL OR ProviderName IS NULL OR ConnectionString IS NULL")
+                    For Each row As DataRow In incompleteRows
+                        row.Delete()
+                    Next
+                    SetAllowDBNull(False)
+                    If incompleteRows.Length > 0 Then DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager).Refresh()
+                End Sub))
         End If
+    End Sub
+
+    Private Sub SetAllowDBNull(ByVal allow As Boolean)
+        For Each column As DataColumn In ConnectionStrings.Columns
+            column.AllowDBNull = allow
+        Next
     End Sub
 
     Private Sub TableConnections_SelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TableConnections.SelectionChanged
@@ -777,9 +798,10 @@ Public Class FormConnectionManager
         Dim maxColumnsOfData = 0
         Dim dataTextLines As List(Of List(Of String)) = ParseClipboardText(Clipboard.GetText(), maxColumnsOfData)
         Dim activeCell = GetTopLeftCell(table)
-        ' Mono's AddNew puts the row above its empty one, which moves that cell, so the row is kept
+        ' Adding a row under Mono replaces its empty row and that row's cells, so the place is kept
         ' by number.
         Dim activeRow As Integer = activeCell.RowIndex
+        Dim activeColumn As Integer = activeCell.ColumnIndex
 
         ' Rejects data that would run past the last grid column. With 5 columns, 2 pasted columns
         ' starting at column 3 fit (3 + 2 = 5), but starting at column 4 they do not (4 + 2 = 6).
@@ -804,11 +826,11 @@ Public Class FormConnectionManager
         For rowIndex As Integer = 0 To dataTextLines.Count - 1
             ' Add a new row if require. Mono's empty row has no data item to take the values.
             If table.Rows(activeRow + rowIndex).DataBoundItem Is Nothing Then
-                manager.AddNew()
+                AddNewRow(manager)
             End If
 
             For columnIndex As Integer = 0 To dataTextLines(rowIndex).Count - 1
-                Dim cell = table(activeCell.ColumnIndex + columnIndex, activeRow + rowIndex)
+                Dim cell = table(activeColumn + columnIndex, activeRow + rowIndex)
                 cell.Value = dataTextLines(rowIndex)(columnIndex)
             Next
 

@@ -177,11 +177,29 @@ Public Class FormConnectionManagerTests
                 Answer(button)
                 grid.CurrentCell = grid(form.ColumnProviderName.Index, grid.CurrentCell.RowIndex)
                 grid.CurrentCell = grid(form.ColumnName.Index, 0)
+                Application.DoEvents()
             Next
             Dim rows = ConnectionConfigurationTests.Rows(form.ConnectionStrings)
             Assert.Equal(4, rows.Length)
             Assert.StartsWith("True Typed MySql.Data.MySqlClient Server=localhost", rows(3))
             Assert.Equal(4, grid.NewRowIndex)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub P3IncompleteNewRowStaysWithinItsRowAndGoesWhenLeft()
+        Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
+            Dim grid = form.TableConnections
+            grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
+            grid.BeginEdit(True)
+            grid.EditingControl.Text = "Typed"
+            grid.CurrentCell = grid(form.ColumnEnable.Index, 3)
+            Application.DoEvents()
+            Assert.Equal("Typed", grid(form.ColumnName.Index, 3).Value)
+            grid.CurrentCell = grid(form.ColumnName.Index, 0)
+            Application.DoEvents()
+            Assert.Equal(3, form.ConnectionStrings.Rows.Count)
+            Assert.Equal(3, grid.NewRowIndex)
         End Using
     End Sub
 
@@ -193,6 +211,7 @@ Public Class FormConnectionManagerTests
             For Each i In {1, 2}
                 grid.CurrentCell = grid(form.ColumnProviderName.Index, grid.NewRowIndex)
                 grid.CurrentCell = grid(form.ColumnName.Index, 0)
+                Application.DoEvents()
             Next
             Assert.Equal({"Cancel"}, left)
             left.Clear()
@@ -211,6 +230,7 @@ Public Class FormConnectionManagerTests
             grid.EditingControl.Text = "Old2"
             grid.CurrentCell = grid(form.ColumnName.Index, 3)
             grid.CurrentCell = grid(form.ColumnName.Index, 0)
+            Application.DoEvents()
             form.MenuItemFileSave.PerformClick()
             Assert.Equal(3, form.ConnectionStrings.Rows.Count)
         End Using
@@ -268,6 +288,9 @@ Public Class FormConnectionManagerTests
             form.MenuItemSelectAll.PerformClick()
             form.MenuItemEditCut.PerformClick()
             Assert.Equal(0, form.ConnectionStrings.Select().Length)
+            form.TableConnections.Rows(0).Selected = True
+            form.MenuItemEditPaste.PerformClick()
+            Assert.Equal(3, form.ConnectionStrings.Select().Length)
         End Using
     End Sub
 
