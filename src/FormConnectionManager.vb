@@ -545,8 +545,8 @@ Public Class FormConnectionManager
     End Sub
 
     ''' <summary>
-    ''' Mono's grid adds a row of its own when its new row is entered, and commits blank rows so,
-    ''' so a row is added while the grid's new row is off.
+    ''' Mono's grid adds a row of its own when its new row is entered and commits it blank, so a
+    ''' row is added while the grid's new row is off.
     ''' </summary>
     Private Sub AddNewRow(ByVal manager As CurrencyManager)
         TableConnections.AllowUserToAddRows = False
@@ -554,9 +554,9 @@ Public Class FormConnectionManager
         TableConnections.AllowUserToAddRows = True
     End Sub
 
-    ' Mono commits a new row when it is left, so one that is not complete is let in without its
-    ' values until the move is done, and then removed; a move within the row keeps it. Rows that
-    ' the program adds itself, under the flag, are left to it.
+    ' Mono commits a new row when the row is left, so while an incomplete one is left the table
+    ' takes rows without values, and after the move such rows are removed; a move within the row
+    ' keeps it. Rows that the program adds itself, under the flag, are left to it.
     Private Sub TableConnections_RowLeave(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles TableConnections.RowLeave
         Dim view As DataRowView = TryCast(TableConnections.Rows(e.RowIndex).DataBoundItem, DataRowView)
         If view IsNot Nothing AndAlso view.IsNew AndAlso view.Row.ItemArray.Contains(DBNull.Value) AndAlso Not DoNotShowConnectionWizard Then
