@@ -113,6 +113,7 @@ Public Class FormConnectionManager
         ' Nothing.
         _ConnectionStrings = New DataTable("ConnectionStrings")
         _ConnectionStrings.Locale = CultureInfo.InvariantCulture
+        AddHandler _ConnectionStrings.ColumnChanging, AddressOf ConnectionStrings_ColumnChanging
 
         TableConnections.AutoGenerateColumns = False
 
@@ -523,6 +524,12 @@ Public Class FormConnectionManager
         End Select
     End Sub
 
+    ' Mono's grid commits an emptied text cell as "", where .NET gives the style's
+    ' DataSourceNullValue (DBNull), which the table refuses.
+    Private Sub ConnectionStrings_ColumnChanging(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
+        If TableConnections.IsCurrentCellInEditMode AndAlso "".Equals(e.ProposedValue) Then e.ProposedValue = DBNull.Value
+    End Sub
+
     Private Sub TableConnections_CellValidated(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles TableConnections.CellValidated
         Dim dataGrid = DirectCast(sender, DataGridView)
         Dim cell = dataGrid.Rows(e.RowIndex).Cells(e.ColumnIndex)
@@ -564,10 +571,20 @@ Public Class FormConnectionManager
             BeginInvoke(New MethodInvoker(
                 Sub()
                     Dim incompleteRows As DataRow() = ConnectionStrings.Select("Name IS NULL OR ProviderName IS NULL OR ConnectionString IS NULL")
+                    Dim typedRows = incompleteRows.Where(Function(row) row.ItemArray.OfType(Of String).Any()).Select(Function(row) row.ItemArray).ToList()
                     For Each row As DataRow In incompleteRows
                         row.Delete()
                     Next
                     SetAllowDBNull(False)
+                    ' A row with typed values is added again, so that the table's rule reports what it
+                    ' lacks to the handler, as the commit does on .NET.
+                    For Each values As Object() In typedRows
+                        Try
+                            ConnectionStrings.Rows.Add(values)
+                        Catch ex As NoNullAllowedException
+                            TableConnections_DataError(TableConnections, New DataGridViewDataErrorEventArgs(ex, e.ColumnIndex, e.RowIndex, DataGridViewDataErrorContexts.Commit))
+                        End Try
+                    Next
                     If incompleteRows.Length > 0 Then DirectCast(TableConnections.BindingContext(TableConnections.DataSource), CurrencyManager).Refresh()
                 End Sub))
         End If

@@ -170,11 +170,11 @@ Public Class FormConnectionManagerTests
     Public Sub P3NameTypedInTheEmptyRowThenTabOpensTheWizard()
         Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
             Dim grid = form.TableConnections
-            For Each button In {"Cancel", "Finish"}
+            For Each buttons In {({"Cancel", "OK"}), ({"Finish"})}
                 grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
                 grid.BeginEdit(True)
                 grid.EditingControl.Text = "Typed"
-                Answer(button)
+                Answer(buttons)
                 grid.CurrentCell = grid(form.ColumnProviderName.Index, grid.CurrentCell.RowIndex)
                 grid.CurrentCell = grid(form.ColumnName.Index, 0)
                 Application.DoEvents()
@@ -196,11 +196,35 @@ Public Class FormConnectionManagerTests
             grid.CurrentCell = grid(form.ColumnEnable.Index, 3)
             Application.DoEvents()
             Assert.Equal("Typed", grid(form.ColumnName.Index, 3).Value)
+            Dim left = Answer("OK")
             grid.CurrentCell = grid(form.ColumnName.Index, 0)
             Application.DoEvents()
+            Assert.Empty(left)
+            form.MenuItemFileSave.PerformClick()
             Assert.Equal(3, form.ConnectionStrings.Rows.Count)
             Assert.Equal(3, grid.NewRowIndex)
         End Using
+    End Sub
+
+    ' Issue 14: an emptied cell is refused with the handler's message, and Esc takes it back.
+    <Fact>
+    Public Sub P3EmptiedCellIsRefusedAndNotSaved()
+        Dim file As String = ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample)
+        Using form = NewForm(file)
+            Dim grid = form.TableConnections
+            For Each column In {form.ColumnName, form.ColumnProviderName, form.ColumnConnectionString}
+                grid.CurrentCell = grid(column.Index, 1)
+                grid.BeginEdit(True)
+                grid.EditingControl.Text = ""
+                Dim left = Answer("OK")
+                grid.CurrentCell = grid(column.Index, 0)
+                Application.DoEvents()
+                Assert.Empty(left)
+                grid.CancelEdit()
+            Next
+            form.MenuItemFileSave.PerformClick()
+        End Using
+        Assert.DoesNotContain("""""", IO.File.ReadAllText(file))
     End Sub
 
     <Fact>
