@@ -180,7 +180,9 @@ Public NotInheritable Class ConnectionConfiguration
             config.Save()
 
         Catch ex As Exception
+            ' The table is not reloaded, so the user's edits are kept.
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+            Return
         End Try
 
         ' Recargamos la configuración

@@ -206,6 +206,7 @@ Public Class FormConnectionManager
     Private Sub FormConnectionManager_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
         If Not ConfirmFileClose() Then
             e.Cancel = True
+            Return
         End If
 
         ' The grid is unbound when startup stopped before binding.
@@ -331,8 +332,10 @@ Public Class FormConnectionManager
             Case MsgBoxResult.Cancel
                 Return False
             Case MsgBoxResult.Yes
-                ' Saves as File > Save does, asking for a name when there is none.
+                ' Saves as File > Save does, asking for a name when there is none. A save that
+                ' failed or was cancelled leaves changes, and the file stays open.
                 MenuItemFileSave_Click(Me, EventArgs.Empty)
+                Return ConnectionStrings.GetChanges Is Nothing
         End Select
 
         Return True

@@ -93,6 +93,25 @@ Public Class FormConnectionManagerTests
     End Sub
 
     <Fact>
+    Public Sub P3SaveThatFailsKeepsTheEditsAndTheWindow()
+        Dim file As String = ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample)
+        Using form = NewForm(file)
+            form.TableConnections(form.ColumnName.Index, 0).Value = "Main2"
+            ' The file can no longer be written: a folder has taken its name.
+            IO.File.Delete(file)
+            Directory.CreateDirectory(file)
+            Dim left = Answer("OK")
+            form.MenuItemFileSave.PerformClick()
+            Assert.Empty(left)
+            Assert.Equal("Main2", form.TableConnections(form.ColumnName.Index, 0).Value)
+            left = Answer("Yes", "OK")
+            form.MenuItemFileExit.PerformClick()
+            Assert.Empty(left)
+            Assert.True(form.Visible)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub P5NewAndExitAskYesNoCancel()
         Dim file As String = ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample)
         Using form = NewForm(file)
@@ -107,6 +126,17 @@ Public Class FormConnectionManagerTests
         End Using
         Using form = NewForm(file)
             form.TableConnections(form.ColumnName.Index, 0).Value = "Main3"
+            ' Cancel on Exit keeps the window and the row being typed.
+            Dim grid = form.TableConnections
+            grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
+            grid.BeginEdit(True)
+            grid.EditingControl.Text = "Typed"
+            grid.CurrentCell = grid(form.ColumnEnable.Index, 3)
+            Application.DoEvents()
+            Answer("Cancel")
+            form.MenuItemFileExit.PerformClick()
+            Assert.True(form.Visible)
+            Assert.Equal("Typed", grid(form.ColumnName.Index, 3).Value)
             Answer("No")
             form.MenuItemFileNew.PerformClick()
             Assert.Null(form.FileName)
