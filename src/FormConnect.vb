@@ -132,8 +132,7 @@ Partial Public Class FormConnect
 
         For Each provider In providers
             If provider.ShowInConnectionWizard AndAlso
-                provider.Installed AndAlso
-               provider.ShowInPublishWizard Then
+                provider.Installed Then
                 list.Add(New DbProviderInfo(provider))
             End If
         Next

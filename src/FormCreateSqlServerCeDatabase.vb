@@ -29,12 +29,13 @@ Public Class FormCreateSqlServerCeDatabase
 
     ''' <summary>
     ''' Encrypt, Encryption mode and Password are appended only for a non-empty Password. Example
-    ''' without one: "Data Source='C:\db\a.sdf';LCID=1033;Case Sensitive=False".
+    ''' without one: "Data Source=C:\db\a.sdf;LCID=1033;Case Sensitive=False". The file name and
+    ''' password are quoted where they hold a quote or a semicolon.
     ''' </summary>
     Public ReadOnly Property ConnectionString() As String
         Get
             Dim strb As New System.Text.StringBuilder
-            strb.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, "Data Source='{0}'", FileName)
+            System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(strb, "Data Source", FileName)
             strb.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, ";LCID={0}", Collation)
             strb.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, ";Case Sensitive={0}", IsCaseSensitive)
             If Not String.IsNullOrEmpty(Password) Then
@@ -44,7 +45,7 @@ Public Class FormCreateSqlServerCeDatabase
                 strb.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, ";Encryption mode={0}", EncryptionMode)
             End If
             If Not String.IsNullOrEmpty(Password) Then
-                strb.AppendFormat(System.Globalization.CultureInfo.InvariantCulture, ";Password={0}", Password)
+                System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(strb, "Password", Password)
             End If
             Return strb.ToString
         End Get
@@ -92,7 +93,7 @@ Public Class FormCreateSqlServerCeDatabase
     Private Sub ButtonBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonBrowse.Click
         OpenFileDialog1.FileName = FileName
         If Not String.IsNullOrEmpty(OpenFileDialog1.InitialDirectory) Then
-        ElseIf String.IsNullOrEmpty(FileName) OrElse (FileName.IndexOf("|"c) >= 0) OrElse String.IsNullOrEmpty(System.IO.Path.GetDirectoryName(FileName)) Then
+        ElseIf String.IsNullOrEmpty(FileName) OrElse (FileName.IndexOfAny(System.IO.Path.GetInvalidPathChars()) >= 0) OrElse String.IsNullOrEmpty(System.IO.Path.GetDirectoryName(FileName)) Then
             OpenFileDialog1.InitialDirectory = InitialDirectory
         Else
             OpenFileDialog1.InitialDirectory = System.IO.Path.GetDirectoryName(FileName)
@@ -196,7 +197,7 @@ Public Class FormCreateSqlServerCeDatabase
 
     Private Function ConfirmEmptyPassword() As Boolean
         If String.IsNullOrEmpty(TextBoxPassword.Text) Then
-            If MsgBox(LocalizationManager.GetString("Are you sure you want to create a database without password protection?"), MsgBoxStyle.YesNo Or MsgBoxStyle.Critical Or MsgBoxStyle.Question, Text) = MsgBoxResult.No Then
+            If MsgBox(LocalizationManager.GetString("Are you sure you want to create a database without password protection?"), MsgBoxStyle.YesNo Or MsgBoxStyle.Question, Text) = MsgBoxResult.No Then
                 Return False
             End If
         End If
@@ -233,7 +234,13 @@ Public Class FormCreateSqlServerCeDatabase
         ' The old file is deleted only after every check and prompt has passed, so cancelling
         ' earlier leaves it intact. If creation then fails, the old file is already gone.
         If CheckBoxOvewriteFile.Checked AndAlso System.IO.File.Exists(FileName) Then
-            System.IO.File.Delete(FileName)
+            Try
+                System.IO.File.Delete(FileName)
+            Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                ' A locked or read-only file is reported and the dialog stays open.
+                MsgBox(ex.Message, MsgBoxStyle.Critical, Text)
+                Return
+            End Try
         End If
 
         ' On failure the dialog stays open; CreateDatabase has already shown the error.

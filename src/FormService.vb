@@ -47,7 +47,7 @@ Public NotInheritable Class FormService
                         For index = 0 To trackRows2 - 1
                             value = table.Rows(index).Cells(column.Name).Value
                             If value IsNot Nothing Then
-                                Dim text As String = value.ToString()
+                                Dim text As String = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
                                 If text.IndexOf("."c) > 0 Then
                                     If maxDecimals < text.Length - text.IndexOf("."c) - 1 Then maxDecimals = text.Length - text.IndexOf("."c) - 1
                                 End If

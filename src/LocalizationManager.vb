@@ -163,7 +163,7 @@ Public NotInheritable Class LocalizationManager
         Dim fileName As String = Path & "\" & CultureInfo.TwoLetterISOLanguageName & "_new.txt"
         Try
             System.IO.File.WriteAllLines(fileName, sb, Encoding.UTF8)
-        Catch ex As IO.IOException
+        Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
             AddString("SaveLanguageFileError", "It is an error due the saving of the language file\r\n{0}")
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "SaveLanguageFile")
         End Try
@@ -225,7 +225,7 @@ Public NotInheritable Class LocalizationManager
         End Select
 
         Select Case control.GetType().ToString()
-            Case "System.Windows.Forms.MenuStrip", "System.Windows.Forms.ToolStrip"
+            Case "System.Windows.Forms.MenuStrip", "System.Windows.Forms.ToolStrip", "System.Windows.Forms.StatusStrip"
                 For Each item As Object In control.Items
                     ApplyForm(formName, item, func)
                 Next
@@ -248,12 +248,14 @@ Public NotInheritable Class LocalizationManager
         Dim key As String = formName & "." & name & "." & propertyName
 
         ' Unnamed column headers are keyed by their text. For example, form "Form1" and header
-        ' "Name" give "Form1.ColumnHeaderName.Text". Other unnamed controls share the key
+        ' "Name" give "Form1.ColumnHeaderName.Text". The header is named after that text, so the
+        ' key stays the same once the text is translated. Other unnamed controls share the key
         ' "Form1..Text".
         If String.IsNullOrEmpty(name) Then
             Select Case control.GetType.ToString
                 Case "System.Windows.Forms.ColumnHeader"
                     key = formName & ".ColumnHeader" & control.Text & "." & propertyName
+                    control.Name = "ColumnHeader" & control.Text
             End Select
         End If
 
@@ -287,7 +289,7 @@ Public NotInheritable Class LocalizationManager
         ' and the current text fills the gaps.
         If Not dicLoaded.ContainsKey(key) Then
             value = CallByName(control, propertyName, CallType.Get)
-            dicLoaded(key) = value.ToString().Replace(vbCrLf, "\r\n")
+            dicLoaded(key) = value.ToString()
         End If
     End Sub
 

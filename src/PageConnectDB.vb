@@ -336,7 +336,7 @@ Public Class PageConnectDB
         Set(ByVal value As Boolean)
             ' Writes only on a real change, so the connection raises no change event and no
             ' retest.
-            If ConnectionData.Connection.IntegratedSecurity = Not value Then
+            If ConnectionData.Connection.IntegratedSecurity = value Then
                 ConnectionData.Connection.IntegratedSecurity = Not value
             End If
         End Set
@@ -443,9 +443,10 @@ Public Class PageConnectDB
         ' Only the first browse chooses a start directory; later ones keep the one the dialog
         ' already has.
         If String.IsNullOrEmpty(OpenFileDialog1.InitialDirectory) Then
-            ' Path.GetDirectoryName throws ArgumentException on a '|' in .NET Framework 4, and
-            ' returns empty for a bare file name; both fall back to the shared initial directory.
-            If String.IsNullOrEmpty(_fileName) OrElse _fileName.IndexOf("|"c) >= 0 OrElse String.IsNullOrEmpty(System.IO.Path.GetDirectoryName(_fileName)) Then
+            ' Path.GetDirectoryName throws ArgumentException on an invalid path character such as
+            ' '|' or a quote in .NET Framework 4, and returns empty for a bare file name; both fall
+            ' back to the shared initial directory.
+            If String.IsNullOrEmpty(_fileName) OrElse _fileName.IndexOfAny(System.IO.Path.GetInvalidPathChars()) >= 0 OrElse String.IsNullOrEmpty(System.IO.Path.GetDirectoryName(_fileName)) Then
                 OpenFileDialog1.InitialDirectory = ConnectionData.InitialDirectory
             Else
                 OpenFileDialog1.InitialDirectory = System.IO.Path.GetDirectoryName(_fileName)
@@ -520,6 +521,8 @@ Public Class PageConnectDB
                 FileName = form.FileName
                 TextBoxFileName.Text = FileName
                 TextBoxPassword.Text = form.Password
+                ' The text box commits on validation only, so the password is set here too.
+                ConnectionData.Connection.Password = form.Password
                 IsFileNameSelected = True
                 ConnectionData.Connection.FileName = FileName
             Catch argEx As ArgumentException

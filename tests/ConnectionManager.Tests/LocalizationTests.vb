@@ -50,6 +50,32 @@ Public Class LocalizationTests
         End Using
     End Sub
 
+    Private Class StatusAndListForm
+        Inherits Form
+    End Class
+
+    <Fact>
+    Public Sub StatusLabelsAndUnnamedColumnHeadersFollowEachLanguage()
+        LocalizationManager.Path = NewFolder()
+        File.WriteAllLines(Path.Combine(LocalizationManager.Path, "T-de.txt"), {"Test.Status.Text=Bereit", "Test.ColumnHeaderName.Text=Name (de)"})
+        File.WriteAllLines(Path.Combine(LocalizationManager.Path, "T-fr.txt"), {"Test.Status.Text=Pret", "Test.ColumnHeaderName.Text=Nom"})
+        Using form As New StatusAndListForm With {.Name = "Test"}
+            Dim status As New StatusStrip()
+            status.Items.Add(New ToolStripStatusLabel("Ready") With {.Name = "Status"})
+            Dim list As New ListView()
+            list.Columns.Add("Name")
+            form.Controls.AddRange({status, list})
+            Dim texts = Function(language As String)
+                            LocalizationManager.Load("T-", New CultureInfo(language))
+                            LocalizationManager.Load(form)
+                            Return status.Items(0).Text & "|" & list.Columns(0).Text
+                        End Function
+            Assert.Equal("Bereit|Name (de)", texts("de"))
+            Assert.Equal("Pret|Nom", texts("fr"))
+            Assert.Equal("Ready|Name", texts("en"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LanguageFileLinesAndStringArguments()
         LocalizationManager.Path = NewFolder()

@@ -24,17 +24,45 @@ Public Class SqlServerCeTests
             form.Provider = DbProviders.SqlServerCeNetProvider
             form.InitialDirectory = dir
             form.FileName = "data"
-            form.Password = "secret"
+            ' A semicolon and a quote in the password stay inside its value.
+            form.Password = "se;cr'et"
             form.Show()
-            form.TextBoxConfirmPassword.Text = "secret"
+            form.TextBoxConfirmPassword.Text = "se;cr'et"
             form.ButtonOK.Focus()
-            form.ButtonOK.PerformClick()
+            Assert.Equal(0, ClickOkClosingMessages(form))
             Assert.Equal(DialogResult.OK, form.DialogResult)
             Assert.Equal(Path.Combine(dir, "data.sdf"), form.FileName)
             Assert.True(IO.File.Exists(form.FileName))
             Dim encrypt As Boolean = False, trust As Boolean = False
             Assert.Equal(DbExecuteStatus.Ok, DbSqlConnect.TestConnection(form.Provider, form.ConnectionString, encrypt, trust, True, -1,
                                                                          New DbServerQueriesSqlServerCE().GetDatabaseName()))
+        End Using
+    End Sub
+
+    ' From the wizard's connect page: the new database and its password, typed in the dialog
+    ' only, become the connection.
+    <Fact>
+    Public Sub ConnectPageCreatesDatabaseWithItsPassword()
+        Dim file As String = Path.Combine(LocalizationTests.NewFolder(), "made.sdf")
+        Using form As New FormConnect()
+            form.ConnectionData.Connection.SetConnectionString("System.Data.SqlServerCe.4.0", "Data Source=" & file)
+            form.Show()
+            Using timer As New Timer With {.Interval = 200}
+                AddHandler timer.Tick, Sub()
+                                           For Each dialog In Application.OpenForms.OfType(Of FormCreateSqlServerCeDatabase)().ToList()
+                                               timer.Stop()
+                                               dialog.Password = "pw"
+                                               dialog.TextBoxPassword.Text = "pw"
+                                               dialog.TextBoxConfirmPassword.Text = "pw"
+                                               dialog.ButtonOK.PerformClick()
+                                           Next
+                                       End Sub
+                timer.Start()
+                form.PanelMiddle.Controls.OfType(Of PageConnectDB)().Single().ButtonCreateDatabase.PerformClick()
+            End Using
+            Assert.True(IO.File.Exists(file))
+            Assert.Equal("pw", form.ConnectionData.Connection.Password)
+            Assert.True(form.ButtonFinish.Enabled)
         End Using
     End Sub
 
@@ -61,11 +89,11 @@ Public Class SqlServerCeTests
         Using form As New FormCreateSqlServerCeDatabase()
             form.FileName = "/db/a.sdf"
             form.Collation = 1033
-            Assert.Equal("Data Source='/db/a.sdf';LCID=1033;Case Sensitive=False", form.ConnectionString)
+            Assert.Equal("Data Source=/db/a.sdf;LCID=1033;Case Sensitive=False", form.ConnectionString)
             form.Password = "pw"
             form.EncryptionMode = "Platform Default"
             form.IsCaseSensitive = True
-            Assert.Equal("Data Source='/db/a.sdf';LCID=1033;Case Sensitive=True;Encrypt=True;Encryption mode=Platform Default;Password=pw", form.ConnectionString)
+            Assert.Equal("Data Source=/db/a.sdf;LCID=1033;Case Sensitive=True;Encrypt=True;Encryption mode=Platform Default;Password=pw", form.ConnectionString)
         End Using
     End Sub
 
