@@ -572,10 +572,10 @@ Friend NotInheritable Class DbConnectionStrings
                     Case DbProviderType.SqlServerCeNet
                         'User ID not supported by SQL Server CE .NET
                         If Not String.IsNullOrEmpty([password]) Then
-                            'password
-                            sUsernamePassword = String.Format(Globalization.CultureInfo.InvariantCulture,
-                                        ";Password={0}",
-                                        [password])
+                            'password, quoted where it holds a quote or a semicolon
+                            Dim quoted As New StringBuilder
+                            Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(quoted, "Password", [password])
+                            sUsernamePassword = ";" & quoted.ToString()
                         Else
                             'no credentials
                             sUsernamePassword = ""

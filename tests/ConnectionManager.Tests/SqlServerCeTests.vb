@@ -40,7 +40,7 @@ Public Class SqlServerCeTests
     End Sub
 
     ' From the wizard's connect page: the new database and its password, typed in the dialog
-    ' only, become the connection.
+    ' only, become the connection, the password quoted where it holds a semicolon.
     <Fact>
     Public Sub ConnectPageCreatesDatabaseWithItsPassword()
         Dim file As String = Path.Combine(LocalizationTests.NewFolder(), "made.sdf")
@@ -51,9 +51,9 @@ Public Class SqlServerCeTests
                 AddHandler timer.Tick, Sub()
                                            For Each dialog In Application.OpenForms.OfType(Of FormCreateSqlServerCeDatabase)().ToList()
                                                timer.Stop()
-                                               dialog.Password = "pw"
-                                               dialog.TextBoxPassword.Text = "pw"
-                                               dialog.TextBoxConfirmPassword.Text = "pw"
+                                               dialog.Password = "p;w"
+                                               dialog.TextBoxPassword.Text = "p;w"
+                                               dialog.TextBoxConfirmPassword.Text = "p;w"
                                                dialog.ButtonOK.PerformClick()
                                            Next
                                        End Sub
@@ -61,8 +61,9 @@ Public Class SqlServerCeTests
                 form.PanelMiddle.Controls.OfType(Of PageConnectDB)().Single().ButtonCreateDatabase.PerformClick()
             End Using
             Assert.True(IO.File.Exists(file))
-            Assert.Equal("pw", form.ConnectionData.Connection.Password)
+            Assert.Equal("p;w", form.ConnectionData.Connection.Password)
             Assert.True(form.ButtonFinish.Enabled)
+            Assert.EndsWith(";Password=""p;w""", form.ConnectionData.Connection.DatabaseConnectionString)
         End Using
     End Sub
 
