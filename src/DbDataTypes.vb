@@ -331,16 +331,16 @@ Public Class DbDataTypes
                     Dim trimmedValue As String
                     Select Case Me.Server.ServerType
                         Case DbServerType.Oracle
-                            ' Single quotes are doubled before formatting so the value cannot
-                            ' end the literal.
-                            trimmedValue = CStr(excelValue).Replace("'", "''")
+                            ' Single quotes are doubled in each piece after the cut, so no cut
+                            ' falls inside a doubled quote and the value cannot end the literal.
+                            trimmedValue = CStr(excelValue)
                             Dim builder As New StringBuilder()
                             Dim i As Integer = 0
                             Dim count As Integer
 
-                            ' Oracle literals are split into pieces of at most 4000 characters
-                            ' joined with " || ". For example, 9000 characters give pieces of
-                            ' 4000, 4000 and 1000.
+                            ' The value is cut into pieces of at most 4000 characters, each its
+                            ' own literal, joined with " || ". For example, 9000 characters give
+                            ' pieces of 4000, 4000 and 1000.
                             While i < trimmedValue.Length
                                 count = trimmedValue.Length - i
                                 If count > 4000 Then
@@ -355,7 +355,7 @@ Public Class DbDataTypes
                                     builder.Append(" || ")
                                 End If
 
-                                builder.AppendFormat(CultureInfo.InvariantCulture, dataTypeProperties.SqlValueFormat, trimmedValue.Substring(i, count))
+                                builder.AppendFormat(CultureInfo.InvariantCulture, dataTypeProperties.SqlValueFormat, trimmedValue.Substring(i, count).Replace("'", "''"))
                                 i += count
                             End While
 

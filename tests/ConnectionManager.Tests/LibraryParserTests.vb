@@ -121,7 +121,10 @@ Public Class LibraryParserTests
     <Fact>
     Public Sub ValuesBecomeSqlTextByEachServersDataTypes()
         Dim g As New Guid("0f8fad5b-d9cb-469f-a165-70867728950e")
-        Assert.Equal("HEXTORAW('0f8fad5bd9cb469fa16570867728950e')", ServerOf("Oracle.DataAccess.Client").DataTypes.ExcelValueToSqlValueByType(g))
+        Dim oracle = ServerOf("Oracle.DataAccess.Client").DataTypes
+        Assert.Equal("HEXTORAW('0f8fad5bd9cb469fa16570867728950e')", oracle.ExcelValueToSqlValueByType(g))
+        ' Long Oracle text is cut into literals of 4000 characters before its quotes are doubled.
+        Assert.Equal("'" & New String("a"c, 3999) & "''' || 'b'", oracle.ExcelValueToSqlValueByType(New String("a"c, 3999) & "'b"))
         Dim mySql = ServerOf("MySql.Data.MySqlClient").DataTypes
         Assert.Equal("'0f8fad5b-d9cb-469f-a165-70867728950e'", mySql.ExcelValueToSqlValueByType(g))
         Assert.Equal("'it''s'", mySql.ExcelValueToSqlValueByType("it's"))
