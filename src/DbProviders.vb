@@ -37,8 +37,8 @@ Public NotInheritable Class DbProviders
 
     ''' <summary>
     ''' Keys are provider IDs compared without case: "Provider=" plus an OLE DB moniker,
-    ''' "Driver=" plus an ODBC driver name, "DSN=" plus a DSN name, a managed provider name, or
-    ''' the empty ID shared by unrecognized strings.
+    ''' "Driver=" plus an ODBC driver name, "DSN=" plus a DSN name, or a managed provider name.
+    ''' Unrecognized strings, whose ID is empty, are not kept here.
     ''' </summary>
     Private Shared _ProviderInfoList As Dictionary(Of String, DbProvider) = New Dictionary(Of String, DbProvider)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>
@@ -86,14 +86,14 @@ Public NotInheritable Class DbProviders
         ParseConnectionString(providerName, connectionString, providerID, providerClassType, providerType, serverType)
 
         ' Every parse branch leaves providerID non-Nothing, which the dictionary needs as a
-        ' key. Unrecognized strings get an empty ID, so they all share the entry stored under
-        ' it, and the first such call fixes its name and types.
-        If Not _ProviderInfoList.TryGetValue(providerID, LastProvider) Then
+        ' key. Unrecognized strings get an empty ID, so each gets a provider of its own name
+        ' and types that is not stored.
+        If providerID.Length = 0 OrElse Not _ProviderInfoList.TryGetValue(providerID, LastProvider) Then
             ' providerName went ByRef through the parsers, so the stored name is the
             ' normalized one, for example "System.Data.OleDb". LastProviderName keeps what the
             ' caller passed.
             LastProvider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
-            _ProviderInfoList.Add(providerID, LastProvider)
+            If providerID.Length > 0 Then _ProviderInfoList.Add(providerID, LastProvider)
         End If
         Return LastProvider
     End Function
@@ -402,8 +402,8 @@ Public NotInheritable Class DbProviders
         Else
             ' SETUP safety default when something goes wrong
             providerName = ""
-            ' Unmatched managed strings get an empty name and ID with class type Net, so they
-            ' land on the shared empty-ID entry.
+            ' Unmatched managed strings get an empty name and ID with class type Net, like
+            ' other unrecognized strings.
             providerClassType = DbProviderClassType.Net
             providerType = DbProviderType.Unknown
             serverType = DbServerType.Unknown

@@ -11,6 +11,7 @@ Public Class LibraryProviderTests
     <InlineData(Nothing, "Driver={SQL Server Native Client 11.0};Server=s", "System.Data.Odbc", "Driver=SQL Server Native Client 11.0", DbProviderClassType.Odbc, DbProviderType.SqlServerOdbc11, DbServerType.SqlServer)>
     <InlineData(Nothing, "Driver={MySQL ODBC 5.1 Driver};Server=s", "System.Data.Odbc", "Driver=MySQL ODBC 5.1 Driver", DbProviderClassType.Odbc, DbProviderType.MySqlOdbc, DbServerType.MySql)>
     <InlineData(Nothing, "Driver={No Such Driver};Server=s", "System.Data.Odbc", "", DbProviderClassType.Odbc, DbProviderType.Unknown, DbServerType.Unknown)>
+    <InlineData(Nothing, "Provider=NoSuchProvider;Data Source=s", "System.Data.OleDb", "", DbProviderClassType.OleDb, DbProviderType.Unknown, DbServerType.Unknown)>
     <InlineData(Nothing, "DSN=NoSuchDsnL1;UID=u", "System.Data.Odbc", "DSN=NoSuchDsnL1", DbProviderClassType.Dsn, DbProviderType.Unknown, DbServerType.Unknown)>
     <InlineData("System.Data.SqlClient", "Data Source=s;Initial Catalog=d", "System.Data.SqlClient", "System.Data.SqlClient", DbProviderClassType.Net, DbProviderType.SqlServerNet, DbServerType.SqlServer)>
     <InlineData("MySql.Data.MySqlClient", "Server=s", "MySql.Data.MySqlClient", "MySql.Data.MySqlClient", DbProviderClassType.Net, DbProviderType.MySqlNet, DbServerType.MySql)>
