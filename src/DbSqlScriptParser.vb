@@ -205,15 +205,19 @@ Public NotInheritable Class DbSqlScriptParser
                 If pos < 0 Then
                     pos = singleLine.IndexOf(cmdTerminator & ControlChars.Lf, StringComparison.OrdinalIgnoreCase)
                 End If
+                If pos < 0 AndAlso addingToCmd AndAlso singleLine.EndsWith(cmdTerminator, StringComparison.OrdinalIgnoreCase) Then
+                    pos = singleLine.Length - cmdTerminator.Length
+                End If
                 ' Outside a block cmdTerminator is Nothing, so the search only finds a line
                 ' end and its result is unused. Inside a block with "$$", "END$$\r\nSELECT 1"
-                ' emits a command ending in "END" and reparses "SELECT 1". A terminator at the
+                ' emits a command ending in "END" and reparses "SELECT 1"; a piece that ends in
+                ' "END$$", whose line end the trim took, emits it too. A terminator at the
                 ' start of the piece was already handled above.
                 If addingToCmd AndAlso pos > 0 Then
                     currentCommand.Append(singleLine.Substring(0, pos).TrimEnd())
                     finalCmds.Add(New DbExecuteCommand() With {.CommandText = currentCommand.ToString()})
                     currentCommand.Clear()
-                    cmdList(ln) = singleLine.Substring(pos + cmdTerminator.Length + 1).TrimStart()
+                    cmdList(ln) = singleLine.Substring(Math.Min(pos + cmdTerminator.Length + 1, singleLine.Length)).TrimStart()
                 Else
                     If addingToCmd Then
                         ' The batch parser removed the ";" at this split, so it is restored

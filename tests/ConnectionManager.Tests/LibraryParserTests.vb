@@ -29,6 +29,8 @@ Public Class LibraryParserTests
         ' A terminator inside a literal or followed by more text on its line does not split; a
         ' last part of comments only is dropped.
         Assert.Equal({"SELECT 'a;" & vbLf & "b'; SELECT 3"}, DbSqlScriptParser.ParseStandardScriptToCommands("SELECT 'a;" & vbLf & "b'; SELECT 3;" & vbLf & "-- end" & vbLf, ";", Nothing).Select(Function(c) c.CommandText).ToArray())
+        ' A delimiter block whose terminator ends the script is closed by it.
+        Assert.Equal({"CREATE PROCEDURE p() BEGIN SELECT 1; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("DELIMITER $$" & vbCrLf & "CREATE PROCEDURE p() BEGIN SELECT 1; END$$", ";", Nothing)))
         Assert.Null(DbSqlScriptParser.ParseStandardScriptToCommands("", ";", Nothing))
         Assert.Empty(DbSqlScriptParser.ParseOracleScriptToCommands(Nothing))
         Dim command As New DbExecuteCommand With {.CommandText = "SELECT" & vbCrLf & "* FROM t"}
