@@ -148,14 +148,15 @@ Public NotInheritable Class DbSqlScriptParser
             pos = singleLine.IndexOfAny(lineEndChars)
 
             ' The character after the prefix is treated as a separator and dropped. "-- print
-            ' hello\r\nselect 1" gives the message "hello" and leaves "select 1" to parse.
+            ' hello\r\nselect 1" gives the message "hello" and leaves "select 1" to parse. A
+            ' prefix with no text after it gives an empty message.
             If singleLine.StartsWith(internalMessageCommand, StringComparison.OrdinalIgnoreCase) Then
                 If pos >= internalMessageCommand.Length Then
-                    message = singleLine.Substring(internalMessageCommand.Length + 1, pos - internalMessageCommand.Length - 1)
+                    message = If(pos > internalMessageCommand.Length, singleLine.Substring(internalMessageCommand.Length + 1, pos - internalMessageCommand.Length - 1), String.Empty)
                     finalCmds.Add(New DbExecuteCommand() With {.IsInternal = True, .CommandText = message})
                     cmdList(ln) = singleLine.Substring(pos + 1).TrimStart()
                 Else
-                    message = cmdList(ln).Substring(internalMessageCommand.Length + 1)
+                    message = If(cmdList(ln).Length > internalMessageCommand.Length, cmdList(ln).Substring(internalMessageCommand.Length + 1), String.Empty)
                     finalCmds.Add(New DbExecuteCommand() With {.IsInternal = True, .CommandText = message})
                     ln += 1
                 End If

@@ -31,6 +31,8 @@ Public Class LibraryParserTests
         Assert.Equal({"SELECT 'a;" & vbLf & "b'; SELECT 3"}, DbSqlScriptParser.ParseStandardScriptToCommands("SELECT 'a;" & vbLf & "b'; SELECT 3;" & vbLf & "-- end" & vbLf, ";", Nothing).Select(Function(c) c.CommandText).ToArray())
         ' A delimiter block whose terminator ends the script is closed by it.
         Assert.Equal({"CREATE PROCEDURE p() BEGIN SELECT 1; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("DELIMITER $$" & vbCrLf & "CREATE PROCEDURE p() BEGIN SELECT 1; END$$", ";", Nothing)))
+        ' A print line with no text gives an empty message; a last one, as a comment, is dropped.
+        Assert.Equal({"print:", "SELECT 1"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("-- print" & vbCrLf & "SELECT 1;" & vbCrLf & "-- print", ";", Nothing)))
         Assert.Null(DbSqlScriptParser.ParseStandardScriptToCommands("", ";", Nothing))
         Assert.Empty(DbSqlScriptParser.ParseOracleScriptToCommands(Nothing))
         Dim command As New DbExecuteCommand With {.CommandText = "SELECT" & vbCrLf & "* FROM t"}
