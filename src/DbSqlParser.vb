@@ -98,8 +98,8 @@ Public NotInheritable Class DbSqlParser
             cmdText = cmdText.Substring(cmdText.IndexOf(" "c) + 1).TrimStart()
             If cmdText.IndexOf("("c) > 0 Then
                 cmdText = cmdText.Substring(0, cmdText.IndexOf("("c)).TrimEnd()
-            Else
-                ' Without '(' the name runs up to END.
+            ElseIf cmdText.IndexOf("END", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                ' Without '(' the name runs up to END, if there is one.
                 cmdText = cmdText.Substring(0, cmdText.IndexOf("END", StringComparison.OrdinalIgnoreCase)).TrimEnd()
             End If
 

@@ -51,6 +51,7 @@ Public Class LibraryParserTests
     <InlineData("EXEC [dbo].[my proc] @a = 1", "dbo.my proc", "PROCEDURE")>
     <InlineData("EXEC dbo.usp_Get 1", "dbo.usp_Get", "PROCEDURE")>
     <InlineData("BEGIN pkg.proc(:cur); END;", "pkg.proc", "PROCEDURE")>
+    <InlineData("BEGIN TRANSACTION", "TRANSACTION", "PROCEDURE")>
     <InlineData("{CALL p(?)}", "p", "PROCEDURE")>
     <InlineData("SELECT pkg.fn(1) FROM DUAL", "pkg.fn", "FUNCTION")>
     <InlineData("uspGetOrders", "uspGetOrders", "VIEW")>
