@@ -446,7 +446,7 @@ Public NotInheritable Class DbSqlParser
     ''' Reads "column = value" or "column IS value" pairs after the first " WHERE ", cut at GROUP BY
     ''' or else at ORDER BY. BETWEEN anywhere there stops all extraction. Splitting on " AND " and "
     ''' OR " is case-sensitive. Example: "WHERE [Id] = 5 AND Name IS NULL" gives Id="5" and
-    ''' Name="NULL".
+    ''' Name="NULL". A column tested twice keeps its last value.
     ''' </summary>
     Private Shared Sub ParseSelectCommandText(s As String, values As IDictionary(Of String, String))
         Dim index As Integer = s.IndexOf(" WHERE ", StringComparison.OrdinalIgnoreCase)
@@ -477,7 +477,7 @@ Public NotInheritable Class DbSqlParser
                         ' Removes the first and last character as the quoting pair.
                         key = key.Substring(1, key.Length - 2)
                     End If
-                    values.Add(key, sub2.Substring(pos + x1).Trim())
+                    values(key) = sub2.Substring(pos + x1).Trim()
                 End If
                 sub2 = Nothing
             Next
