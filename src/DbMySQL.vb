@@ -144,7 +144,7 @@ Friend NotInheritable Class DbMySQL
         Dim result As New List(Of ParameterData)
 
         ' reformat parameter declaration
-        Dim s As String = paramList.Trim.Replace(ControlChars.CrLf, " ").Replace(ControlChars.Cr, " ").Replace(ControlChars.Tab, " ")
+        Dim s As String = paramList.Trim.Replace(ControlChars.CrLf, " ").Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ").Replace(ControlChars.Tab, " ")
 
         ' position for start of parameter string
         Dim startP As Integer = 0

@@ -73,6 +73,8 @@ Public Class LibraryParserTests
         Dim fields As New List(Of String)
         DbSqlParser.ParseSelectFields("SELECT DISTINCT a, ISNULL(b, 0) AS c, 'x,y' d, [e,f] FROM t", fields)
         Assert.Equal({"a", "ISNULL(b, 0) AS c", "'x,y' d", "[e,f]"}, fields)
+        Dim declared = DbMySQL.ParseParamList("OUT" & vbLf & "`qty` DECIMAL(18,2)")(0)
+        Assert.Equal({"OUT", "qty", "DECIMAL", "18", "2"}, {declared.PARAMETER_MODE, declared.PARAMETER_NAME, declared.DATA_TYPE, declared.NUMERIC_PRECISION, declared.NUMERIC_SCALE})
         Dim pattern = ServerOf("System.Data.SqlClient").SqlParameterPattern
         Dim format = "SELECT * FROM t WHERE a = @a AND b = @b OR c = @a"
         Dim names As New List(Of String)
