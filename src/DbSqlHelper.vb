@@ -154,8 +154,9 @@ Public NotInheritable Class DbSqlHelper
             Return command
         End If
         command = command.TrimEnd
-        ' Don't leave GO and semicolon in cell
-        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+        ' Don't leave GO and semicolon in cell; GO counts only as a word of its own, not as
+        ' the end of a name such as "cargo".
+        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             command = command.Substring(0, command.Length - 2).TrimEnd
         End If
         If command.EndsWith(";", StringComparison.Ordinal) Then
@@ -169,12 +170,13 @@ Public NotInheritable Class DbSqlHelper
             Return command
         End If
         command = command.TrimEnd
-        ' A statement that already ends in ";" or GO is returned unchanged apart from trailing
-        ' whitespace. Anything else gets ";" appended, e.g. "SELECT 1 " becomes "SELECT 1;".
+        ' A statement that already ends in ";" or a word GO is returned unchanged apart from
+        ' trailing whitespace. Anything else gets ";" appended, e.g. "SELECT 1 " becomes
+        ' "SELECT 1;".
         If command.EndsWith(";", StringComparison.Ordinal) Then
             Return command
         End If
-        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             Return command
         End If
         Return String.Concat(command, ";")
@@ -191,7 +193,7 @@ Public NotInheritable Class DbSqlHelper
         If command.EndsWith(";", StringComparison.Ordinal) Then
             Return String.Concat(command, vbNewLine)
         End If
-        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             Return String.Concat(command, vbNewLine)
         End If
         sb = String.Concat(command, ";", vbNewLine)

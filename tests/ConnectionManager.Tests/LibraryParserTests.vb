@@ -98,6 +98,10 @@ Public Class LibraryParserTests
         Assert.Equal("CALL dbo.p(1);" & vbCrLf, String.Format(DbProviders.GetProvider("MySql.Data.MySqlClient").ExecuteFormat("PROCEDURE"), "dbo.p", "1"))
         Assert.Equal("SELECT 1;", DbSqlHelper.FormatSqlCommandEnd("SELECT 1 "))
         Assert.Equal("SELECT 1", DbSqlHelper.FormatExcelSqlCommandEnd("SELECT 1;" & vbCrLf & "GO"))
+        ' A name ending in "go" is no GO.
+        Assert.Equal("SELECT * FROM cargo", DbSqlHelper.FormatExcelSqlCommandEnd("SELECT * FROM cargo"))
+        Assert.Equal("SELECT * FROM cargo;", DbSqlHelper.FormatSqlCommandEnd("SELECT * FROM cargo"))
+        Assert.Equal("SELECT * FROM cargo;" & vbNewLine, DbSqlHelper.FormatSqlLineEnd("SELECT * FROM cargo"))
     End Sub
 
     Private Shared Function CanonicNames(server As DbServer) As String()
