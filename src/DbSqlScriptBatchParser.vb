@@ -97,8 +97,9 @@ Friend Class DbSqlScriptBatchParser
         End While
 
         ' This is reached when no terminator was found before a line end. With at most one
-        ' character left there is nothing to return.
-        If Current >= sLength - 1 Then
+        ' character left, or only blank lines and spaces after the skipped line ends, there is
+        ' nothing to return.
+        If Current >= sLength - 1 OrElse Script.Substring(batchStart).Trim().Length = 0 Then
             Return Nothing
         End If
 

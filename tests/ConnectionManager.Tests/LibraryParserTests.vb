@@ -33,6 +33,9 @@ Public Class LibraryParserTests
         Assert.Equal({"CREATE PROCEDURE p() BEGIN SELECT 1; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("DELIMITER $$" & vbCrLf & "CREATE PROCEDURE p() BEGIN SELECT 1; END$$", ";", Nothing)))
         ' A print line with no text gives an empty message; a last one, as a comment, is dropped.
         Assert.Equal({"print:", "SELECT 1"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("-- print" & vbCrLf & "SELECT 1;" & vbCrLf & "-- print", ";", Nothing)))
+        ' Blank lines and spaces after the last terminator give no further command.
+        Dim batch As New DbSqlScriptBatchParser("SELECT 1;" & vbCrLf & vbCrLf & "  ", ";")
+        Assert.Equal({"SELECT 1", Nothing}, {batch.GetNextCommand(), batch.GetNextCommand()})
         Assert.Null(DbSqlScriptParser.ParseStandardScriptToCommands("", ";", Nothing))
         Assert.Empty(DbSqlScriptParser.ParseOracleScriptToCommands(Nothing))
         Dim command As New DbExecuteCommand With {.CommandText = "SELECT" & vbCrLf & "* FROM t"}
