@@ -667,7 +667,7 @@ Public NotInheritable Class DbSqlHelper
             If DateTime.TryParseExact(sqlValue, {"yyyyMMdd", "yyyy-MM-dd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then
                 Return dt
             End If
-            If DateTime.TryParseExact(sqlValue, "HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then
+            If DateTime.TryParseExact(sqlValue, "HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, dt) Then
                 Return dt
             End If
             Return sqlValue

@@ -115,6 +115,7 @@ Public Class LibraryParserTests
     Public Sub ValuesConvertBetweenSqlTextAndTypedValues()
         Assert.Equal("O'Brien", DbSqlHelper.SqlValueToExcelValue("'O''Brien'"))
         Assert.Equal(New Date(2020, 1, 2, 3, 4, 5), DbSqlHelper.SqlValueToExcelValue("'2020-01-02 03:04:05'"))
+        Assert.Equal(DbExcelType.TimeType, DbSqlHelper.GetValueExcelType(DbSqlHelper.SqlValueToExcelValue("'12:30:00'")))
         Assert.Equal(12.5, DbSqlHelper.SqlValueToExcelValue(" 12.5 "))
         Assert.Null(DbSqlHelper.SqlValueToExcelValue("null"))
         Assert.Equal(True, DbSqlHelper.SqlValueToExcelValue("'Y'", DbExcelType.BooleanType))
