@@ -522,14 +522,15 @@ Public NotInheritable Class DbSqlHelper
                 excelValue = g
                 Return True
             Case DbExcelType.VariantType
-                ' Try datetime, double, or keep string value
-                Dim dt As Date
-                If TryParseDateTime(ribbonValue, dt) Then
-                    Return TryRibbonValueToExcelValue(ribbonValue, GetValueExcelType(dt), excelValue, errorMessage)
-                End If
+                ' Try double, datetime, or keep string value. The double comes first, because the
+                ' lenient date parsing would take a number such as "1.5" as a date.
                 Dim d As Double
                 If TryParseDouble(ribbonValue, d) Then
                     Return TryRibbonValueToExcelValue(ribbonValue, GetValueExcelType(d), excelValue, errorMessage)
+                End If
+                Dim dt As Date
+                If TryParseDateTime(ribbonValue, dt) Then
+                    Return TryRibbonValueToExcelValue(ribbonValue, GetValueExcelType(dt), excelValue, errorMessage)
                 End If
                 excelValue = ribbonValue
                 Return True

@@ -123,6 +123,7 @@ Public Class LibraryParserTests
         Assert.Equal(New TimeSpan(12, 30, 0), DbSqlHelper.CmdValueToObject("12:30:00"))
         Assert.Equal("a""b", DbSqlHelper.CmdValueToObject("""a""""b"""))
         Assert.Equal(42, DbSqlHelper.RibbonValueToExcelValue("42", DbExcelType.IntegerType))
+        Assert.Equal(1.5, DbSqlHelper.RibbonValueToExcelValue("1.5", DbExcelType.VariantType))
         Assert.Equal(New Guid("0f8fad5b-d9cb-469f-a165-70867728950e"), DbSqlHelper.RibbonValueToExcelValue("0f8fad5b-d9cb-469f-a165-70867728950e", DbExcelType.GuidType))
         Assert.Equal("Enter an integer value", Assert.Throws(Of InvalidCastException)(Function() DbSqlHelper.RibbonValueToExcelValue("3.5", DbExcelType.IntegerType)).Message)
         Assert.Throws(Of InvalidCastException)(Function() DbSqlHelper.RibbonValueToExcelValue("x", DbExcelType.ImageType))
