@@ -347,7 +347,7 @@ Public Class DbDataTypes
                                     count = 4000
                                 End If
 
-                                If ((i + count) < trimmedValue.Length AndAlso trimmedValue.Substring(i + count) = vbLf AndAlso trimmedValue.Substring(i + count - 1) = vbCr) Then
+                                If ((i + count) < trimmedValue.Length AndAlso trimmedValue.Substring(i + count, 1) = vbLf AndAlso trimmedValue.Substring(i + count - 1, 1) = vbCr) Then
                                     count -= 1
                                 End If
 
