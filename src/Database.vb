@@ -304,7 +304,7 @@ Public Class DbBatchCommand
    End Sub
 
    Public Function GetSqlCommand(ByVal row As Integer) As String
-      If (row < 0 OrElse row > _Capacity - 1) Then Return Nothing
+      If (row < 0 OrElse row > _RowCount - 1) Then Return Nothing
 
       Dim strValue As String
       Dim Value As Object
