@@ -488,6 +488,7 @@ Public NotInheritable Class DbSqlHelper
                 ' A date that has a time part is rejected.
                 If dtd.Date <> dtd Then
                     'Date-Type!
+                    errorMessage = "Enter a date value"
                     Return False
                 End If
                 excelValue = dtd
@@ -501,6 +502,7 @@ Public NotInheritable Class DbSqlHelper
                 ' Only a date part of DateTime.MinValue or OLE day zero counts as a time. Any
                 ' other date part is rejected.
                 If (dtt.Date <> Nothing) AndAlso (dtt.Date <> OleMinDate) Then
+                    errorMessage = "Enter a time value"
                     Return False
                 End If
                 excelValue = dtt
