@@ -73,9 +73,10 @@ Public NotInheritable Class DbSqlParser
                 cmdText = cmdText.Substring(0, cmdText.IndexOf(" AS ", StringComparison.OrdinalIgnoreCase)).TrimEnd()
             End If
 
-            ' Table alias didn't use AS format
+            ' Table alias didn't use AS format; the name ends at the first space after its last
+            ' "]", so a bracketed name keeps its spaces.
             If (cmdText.LastIndexOf(" "c) > cmdText.LastIndexOf("]"c)) Then
-                cmdText = cmdText.Substring(0, cmdText.IndexOf(" "c)).TrimEnd()
+                cmdText = cmdText.Substring(0, cmdText.IndexOf(" "c, cmdText.LastIndexOf("]"c) + 1)).TrimEnd()
             End If
 
             ' Remove ending semicolon
