@@ -362,6 +362,8 @@ Public NotInheritable Class DbSqlParser
         If (s.IndexOf("["c) < index) AndAlso (s.IndexOf("]"c) > index) Then
             index = s.IndexOf(" "c, s.IndexOf("]"c))
         End If
+        ' A bracketed name with spaces and nothing after it has no arguments either.
+        If index < 0 Then Return
 
         s = s.Substring(index + 1).TrimStart()
         If s.Length = 0 Then Return
