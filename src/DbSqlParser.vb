@@ -698,8 +698,8 @@ Public NotInheritable Class DbSqlParser
         ' very end still has a closing delimiter in both strings.
         commandFormat = commandFormat.Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ").Replace(ControlChars.Tab, " ") & " //"
         commandText = commandText.Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ").Replace(ControlChars.Tab, " ") & " //"
-        Dim cmd As String = commandFormat.Replace("  ", " ")
-        Dim src As String = commandText.Replace("  ", " ")
+        Dim cmd As String = Regex.Replace(commandFormat, " {2,}", " ")
+        Dim src As String = Regex.Replace(commandText, " {2,}", " ")
         Dim charPadding As Integer = 0
 
         Dim parser As Regex = New Regex(parameterPattern)
