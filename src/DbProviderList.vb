@@ -102,9 +102,13 @@ Friend NotInheritable Class DbProviderList
 				Return list
 		End Select
 		Dim i As Integer
-		' Opens one subkey per segment; if any is missing, the result is an empty list.
+		' Opens one subkey per segment; if any is missing, the result is an empty list. Each
+		' subkey opened here is closed once the next one is open; the hive itself stays open.
+		Dim parentKey As RegistryKey
 		For i = 1 To parts.Length - 1
+			parentKey = regKey
 			regKey = regKey.OpenSubKey(parts(i))
+			If i > 1 Then parentKey.Close()
 			If regKey Is Nothing Then
 				Return list
 			End If
