@@ -456,8 +456,10 @@ Public NotInheritable Class DbProviders
         ' The flag is set before loading. If loading throws, later calls return whatever the
         ' table then holds without retrying.
         _ProvidersLoaded = True
-        ' Clearing drops every entry GetProvider created earlier. Objects handed out before,
-        ' including LastProvider and the cached properties, are not in the rebuilt table.
+        ' Clearing drops every entry GetProvider created earlier. An installed provider found
+        ' among them is put back below as the same object, so objects handed out before,
+        ' including LastProvider and the cached properties, are marked installed too.
+        Dim earlier As New Dictionary(Of String, DbProvider)(_ProviderInfoList, StringComparer.OrdinalIgnoreCase)
         _ProviderInfoList.Clear()
 
 
@@ -505,7 +507,7 @@ Public NotInheritable Class DbProviders
                     ' skip unsupported Drivers
                     Continue For
                 End If
-                provider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
+                If Not earlier.TryGetValue(providerID, provider) Then provider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
                 ' The indexer is used rather than Add, so two source entries that parse to the
                 ' same ID do not throw. The later object replaces the earlier one in the
                 ' table.
