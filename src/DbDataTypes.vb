@@ -457,12 +457,12 @@ Public Class DbDataTypes
             Case DbExcelType.StringType
                 Dim dateTimeValue As New DateTime()
                 Dim doubleValue As Double = 0
-                ' A date is tried before a number, so a string accepted by both is written as
-                ' a date.
-                If DbSqlHelper.TryParseDateTime(excelValue, dateTimeValue) Then
-                    Return Me.ExcelValueToSqlValueByType(dateTimeValue)
-                ElseIf DbSqlHelper.TryParseDouble(excelValue, doubleValue) Then
+                ' A number is tried before a date, because the lenient date parsing would take
+                ' a number such as "1.5" as a date.
+                If DbSqlHelper.TryParseDouble(excelValue, doubleValue) Then
                     Return Me.ExcelValueToSqlValueByType(doubleValue)
+                ElseIf DbSqlHelper.TryParseDateTime(excelValue, dateTimeValue) Then
+                    Return Me.ExcelValueToSqlValueByType(dateTimeValue)
                 End If
         End Select
 

@@ -145,6 +145,7 @@ Public Class LibraryParserTests
         Dim mySql = ServerOf("MySql.Data.MySqlClient").DataTypes
         Assert.Equal("'0f8fad5b-d9cb-469f-a165-70867728950e'", mySql.ExcelValueToSqlValueByType(g))
         Assert.Equal("'it''s'", mySql.ExcelValueToSqlValueByType("it's"))
+        Assert.Equal("1.5", mySql.ExcelValueToSqlValueByValue("1.5"))
         Assert.Equal("NULL", mySql.ExcelValueToSqlValueByType("'"))
         Dim guidType = mySql.GetDataTypeProperties(DbExcelType.GuidType)
         Assert.Equal({"CHAR(36)", "`id`"}, {guidType.FormatDataType("36", Nothing, Nothing), guidType.FormatSelectField("id")})
