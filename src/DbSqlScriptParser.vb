@@ -111,10 +111,11 @@ Public NotInheritable Class DbSqlScriptParser
         End While
 
         Dim savedTerminator As String = Nothing
-        ' A directive keyword counts only at the script start or after a CR LF. When several
-        ' are found, the last one in this array wins, so "SET DELIMITER" takes precedence.
+        ' A directive keyword counts only at the script start or after a line feed, which also
+        ' ends a CR LF. When several are found, the last one in this array wins, so "SET
+        ' DELIMITER" takes precedence.
         For Each t As String In New String() {"DELIMITER", "--#SET TERMINATOR", "SET DELIMITER"}
-            If query.IndexOf(ControlChars.NewLine + t, StringComparison.OrdinalIgnoreCase) >= 0 Then
+            If query.IndexOf(ControlChars.Lf + t, StringComparison.OrdinalIgnoreCase) >= 0 Then
                 savedTerminator = t
             ElseIf query.StartsWith(t, StringComparison.OrdinalIgnoreCase) Then
                 savedTerminator = t

@@ -31,6 +31,7 @@ Public Class LibraryParserTests
         Assert.Equal({"SELECT 'a;" & vbLf & "b'; SELECT 3"}, DbSqlScriptParser.ParseStandardScriptToCommands("SELECT 'a;" & vbLf & "b'; SELECT 3;" & vbLf & "-- end" & vbLf, ";", Nothing).Select(Function(c) c.CommandText).ToArray())
         ' A delimiter block whose terminator ends the script is closed by it.
         Assert.Equal({"CREATE PROCEDURE p() BEGIN SELECT 1; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("DELIMITER $$" & vbCrLf & "CREATE PROCEDURE p() BEGIN SELECT 1; END$$", ";", Nothing)))
+        Assert.Equal({"SELECT 1", "CREATE PROCEDURE p() BEGIN SELECT 2; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("SELECT 1;" & vbLf & "DELIMITER $$" & vbLf & "CREATE PROCEDURE p() BEGIN SELECT 2; END$$" & vbLf, ";", Nothing)))
         ' A print line with no text gives an empty message; a last one, as a comment, is dropped.
         Assert.Equal({"print:", "SELECT 1"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("-- print" & vbCrLf & "SELECT 1;" & vbCrLf & "-- print", ";", Nothing)))
         ' Blank lines and spaces after the last terminator give no further command.
