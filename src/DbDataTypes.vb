@@ -331,23 +331,23 @@ Public Class DbDataTypes
                     Dim trimmedValue As String
                     Select Case Me.Server.ServerType
                         Case DbServerType.Oracle
-                            ' Single quotes are doubled before formatting so the value cannot
-                            ' end the literal.
-                            trimmedValue = CStr(excelValue).Replace("'", "''")
+                            ' Single quotes are doubled in each piece after the cut, so no cut
+                            ' falls inside a doubled quote and the value cannot end the literal.
+                            trimmedValue = CStr(excelValue)
                             Dim builder As New StringBuilder()
                             Dim i As Integer = 0
                             Dim count As Integer
 
-                            ' Oracle literals are split into pieces of at most 4000 characters
-                            ' joined with " || ". For example, 9000 characters give pieces of
-                            ' 4000, 4000 and 1000.
+                            ' The value is cut into pieces of at most 4000 characters, each its
+                            ' own literal, joined with " || ". For example, 9000 characters give
+                            ' pieces of 4000, 4000 and 1000.
                             While i < trimmedValue.Length
                                 count = trimmedValue.Length - i
                                 If count > 4000 Then
                                     count = 4000
                                 End If
 
-                                If ((i + count) < trimmedValue.Length AndAlso trimmedValue.Substring(i + count) = vbLf AndAlso trimmedValue.Substring(i + count - 1) = vbCr) Then
+                                If ((i + count) < trimmedValue.Length AndAlso trimmedValue.Substring(i + count, 1) = vbLf AndAlso trimmedValue.Substring(i + count - 1, 1) = vbCr) Then
                                     count -= 1
                                 End If
 
@@ -355,7 +355,7 @@ Public Class DbDataTypes
                                     builder.Append(" || ")
                                 End If
 
-                                builder.AppendFormat(CultureInfo.InvariantCulture, dataTypeProperties.SqlValueFormat, trimmedValue.Substring(i, count))
+                                builder.AppendFormat(CultureInfo.InvariantCulture, dataTypeProperties.SqlValueFormat, trimmedValue.Substring(i, count).Replace("'", "''"))
                                 i += count
                             End While
 
@@ -457,12 +457,12 @@ Public Class DbDataTypes
             Case DbExcelType.StringType
                 Dim dateTimeValue As New DateTime()
                 Dim doubleValue As Double = 0
-                ' A date is tried before a number, so a string accepted by both is written as
-                ' a date.
-                If DbSqlHelper.TryParseDateTime(excelValue, dateTimeValue) Then
-                    Return Me.ExcelValueToSqlValueByType(dateTimeValue)
-                ElseIf DbSqlHelper.TryParseDouble(excelValue, doubleValue) Then
+                ' A number is tried before a date, because the lenient date parsing would take
+                ' a number such as "1.5" as a date.
+                If DbSqlHelper.TryParseDouble(excelValue, doubleValue) Then
                     Return Me.ExcelValueToSqlValueByType(doubleValue)
+                ElseIf DbSqlHelper.TryParseDateTime(excelValue, dateTimeValue) Then
+                    Return Me.ExcelValueToSqlValueByType(dateTimeValue)
                 End If
         End Select
 

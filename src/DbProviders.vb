@@ -37,8 +37,8 @@ Public NotInheritable Class DbProviders
 
     ''' <summary>
     ''' Keys are provider IDs compared without case: "Provider=" plus an OLE DB moniker,
-    ''' "Driver=" plus an ODBC driver name, "DSN=" plus a DSN name, a managed provider name, or
-    ''' the empty ID shared by unrecognized strings.
+    ''' "Driver=" plus an ODBC driver name, "DSN=" plus a DSN name, or a managed provider name.
+    ''' Unrecognized strings, whose ID is empty, are not kept here.
     ''' </summary>
     Private Shared _ProviderInfoList As Dictionary(Of String, DbProvider) = New Dictionary(Of String, DbProvider)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>
@@ -86,14 +86,14 @@ Public NotInheritable Class DbProviders
         ParseConnectionString(providerName, connectionString, providerID, providerClassType, providerType, serverType)
 
         ' Every parse branch leaves providerID non-Nothing, which the dictionary needs as a
-        ' key. Unrecognized strings get an empty ID, so they all share the entry stored under
-        ' it, and the first such call fixes its name and types.
-        If Not _ProviderInfoList.TryGetValue(providerID, LastProvider) Then
+        ' key. Unrecognized strings get an empty ID, so each gets a provider of its own name
+        ' and types that is not stored.
+        If providerID.Length = 0 OrElse Not _ProviderInfoList.TryGetValue(providerID, LastProvider) Then
             ' providerName went ByRef through the parsers, so the stored name is the
             ' normalized one, for example "System.Data.OleDb". LastProviderName keeps what the
             ' caller passed.
             LastProvider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
-            _ProviderInfoList.Add(providerID, LastProvider)
+            If providerID.Length > 0 Then _ProviderInfoList.Add(providerID, LastProvider)
         End If
         Return LastProvider
     End Function
@@ -402,8 +402,8 @@ Public NotInheritable Class DbProviders
         Else
             ' SETUP safety default when something goes wrong
             providerName = ""
-            ' Unmatched managed strings get an empty name and ID with class type Net, so they
-            ' land on the shared empty-ID entry.
+            ' Unmatched managed strings get an empty name and ID with class type Net, like
+            ' other unrecognized strings.
             providerClassType = DbProviderClassType.Net
             providerType = DbProviderType.Unknown
             serverType = DbServerType.Unknown
@@ -456,8 +456,10 @@ Public NotInheritable Class DbProviders
         ' The flag is set before loading. If loading throws, later calls return whatever the
         ' table then holds without retrying.
         _ProvidersLoaded = True
-        ' Clearing drops every entry GetProvider created earlier. Objects handed out before,
-        ' including LastProvider and the cached properties, are not in the rebuilt table.
+        ' Clearing drops every entry GetProvider created earlier. An installed provider found
+        ' among them is put back below as the same object, so objects handed out before,
+        ' including LastProvider and the cached properties, are marked installed too.
+        Dim earlier As New Dictionary(Of String, DbProvider)(_ProviderInfoList, StringComparer.OrdinalIgnoreCase)
         _ProviderInfoList.Clear()
 
 
@@ -505,7 +507,7 @@ Public NotInheritable Class DbProviders
                     ' skip unsupported Drivers
                     Continue For
                 End If
-                provider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
+                If Not earlier.TryGetValue(providerID, provider) Then provider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
                 ' The indexer is used rather than Add, so two source entries that parse to the
                 ' same ID do not throw. The later object replaces the earlier one in the
                 ' table.

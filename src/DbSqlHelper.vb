@@ -154,8 +154,9 @@ Public NotInheritable Class DbSqlHelper
             Return command
         End If
         command = command.TrimEnd
-        ' Don't leave GO and semicolon in cell
-        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+        ' Don't leave GO and semicolon in cell; GO counts only as a word of its own, not as
+        ' the end of a name such as "cargo".
+        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             command = command.Substring(0, command.Length - 2).TrimEnd
         End If
         If command.EndsWith(";", StringComparison.Ordinal) Then
@@ -169,12 +170,13 @@ Public NotInheritable Class DbSqlHelper
             Return command
         End If
         command = command.TrimEnd
-        ' A statement that already ends in ";" or GO is returned unchanged apart from trailing
-        ' whitespace. Anything else gets ";" appended, e.g. "SELECT 1 " becomes "SELECT 1;".
+        ' A statement that already ends in ";" or a word GO is returned unchanged apart from
+        ' trailing whitespace. Anything else gets ";" appended, e.g. "SELECT 1 " becomes
+        ' "SELECT 1;".
         If command.EndsWith(";", StringComparison.Ordinal) Then
             Return command
         End If
-        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             Return command
         End If
         Return String.Concat(command, ";")
@@ -191,7 +193,7 @@ Public NotInheritable Class DbSqlHelper
         If command.EndsWith(";", StringComparison.Ordinal) Then
             Return String.Concat(command, vbNewLine)
         End If
-        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) Then
+        If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             Return String.Concat(command, vbNewLine)
         End If
         sb = String.Concat(command, ";", vbNewLine)
@@ -486,6 +488,7 @@ Public NotInheritable Class DbSqlHelper
                 ' A date that has a time part is rejected.
                 If dtd.Date <> dtd Then
                     'Date-Type!
+                    errorMessage = "Enter a date value"
                     Return False
                 End If
                 excelValue = dtd
@@ -499,6 +502,7 @@ Public NotInheritable Class DbSqlHelper
                 ' Only a date part of DateTime.MinValue or OLE day zero counts as a time. Any
                 ' other date part is rejected.
                 If (dtt.Date <> Nothing) AndAlso (dtt.Date <> OleMinDate) Then
+                    errorMessage = "Enter a time value"
                     Return False
                 End If
                 excelValue = dtt
@@ -520,14 +524,15 @@ Public NotInheritable Class DbSqlHelper
                 excelValue = g
                 Return True
             Case DbExcelType.VariantType
-                ' Try datetime, double, or keep string value
-                Dim dt As Date
-                If TryParseDateTime(ribbonValue, dt) Then
-                    Return TryRibbonValueToExcelValue(ribbonValue, GetValueExcelType(dt), excelValue, errorMessage)
-                End If
+                ' Try double, datetime, or keep string value. The double comes first, because the
+                ' lenient date parsing would take a number such as "1.5" as a date.
                 Dim d As Double
                 If TryParseDouble(ribbonValue, d) Then
                     Return TryRibbonValueToExcelValue(ribbonValue, GetValueExcelType(d), excelValue, errorMessage)
+                End If
+                Dim dt As Date
+                If TryParseDateTime(ribbonValue, dt) Then
+                    Return TryRibbonValueToExcelValue(ribbonValue, GetValueExcelType(dt), excelValue, errorMessage)
                 End If
                 excelValue = ribbonValue
                 Return True
@@ -665,7 +670,7 @@ Public NotInheritable Class DbSqlHelper
             If DateTime.TryParseExact(sqlValue, {"yyyyMMdd", "yyyy-MM-dd"}, CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then
                 Return dt
             End If
-            If DateTime.TryParseExact(sqlValue, "HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, dt) Then
+            If DateTime.TryParseExact(sqlValue, "HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.NoCurrentDateDefault, dt) Then
                 Return dt
             End If
             Return sqlValue

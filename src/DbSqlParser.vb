@@ -73,9 +73,10 @@ Public NotInheritable Class DbSqlParser
                 cmdText = cmdText.Substring(0, cmdText.IndexOf(" AS ", StringComparison.OrdinalIgnoreCase)).TrimEnd()
             End If
 
-            ' Table alias didn't use AS format
+            ' Table alias didn't use AS format; the name ends at the first space after its last
+            ' "]", so a bracketed name keeps its spaces.
             If (cmdText.LastIndexOf(" "c) > cmdText.LastIndexOf("]"c)) Then
-                cmdText = cmdText.Substring(0, cmdText.IndexOf(" "c)).TrimEnd()
+                cmdText = cmdText.Substring(0, cmdText.IndexOf(" "c, cmdText.LastIndexOf("]"c) + 1)).TrimEnd()
             End If
 
             ' Remove ending semicolon
@@ -98,8 +99,8 @@ Public NotInheritable Class DbSqlParser
             cmdText = cmdText.Substring(cmdText.IndexOf(" "c) + 1).TrimStart()
             If cmdText.IndexOf("("c) > 0 Then
                 cmdText = cmdText.Substring(0, cmdText.IndexOf("("c)).TrimEnd()
-            Else
-                ' Without '(' the name runs up to END.
+            ElseIf cmdText.IndexOf("END", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                ' Without '(' the name runs up to END, if there is one.
                 cmdText = cmdText.Substring(0, cmdText.IndexOf("END", StringComparison.OrdinalIgnoreCase)).TrimEnd()
             End If
 
@@ -361,6 +362,8 @@ Public NotInheritable Class DbSqlParser
         If (s.IndexOf("["c) < index) AndAlso (s.IndexOf("]"c) > index) Then
             index = s.IndexOf(" "c, s.IndexOf("]"c))
         End If
+        ' A bracketed name with spaces and nothing after it has no arguments either.
+        If index < 0 Then Return
 
         s = s.Substring(index + 1).TrimStart()
         If s.Length = 0 Then Return
@@ -446,7 +449,7 @@ Public NotInheritable Class DbSqlParser
     ''' Reads "column = value" or "column IS value" pairs after the first " WHERE ", cut at GROUP BY
     ''' or else at ORDER BY. BETWEEN anywhere there stops all extraction. Splitting on " AND " and "
     ''' OR " is case-sensitive. Example: "WHERE [Id] = 5 AND Name IS NULL" gives Id="5" and
-    ''' Name="NULL".
+    ''' Name="NULL". A column tested twice keeps its last value.
     ''' </summary>
     Private Shared Sub ParseSelectCommandText(s As String, values As IDictionary(Of String, String))
         Dim index As Integer = s.IndexOf(" WHERE ", StringComparison.OrdinalIgnoreCase)
@@ -477,7 +480,7 @@ Public NotInheritable Class DbSqlParser
                         ' Removes the first and last character as the quoting pair.
                         key = key.Substring(1, key.Length - 2)
                     End If
-                    values.Add(key, sub2.Substring(pos + x1).Trim())
+                    values(key) = sub2.Substring(pos + x1).Trim()
                 End If
                 sub2 = Nothing
             Next
@@ -695,8 +698,8 @@ Public NotInheritable Class DbSqlParser
         ' very end still has a closing delimiter in both strings.
         commandFormat = commandFormat.Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ").Replace(ControlChars.Tab, " ") & " //"
         commandText = commandText.Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ").Replace(ControlChars.Tab, " ") & " //"
-        Dim cmd As String = commandFormat.Replace("  ", " ")
-        Dim src As String = commandText.Replace("  ", " ")
+        Dim cmd As String = Regex.Replace(commandFormat, " {2,}", " ")
+        Dim src As String = Regex.Replace(commandText, " {2,}", " ")
         Dim charPadding As Integer = 0
 
         Dim parser As Regex = New Regex(parameterPattern)

@@ -111,10 +111,11 @@ Public NotInheritable Class DbSqlScriptParser
         End While
 
         Dim savedTerminator As String = Nothing
-        ' A directive keyword counts only at the script start or after a CR LF. When several
-        ' are found, the last one in this array wins, so "SET DELIMITER" takes precedence.
+        ' A directive keyword counts only at the script start or after a line feed, which also
+        ' ends a CR LF. When several are found, the last one in this array wins, so "SET
+        ' DELIMITER" takes precedence.
         For Each t As String In New String() {"DELIMITER", "--#SET TERMINATOR", "SET DELIMITER"}
-            If query.IndexOf(ControlChars.NewLine + t, StringComparison.OrdinalIgnoreCase) >= 0 Then
+            If query.IndexOf(ControlChars.Lf + t, StringComparison.OrdinalIgnoreCase) >= 0 Then
                 savedTerminator = t
             ElseIf query.StartsWith(t, StringComparison.OrdinalIgnoreCase) Then
                 savedTerminator = t
@@ -148,14 +149,15 @@ Public NotInheritable Class DbSqlScriptParser
             pos = singleLine.IndexOfAny(lineEndChars)
 
             ' The character after the prefix is treated as a separator and dropped. "-- print
-            ' hello\r\nselect 1" gives the message "hello" and leaves "select 1" to parse.
+            ' hello\r\nselect 1" gives the message "hello" and leaves "select 1" to parse. A
+            ' prefix with no text after it gives an empty message.
             If singleLine.StartsWith(internalMessageCommand, StringComparison.OrdinalIgnoreCase) Then
                 If pos >= internalMessageCommand.Length Then
-                    message = singleLine.Substring(internalMessageCommand.Length + 1, pos - internalMessageCommand.Length - 1)
+                    message = If(pos > internalMessageCommand.Length, singleLine.Substring(internalMessageCommand.Length + 1, pos - internalMessageCommand.Length - 1), String.Empty)
                     finalCmds.Add(New DbExecuteCommand() With {.IsInternal = True, .CommandText = message})
                     cmdList(ln) = singleLine.Substring(pos + 1).TrimStart()
                 Else
-                    message = cmdList(ln).Substring(internalMessageCommand.Length + 1)
+                    message = If(cmdList(ln).Length > internalMessageCommand.Length, cmdList(ln).Substring(internalMessageCommand.Length + 1), String.Empty)
                     finalCmds.Add(New DbExecuteCommand() With {.IsInternal = True, .CommandText = message})
                     ln += 1
                 End If
@@ -205,15 +207,19 @@ Public NotInheritable Class DbSqlScriptParser
                 If pos < 0 Then
                     pos = singleLine.IndexOf(cmdTerminator & ControlChars.Lf, StringComparison.OrdinalIgnoreCase)
                 End If
+                If pos < 0 AndAlso addingToCmd AndAlso singleLine.EndsWith(cmdTerminator, StringComparison.OrdinalIgnoreCase) Then
+                    pos = singleLine.Length - cmdTerminator.Length
+                End If
                 ' Outside a block cmdTerminator is Nothing, so the search only finds a line
                 ' end and its result is unused. Inside a block with "$$", "END$$\r\nSELECT 1"
-                ' emits a command ending in "END" and reparses "SELECT 1". A terminator at the
+                ' emits a command ending in "END" and reparses "SELECT 1"; a piece that ends in
+                ' "END$$", whose line end the trim took, emits it too. A terminator at the
                 ' start of the piece was already handled above.
                 If addingToCmd AndAlso pos > 0 Then
                     currentCommand.Append(singleLine.Substring(0, pos).TrimEnd())
                     finalCmds.Add(New DbExecuteCommand() With {.CommandText = currentCommand.ToString()})
                     currentCommand.Clear()
-                    cmdList(ln) = singleLine.Substring(pos + cmdTerminator.Length + 1).TrimStart()
+                    cmdList(ln) = singleLine.Substring(Math.Min(pos + cmdTerminator.Length + 1, singleLine.Length)).TrimStart()
                 Else
                     If addingToCmd Then
                         ' The batch parser removed the ";" at this split, so it is restored

@@ -29,6 +29,14 @@ Public Class LibraryParserTests
         ' A terminator inside a literal or followed by more text on its line does not split; a
         ' last part of comments only is dropped.
         Assert.Equal({"SELECT 'a;" & vbLf & "b'; SELECT 3"}, DbSqlScriptParser.ParseStandardScriptToCommands("SELECT 'a;" & vbLf & "b'; SELECT 3;" & vbLf & "-- end" & vbLf, ";", Nothing).Select(Function(c) c.CommandText).ToArray())
+        ' A delimiter block whose terminator ends the script is closed by it.
+        Assert.Equal({"CREATE PROCEDURE p() BEGIN SELECT 1; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("DELIMITER $$" & vbCrLf & "CREATE PROCEDURE p() BEGIN SELECT 1; END$$", ";", Nothing)))
+        Assert.Equal({"SELECT 1", "CREATE PROCEDURE p() BEGIN SELECT 2; END"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("SELECT 1;" & vbLf & "DELIMITER $$" & vbLf & "CREATE PROCEDURE p() BEGIN SELECT 2; END$$" & vbLf, ";", Nothing)))
+        ' A print line with no text gives an empty message; a last one, as a comment, is dropped.
+        Assert.Equal({"print:", "SELECT 1"}, Texts(DbSqlScriptParser.ParseStandardScriptToCommands("-- print" & vbCrLf & "SELECT 1;" & vbCrLf & "-- print", ";", Nothing)))
+        ' Blank lines and spaces after the last terminator give no further command.
+        Dim batch As New DbSqlScriptBatchParser("SELECT 1;" & vbCrLf & vbCrLf & "  ", ";")
+        Assert.Equal({"SELECT 1", Nothing}, {batch.GetNextCommand(), batch.GetNextCommand()})
         Assert.Null(DbSqlScriptParser.ParseStandardScriptToCommands("", ";", Nothing))
         Assert.Empty(DbSqlScriptParser.ParseOracleScriptToCommands(Nothing))
         Dim command As New DbExecuteCommand With {.CommandText = "SELECT" & vbCrLf & "* FROM t"}
@@ -47,6 +55,7 @@ Public Class LibraryParserTests
     <InlineData("EXEC [dbo].[my proc] @a = 1", "dbo.my proc", "PROCEDURE")>
     <InlineData("EXEC dbo.usp_Get 1", "dbo.usp_Get", "PROCEDURE")>
     <InlineData("BEGIN pkg.proc(:cur); END;", "pkg.proc", "PROCEDURE")>
+    <InlineData("BEGIN TRANSACTION", "TRANSACTION", "PROCEDURE")>
     <InlineData("{CALL p(?)}", "p", "PROCEDURE")>
     <InlineData("SELECT pkg.fn(1) FROM DUAL", "pkg.fn", "FUNCTION")>
     <InlineData("uspGetOrders", "uspGetOrders", "VIEW")>
@@ -63,10 +72,13 @@ Public Class LibraryParserTests
         DbSqlParser.ExtractQueryValues("EXEC dbo.p @a = 1, @b = 'x,y', @c = NULL", values)
         DbSqlParser.ExtractQueryValues("BEGIN pkg.p(d => 2); END;", values)
         DbSqlParser.ExtractQueryValues("SELECT * FROM t WHERE e = 'it''s'", values)
-        Assert.Equal("a=1|b='x,y'|c=NULL|d=2|e='it''s'", String.Join("|", values.Select(Function(kv) kv.Key & "=" & kv.Value)))
+        DbSqlParser.ExtractQueryValues("SELECT * FROM t WHERE f = 1 OR f = 2", values)
+        Assert.Equal("a=1|b='x,y'|c=NULL|d=2|e='it''s'|f=2", String.Join("|", values.Select(Function(kv) kv.Key & "=" & kv.Value)))
         Dim fields As New List(Of String)
         DbSqlParser.ParseSelectFields("SELECT DISTINCT a, ISNULL(b, 0) AS c, 'x,y' d, [e,f] FROM t", fields)
         Assert.Equal({"a", "ISNULL(b, 0) AS c", "'x,y' d", "[e,f]"}, fields)
+        Dim declared = DbMySQL.ParseParamList("OUT" & vbLf & "`qty` DECIMAL(18,2)")(0)
+        Assert.Equal({"OUT", "qty", "DECIMAL", "18", "2"}, {declared.PARAMETER_MODE, declared.PARAMETER_NAME, declared.DATA_TYPE, declared.NUMERIC_PRECISION, declared.NUMERIC_SCALE})
         Dim pattern = ServerOf("System.Data.SqlClient").SqlParameterPattern
         Dim format = "SELECT * FROM t WHERE a = @a AND b = @b OR c = @a"
         Dim names As New List(Of String)
@@ -90,6 +102,10 @@ Public Class LibraryParserTests
         Assert.Equal("CALL dbo.p(1);" & vbCrLf, String.Format(DbProviders.GetProvider("MySql.Data.MySqlClient").ExecuteFormat("PROCEDURE"), "dbo.p", "1"))
         Assert.Equal("SELECT 1;", DbSqlHelper.FormatSqlCommandEnd("SELECT 1 "))
         Assert.Equal("SELECT 1", DbSqlHelper.FormatExcelSqlCommandEnd("SELECT 1;" & vbCrLf & "GO"))
+        ' A name ending in "go" is no GO.
+        Assert.Equal("SELECT * FROM cargo", DbSqlHelper.FormatExcelSqlCommandEnd("SELECT * FROM cargo"))
+        Assert.Equal("SELECT * FROM cargo;", DbSqlHelper.FormatSqlCommandEnd("SELECT * FROM cargo"))
+        Assert.Equal("SELECT * FROM cargo;" & vbNewLine, DbSqlHelper.FormatSqlLineEnd("SELECT * FROM cargo"))
     End Sub
 
     Private Shared Function CanonicNames(server As DbServer) As String()
@@ -100,6 +116,7 @@ Public Class LibraryParserTests
     Public Sub ValuesConvertBetweenSqlTextAndTypedValues()
         Assert.Equal("O'Brien", DbSqlHelper.SqlValueToExcelValue("'O''Brien'"))
         Assert.Equal(New Date(2020, 1, 2, 3, 4, 5), DbSqlHelper.SqlValueToExcelValue("'2020-01-02 03:04:05'"))
+        Assert.Equal(DbExcelType.TimeType, DbSqlHelper.GetValueExcelType(DbSqlHelper.SqlValueToExcelValue("'12:30:00'")))
         Assert.Equal(12.5, DbSqlHelper.SqlValueToExcelValue(" 12.5 "))
         Assert.Null(DbSqlHelper.SqlValueToExcelValue("null"))
         Assert.Equal(True, DbSqlHelper.SqlValueToExcelValue("'Y'", DbExcelType.BooleanType))
@@ -107,6 +124,7 @@ Public Class LibraryParserTests
         Assert.Equal(New TimeSpan(12, 30, 0), DbSqlHelper.CmdValueToObject("12:30:00"))
         Assert.Equal("a""b", DbSqlHelper.CmdValueToObject("""a""""b"""))
         Assert.Equal(42, DbSqlHelper.RibbonValueToExcelValue("42", DbExcelType.IntegerType))
+        Assert.Equal(1.5, DbSqlHelper.RibbonValueToExcelValue("1.5", DbExcelType.VariantType))
         Assert.Equal(New Guid("0f8fad5b-d9cb-469f-a165-70867728950e"), DbSqlHelper.RibbonValueToExcelValue("0f8fad5b-d9cb-469f-a165-70867728950e", DbExcelType.GuidType))
         Assert.Equal("Enter an integer value", Assert.Throws(Of InvalidCastException)(Function() DbSqlHelper.RibbonValueToExcelValue("3.5", DbExcelType.IntegerType)).Message)
         Assert.Throws(Of InvalidCastException)(Function() DbSqlHelper.RibbonValueToExcelValue("x", DbExcelType.ImageType))
@@ -121,10 +139,14 @@ Public Class LibraryParserTests
     <Fact>
     Public Sub ValuesBecomeSqlTextByEachServersDataTypes()
         Dim g As New Guid("0f8fad5b-d9cb-469f-a165-70867728950e")
-        Assert.Equal("HEXTORAW('0f8fad5bd9cb469fa16570867728950e')", ServerOf("Oracle.DataAccess.Client").DataTypes.ExcelValueToSqlValueByType(g))
+        Dim oracle = ServerOf("Oracle.DataAccess.Client").DataTypes
+        Assert.Equal("HEXTORAW('0f8fad5bd9cb469fa16570867728950e')", oracle.ExcelValueToSqlValueByType(g))
+        ' Long Oracle text is cut into literals of 4000 characters before its quotes are doubled.
+        Assert.Equal("'" & New String("a"c, 3999) & "''' || 'b'", oracle.ExcelValueToSqlValueByType(New String("a"c, 3999) & "'b"))
         Dim mySql = ServerOf("MySql.Data.MySqlClient").DataTypes
         Assert.Equal("'0f8fad5b-d9cb-469f-a165-70867728950e'", mySql.ExcelValueToSqlValueByType(g))
         Assert.Equal("'it''s'", mySql.ExcelValueToSqlValueByType("it's"))
+        Assert.Equal("1.5", mySql.ExcelValueToSqlValueByValue("1.5"))
         Assert.Equal("NULL", mySql.ExcelValueToSqlValueByType("'"))
         Dim guidType = mySql.GetDataTypeProperties(DbExcelType.GuidType)
         Assert.Equal({"CHAR(36)", "`id`"}, {guidType.FormatDataType("36", Nothing, Nothing), guidType.FormatSelectField("id")})
