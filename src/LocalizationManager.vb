@@ -225,7 +225,7 @@ Public NotInheritable Class LocalizationManager
         End Select
 
         Select Case control.GetType().ToString()
-            Case "System.Windows.Forms.MenuStrip", "System.Windows.Forms.ToolStrip", "System.Windows.Forms.StatusStrip"
+            Case "System.Windows.Forms.MenuStrip", "System.Windows.Forms.ToolStrip"
                 For Each item As Object In control.Items
                     ApplyForm(formName, item, func)
                 Next

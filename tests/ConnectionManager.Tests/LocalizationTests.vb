@@ -50,29 +50,27 @@ Public Class LocalizationTests
         End Using
     End Sub
 
-    Private Class StatusAndListForm
+    Private Class ListForm
         Inherits Form
     End Class
 
     <Fact>
-    Public Sub StatusLabelsAndUnnamedColumnHeadersFollowEachLanguage()
+    Public Sub UnnamedColumnHeadersFollowEachLanguage()
         LocalizationManager.Path = NewFolder()
-        File.WriteAllLines(Path.Combine(LocalizationManager.Path, "T-de.txt"), {"Test.Status.Text=Bereit", "Test.ColumnHeaderName.Text=Name (de)"})
-        File.WriteAllLines(Path.Combine(LocalizationManager.Path, "T-fr.txt"), {"Test.Status.Text=Pret", "Test.ColumnHeaderName.Text=Nom"})
-        Using form As New StatusAndListForm With {.Name = "Test"}
-            Dim status As New StatusStrip()
-            status.Items.Add(New ToolStripStatusLabel("Ready") With {.Name = "Status"})
+        File.WriteAllLines(Path.Combine(LocalizationManager.Path, "T-de.txt"), {"Test.ColumnHeaderName.Text=Name (de)"})
+        File.WriteAllLines(Path.Combine(LocalizationManager.Path, "T-fr.txt"), {"Test.ColumnHeaderName.Text=Nom"})
+        Using form As New ListForm With {.Name = "Test"}
             Dim list As New ListView()
             list.Columns.Add("Name")
-            form.Controls.AddRange({status, list})
-            Dim texts = Function(language As String)
-                            LocalizationManager.Load("T-", New CultureInfo(language))
-                            LocalizationManager.Load(form)
-                            Return status.Items(0).Text & "|" & list.Columns(0).Text
-                        End Function
-            Assert.Equal("Bereit|Name (de)", texts("de"))
-            Assert.Equal("Pret|Nom", texts("fr"))
-            Assert.Equal("Ready|Name", texts("en"))
+            form.Controls.Add(list)
+            Dim text = Function(language As String)
+                           LocalizationManager.Load("T-", New CultureInfo(language))
+                           LocalizationManager.Load(form)
+                           Return list.Columns(0).Text
+                       End Function
+            Assert.Equal("Name (de)", text("de"))
+            Assert.Equal("Nom", text("fr"))
+            Assert.Equal("Name", text("en"))
         End Using
     End Sub
 
