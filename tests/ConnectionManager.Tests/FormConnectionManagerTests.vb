@@ -45,6 +45,16 @@ Public Class FormConnectionManagerTests
         Return queue
     End Function
 
+    ' Types a name in the empty last row (row 3 of the sample) and moves to that row's check box.
+    Private Shared Sub TypeNameInTheNewRowAndMoveWithinIt(ByVal form As FormConnectionManager)
+        Dim grid = form.TableConnections
+        grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
+        grid.BeginEdit(True)
+        grid.EditingControl.Text = "Typed"
+        grid.CurrentCell = grid(form.ColumnEnable.Index, 3)
+        Application.DoEvents()
+    End Sub
+
     <Fact>
     Public Sub P1ListsBothSectionsEnabledAndDisabled()
         Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
@@ -128,11 +138,7 @@ Public Class FormConnectionManagerTests
             form.TableConnections(form.ColumnName.Index, 0).Value = "Main3"
             ' Cancel on Exit keeps the window and the row being typed.
             Dim grid = form.TableConnections
-            grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
-            grid.BeginEdit(True)
-            grid.EditingControl.Text = "Typed"
-            grid.CurrentCell = grid(form.ColumnEnable.Index, 3)
-            Application.DoEvents()
+            TypeNameInTheNewRowAndMoveWithinIt(form)
             Answer("Cancel")
             form.MenuItemFileExit.PerformClick()
             Assert.True(form.Visible)
@@ -220,11 +226,7 @@ Public Class FormConnectionManagerTests
     Public Sub P3IncompleteNewRowStaysWithinItsRowAndGoesWhenLeft()
         Using form = NewForm(ConnectionConfigurationTests.NewFile(ConnectionConfigurationTests.Sample))
             Dim grid = form.TableConnections
-            grid.CurrentCell = grid(form.ColumnName.Index, grid.NewRowIndex)
-            grid.BeginEdit(True)
-            grid.EditingControl.Text = "Typed"
-            grid.CurrentCell = grid(form.ColumnEnable.Index, 3)
-            Application.DoEvents()
+            TypeNameInTheNewRowAndMoveWithinIt(form)
             Assert.Equal("Typed", grid(form.ColumnName.Index, 3).Value)
             Dim left = Answer("OK")
             grid.CurrentCell = grid(form.ColumnName.Index, 0)
