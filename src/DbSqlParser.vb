@@ -464,25 +464,25 @@ Public NotInheritable Class DbSqlParser
             ElseIf s.IndexOf(" ORDER BY ", StringComparison.OrdinalIgnoreCase) > 0 Then
                 s = s.Substring(0, s.IndexOf(" ORDER BY ", StringComparison.OrdinalIgnoreCase))
             End If
-            Dim arr() As String = s.Split(New String() {" AND ", " OR "}, StringSplitOptions.None)
-            For x As Integer = 0 To arr.Length - 1
-                Dim sub2 As String = arr(x)
-                pos = sub2.IndexOf("="c)
-                Dim x1 As Integer = 1
+            Dim conditions() As String = s.Split(New String() {" AND ", " OR "}, StringSplitOptions.None)
+            For i As Integer = 0 To conditions.Length - 1
+                Dim condition As String = conditions(i)
+                pos = condition.IndexOf("="c)
+                Dim separatorLength As Integer = 1
                 If pos < 0 Then
-                    pos = sub2.IndexOf(" IS ", StringComparison.OrdinalIgnoreCase)
-                    ' x1 is the length of the separator skipped before the value.
-                    x1 = 4
+                    pos = condition.IndexOf(" IS ", StringComparison.OrdinalIgnoreCase)
+                    ' separatorLength is the length of the separator skipped before the value.
+                    separatorLength = 4
                 End If
                 If pos > 0 Then
-                    Dim key As String = sub2.Substring(0, pos).Trim()
+                    Dim key As String = condition.Substring(0, pos).Trim()
                     If key.StartsWith("[", StringComparison.Ordinal) OrElse key.StartsWith("""", StringComparison.Ordinal) OrElse key.StartsWith("`", StringComparison.Ordinal) Then
                         ' Removes the first and last character as the quoting pair.
                         key = key.Substring(1, key.Length - 2)
                     End If
-                    values(key) = sub2.Substring(pos + x1).Trim()
+                    values(key) = condition.Substring(pos + separatorLength).Trim()
                 End If
-                sub2 = Nothing
+                condition = Nothing
             Next
         End If
     End Sub
