@@ -536,8 +536,8 @@ Public NotInheritable Class DbSqlParser
         If cmd.StartsWith("DISTINCT ", StringComparison.OrdinalIgnoreCase) Then cmd = cmd.Substring("DISTINCT ".Length)
         If cmd = "*" Then Return
 
-        Dim arr() As String = cmd.Split(","c)
-        Dim index As Integer = 0, fragment As String = String.Empty
+        Dim pieces() As String = cmd.Split(","c)
+        Dim openCount As Integer = 0, fragment As String = String.Empty
 
         Dim openBrackets As Dictionary(Of Char, Integer) = New Dictionary(Of Char, Integer)
         openBrackets.Add(""""c, 0)
@@ -546,12 +546,12 @@ Public NotInheritable Class DbSqlParser
         openBrackets.Add("("c, 0)
         openBrackets.Add("["c, 0) 'SQL Server and MS Access
 
-        For Each s As String In arr
+        For Each s As String In pieces
             ' Pieces are rejoined with the comma that Split removed until the open count returns
             ' to zero.
             If Not String.IsNullOrEmpty(fragment) Then fragment = fragment & "," & s Else fragment = s
-            CalculateBrackets(s, openBrackets, index)
-            If index <= 0 Then
+            CalculateBrackets(s, openBrackets, openCount)
+            If openCount <= 0 Then
                 fields.Add(fragment.Trim())
                 fragment = String.Empty
             End If
@@ -568,11 +568,11 @@ Public NotInheritable Class DbSqlParser
     ''' The dictionary and count carry over between calls.
     ''' </summary>
     Private Shared Sub CalculateBrackets(s As String, brackets As IDictionary(Of Char, Integer), ByRef bracketCount As Integer)
-        Dim tmp As Integer = s.IndexOfAny(BracketChars)
+        Dim pos As Integer = s.IndexOfAny(BracketChars)
         Dim c As Char
-        While tmp >= 0
-            c = s.Substring(tmp, 1)
-            tmp = s.IndexOfAny(BracketChars, tmp + 1)
+        While pos >= 0
+            c = s.Substring(pos, 1)
+            pos = s.IndexOfAny(BracketChars, pos + 1)
 
             If brackets("'"c) > 0 AndAlso c <> "'"c Then Continue While
 
