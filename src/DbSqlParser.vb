@@ -649,34 +649,33 @@ Public NotInheritable Class DbSqlParser
 
         Dim parser As Regex = New Regex(parameterPattern)
         '' add one space char to make sure final word is extracted correctly
-        Dim name, propertyName As String
-        Dim cols As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim name, parameterText As String
+        Dim seenParameters As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each m As Match In parser.Matches(commandFormat & " "c)
-            propertyName = m.Groups(1).Value.Replace("@", "").Replace(":", "").Replace("{", "").Replace("}", "")
-            If declaredNames.Contains(propertyName) Then Continue For
+            parameterText = m.Groups(1).Value.Replace("@", "").Replace(":", "").Replace("{", "").Replace("}", "")
+            If declaredNames.Contains(parameterText) Then Continue For
             ' A name preceded by the word DECLARE, skipping the one character just before it, is a
             ' declared variable. It is remembered so later uses are skipped too. Index > 7 leaves
             ' room for the seven letters of DECLARE.
             If m.Groups(1).Index > 7 AndAlso _
                 commandFormat.Substring(0, m.Groups(1).Index - 1).TrimEnd().EndsWith("DECLARE", StringComparison.OrdinalIgnoreCase) Then
                 ' ignore variable declaration in packages
-                declaredNames.Add(propertyName)
+                declaredNames.Add(parameterText)
                 Continue For
             End If
             ' The duplicate check uses the full text including any default, so "id" and "id=5"
             ' each add "id".
-            If Not cols.Contains(propertyName) Then
-                cols.Add(propertyName)
-                Dim pos As Integer = propertyName.IndexOf("="c)
+            If Not seenParameters.Contains(parameterText) Then
+                seenParameters.Add(parameterText)
+                Dim pos As Integer = parameterText.IndexOf("="c)
                 If pos < 0 Then
-                    name = propertyName
-                ElseIf pos = propertyName.Length - 1 Then
-                    name = propertyName.Substring(0, propertyName.Length - 1)
+                    name = parameterText
+                ElseIf pos = parameterText.Length - 1 Then
+                    name = parameterText.Substring(0, parameterText.Length - 1)
                 Else
-                    name = propertyName.Substring(0, propertyName.IndexOf("="c))
+                    name = parameterText.Substring(0, parameterText.IndexOf("="c))
                     If defaultValues IsNot Nothing Then
-                        Dim value As String = propertyName.Substring(propertyName.IndexOf("="c) + 1)
-                        defaultValues(name) = value
+                        defaultValues(name) = parameterText.Substring(parameterText.IndexOf("="c) + 1)
                     End If
                 End If
                 parameterNames.Add(name)
