@@ -712,7 +712,7 @@ Public NotInheritable Class DbSqlParser
 
         If blocks.Count = 0 Then Return
 
-        Dim all As New List(Of String)
+        Dim literals As New List(Of String)
 
         Dim index As Integer
         For Each s As String In blocks
@@ -720,22 +720,22 @@ Public NotInheritable Class DbSqlParser
             ' With padding, the first matched character stays with the preceding literal and the
             ' last with the following one. For the pattern "\{(\w+)\}", "{" ends one literal and
             ' "}" starts the next.
-            all.Add(cmd.Substring(0, index + charPadding))
+            literals.Add(cmd.Substring(0, index + charPadding))
             cmd = cmd.Substring(index + s.Length - charPadding)
         Next
-        all.Add(cmd)
+        literals.Add(cmd)
 
-        If Not src.StartsWith(all(0), StringComparison.Ordinal) Then Return
+        If Not src.StartsWith(literals(0), StringComparison.Ordinal) Then Return
 
         Dim fragment As String = Nothing
-        src = src.Substring(all(0).Length)
+        src = src.Substring(literals(0).Length)
         ' Consumes the leading literal from commandText so the next call starts at the first
         ' value.
-        UncodeCommandTextFragment(commandText, all(0), fragment)
+        TakeCommandTextFragment(commandText, literals(0), fragment)
 
         Dim name As String
-        For i As Integer = 1 To all.Count - 1
-            index = src.IndexOf(all(i), StringComparison.Ordinal)
+        For i As Integer = 1 To literals.Count - 1
+            index = src.IndexOf(literals(i), StringComparison.Ordinal)
             ' Stops at the first literal not found, and values stored for earlier parameters
             ' remain.
             If index < 0 Then Return
@@ -745,14 +745,14 @@ Public NotInheritable Class DbSqlParser
             name = blocks(i - 1).Substring(charPadding, blocks(i - 1).Length - 2 * charPadding).Replace("@", "").Replace(":", "").Replace("{", "").Replace("}", "")
             If name.IndexOf("="c) > 0 Then name = name.Substring(0, name.IndexOf("="c))
 
-            UncodeCommandTextFragment(commandText, src.Substring(0, index), fragment)
+            TakeCommandTextFragment(commandText, src.Substring(0, index), fragment)
             ' Assignment rather than Add, so a parameter that appears twice keeps its last value.
             values(name) = fragment
 
-            src = src.Substring(index + all(i).Length)
+            src = src.Substring(index + literals(i).Length)
             ' Consumes the literal after the value so the next fragment begins at the next value.
             ' The fragment read here is overwritten.
-            UncodeCommandTextFragment(commandText, all(i), fragment)
+            TakeCommandTextFragment(commandText, literals(i), fragment)
         Next
     End Sub
 
@@ -760,12 +760,12 @@ Public NotInheritable Class DbSqlParser
     ''' Maps a fragment whose space runs were collapsed back onto the original text. Each non-space
     ''' character consumes one character, and each space consumes every consecutive space at that
     ''' point, possibly none. The matched prefix goes to fragment and is cut from commandText, so
-    ''' calls must follow the order of the text. Example: fragmentN "a b" on "a   b c" yields "a
-    ''' b" and leaves " c".
+    ''' calls must follow the order of the text. Example: collapsedFragment "a b" on "a   b c"
+    ''' yields "a b" and leaves " c".
     ''' </summary>
-    Private Shared Sub UncodeCommandTextFragment(ByRef commandText As String, fragmentN As String, ByRef fragment As String)
+    Private Shared Sub TakeCommandTextFragment(ByRef commandText As String, collapsedFragment As String, ByRef fragment As String)
         Dim index As Integer = 0
-        For Each c As Char In fragmentN.ToCharArray()
+        For Each c As Char In collapsedFragment.ToCharArray()
             If c = " "c Then
                 While index < commandText.Length AndAlso commandText.Substring(index, 1) = " "
                     index += 1
