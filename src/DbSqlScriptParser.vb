@@ -64,9 +64,9 @@ Public Class DbExecuteCommand
     Public Shared Function IsCommentOnly(commandText As String) As Boolean
         If String.IsNullOrEmpty(commandText) Then Return True
 
-        Dim s As String() = commandText.Split(New String() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim lines As String() = commandText.Split(New String() {ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
 
-        For Each line As String In s
+        For Each line As String In lines
             If Not line.TrimStart().StartsWith("-- ", StringComparison.Ordinal) Then Return False
         Next
 
