@@ -5,8 +5,8 @@ Friend Class DbSqlScriptBatchParser
     Private ReadOnly Script As String
     Private ReadOnly Terminator As String
     Private ReadOnly ComparisonType As StringComparison
-    Private sLength As Integer
-    Private tLength As Integer
+    Private ScriptLength As Integer
+    Private TerminatorLength As Integer
     Private SearchChars As Char() = {"'"c, ControlChars.Cr, ControlChars.Lf, "-"c}
     Private LineEndChars As Char() = {ControlChars.Cr, ControlChars.Lf}
 
@@ -18,8 +18,8 @@ Friend Class DbSqlScriptBatchParser
         ' The ";" terminator is matched exactly. Word terminators such as "GO" match in any
         ' case.
         ComparisonType = If(terminator = ";", StringComparison.Ordinal, StringComparison.OrdinalIgnoreCase)
-        sLength = Len(script)
-        tLength = Len(terminator)
+        ScriptLength = Len(script)
+        TerminatorLength = Len(terminator)
     End Sub
 
     ''' <summary>
@@ -28,7 +28,7 @@ Friend Class DbSqlScriptBatchParser
     ''' terminator.
     ''' </summary>
     Public Function GetNextCommand() As String
-        If Current >= sLength Then
+        If Current >= ScriptLength Then
             Return Nothing
         End If
 
@@ -50,13 +50,13 @@ Friend Class DbSqlScriptBatchParser
                     If ch = "-" Then
                         ' The line end that closes a comment is stepped over, so a terminator
                         ' just before it is never tested.
-                        If pos < sLength - 1 AndAlso Script.Substring(pos + 1, 1) = "-" Then
+                        If pos < ScriptLength - 1 AndAlso Script.Substring(pos + 1, 1) = "-" Then
                             'comment. search for line end
                             pos = Script.IndexOfAny(LineEndChars, pos + 1)
                             If pos < 0 Then
                                 Exit While
                             End If
-                            If pos < sLength - 1 AndAlso Script.Substring(pos + 1, 1) = ControlChars.Lf Then
+                            If pos < ScriptLength - 1 AndAlso Script.Substring(pos + 1, 1) = ControlChars.Lf Then
                                 pos = pos + 1
                             End If
                         End If
@@ -67,17 +67,17 @@ Friend Class DbSqlScriptBatchParser
                             batchStart = pos + 1
                         Else
 
-                            If pos - tLength >= batchStart Then
+                            If pos - TerminatorLength >= batchStart Then
                                 ' With ";", "select 1;\r\nselect 2" returns "select 1" and
                                 ' resumes after the LF.
-                                If String.Equals(Script.Substring(pos - tLength, tLength), Terminator, ComparisonType) Then
+                                If String.Equals(Script.Substring(pos - TerminatorLength, TerminatorLength), Terminator, ComparisonType) Then
                                     'command found
-                                    If pos < sLength - 1 AndAlso Script.Substring(pos + 1, 1) = ControlChars.Lf Then
+                                    If pos < ScriptLength - 1 AndAlso Script.Substring(pos + 1, 1) = ControlChars.Lf Then
                                         Current = pos + 2
                                     Else
                                         Current = pos + 1
                                     End If
-                                    Return Script.Substring(batchStart, pos - tLength - batchStart)
+                                    Return Script.Substring(batchStart, pos - TerminatorLength - batchStart)
                                 End If
 
                                 ' A lone "GO" of at most five characters, padding included,
@@ -99,18 +99,18 @@ Friend Class DbSqlScriptBatchParser
         ' This is reached when no terminator was found before a line end. With at most one
         ' character left, or only blank lines and spaces after the skipped line ends, there is
         ' nothing to return.
-        If Current >= sLength - 1 OrElse Script.Substring(batchStart).Trim().Length = 0 Then
+        If Current >= ScriptLength - 1 OrElse Script.Substring(batchStart).Trim().Length = 0 Then
             Return Nothing
         End If
 
-        Current = sLength
+        Current = ScriptLength
 
         ' The final terminator is looked for one character before the end, where a trailing
         ' line end is expected. Callers append a line break so that a script ending in ";" is
         ' split there.
-        If sLength - 1 - tLength >= batchStart AndAlso String.Equals(Script.Substring(sLength - 1 - tLength, tLength), Terminator, ComparisonType) Then
+        If ScriptLength - 1 - TerminatorLength >= batchStart AndAlso String.Equals(Script.Substring(ScriptLength - 1 - TerminatorLength, TerminatorLength), Terminator, ComparisonType) Then
             'command found
-            Return Script.Substring(batchStart, sLength - 1 - tLength - batchStart)
+            Return Script.Substring(batchStart, ScriptLength - 1 - TerminatorLength - batchStart)
         Else
             If String.Equals(Script.Substring(batchStart).Trim(), "GO", StringComparison.OrdinalIgnoreCase) Then
                 Return Nothing
