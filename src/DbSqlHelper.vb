@@ -183,7 +183,6 @@ Public NotInheritable Class DbSqlHelper
     End Function
 
     Public Shared Function FormatSqlLineEnd(command As String) As String
-        Dim sb As String
         If String.IsNullOrEmpty(command) Then
             Return command
         End If
@@ -196,8 +195,7 @@ Public NotInheritable Class DbSqlHelper
         If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             Return String.Concat(command, vbNewLine)
         End If
-        sb = String.Concat(command, ";", vbNewLine)
-        Return sb
+        Return String.Concat(command, ";", vbNewLine)
     End Function
 
     Public Shared Function IsLongTextValue(value As Object) As Boolean
@@ -583,7 +581,6 @@ Public NotInheritable Class DbSqlHelper
             Return String.Empty
         End If
         Dim dt As DateTime
-        Dim guid As Guid
         Select Case GetValueExcelType(excelValue)
             Case DbExcelType.StringType
                 Return CType(excelValue, String)
@@ -606,8 +603,7 @@ Public NotInheritable Class DbSqlHelper
             Case DbExcelType.BooleanType
                 Return excelValue.ToString
             Case DbExcelType.GuidType
-                guid = CType(excelValue, Guid)
-                Return guid.ToString
+                Return CType(excelValue, Guid).ToString
             Case DbExcelType.NullType
                 Return String.Empty
         End Select
