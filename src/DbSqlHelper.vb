@@ -478,32 +478,32 @@ Public NotInheritable Class DbSqlHelper
                 excelValue = dt
                 Return True
             Case DbExcelType.DateType
-                Dim dtd As Date
-                If Not TryParseDateTime(ribbonValue, dtd) Then
+                Dim dateValue As Date
+                If Not TryParseDateTime(ribbonValue, dateValue) Then
                     errorMessage = "Enter a date value"
                     Return False
                 End If
                 ' A date that has a time part is rejected.
-                If dtd.Date <> dtd Then
+                If dateValue.Date <> dateValue Then
                     'Date-Type!
                     errorMessage = "Enter a date value"
                     Return False
                 End If
-                excelValue = dtd
+                excelValue = dateValue
                 Return True
             Case DbExcelType.TimeType
-                Dim dtt As Date
-                If Not TryParseDateTime(ribbonValue, dtt) Then
+                Dim timeValue As Date
+                If Not TryParseDateTime(ribbonValue, timeValue) Then
                     errorMessage = "Enter a time value"
                     Return False
                 End If
                 ' Only a date part of DateTime.MinValue or OLE day zero counts as a time. Any
                 ' other date part is rejected.
-                If (dtt.Date <> Nothing) AndAlso (dtt.Date <> OleMinDate) Then
+                If (timeValue.Date <> Nothing) AndAlso (timeValue.Date <> OleMinDate) Then
                     errorMessage = "Enter a time value"
                     Return False
                 End If
-                excelValue = dtt
+                excelValue = timeValue
                 Return True
             Case DbExcelType.BooleanType
                 Dim bool As Boolean = False
