@@ -183,7 +183,6 @@ Public NotInheritable Class DbSqlHelper
     End Function
 
     Public Shared Function FormatSqlLineEnd(command As String) As String
-        Dim sb As String
         If String.IsNullOrEmpty(command) Then
             Return command
         End If
@@ -196,8 +195,7 @@ Public NotInheritable Class DbSqlHelper
         If command.EndsWith("GO", StringComparison.OrdinalIgnoreCase) AndAlso (command.Length = 2 OrElse Char.IsWhiteSpace(command, command.Length - 3)) Then
             Return String.Concat(command, vbNewLine)
         End If
-        sb = String.Concat(command, ";", vbNewLine)
-        Return sb
+        Return String.Concat(command, ";", vbNewLine)
     End Function
 
     Public Shared Function IsLongTextValue(value As Object) As Boolean
@@ -480,32 +478,32 @@ Public NotInheritable Class DbSqlHelper
                 excelValue = dt
                 Return True
             Case DbExcelType.DateType
-                Dim dtd As Date
-                If Not TryParseDateTime(ribbonValue, dtd) Then
+                Dim dateValue As Date
+                If Not TryParseDateTime(ribbonValue, dateValue) Then
                     errorMessage = "Enter a date value"
                     Return False
                 End If
                 ' A date that has a time part is rejected.
-                If dtd.Date <> dtd Then
+                If dateValue.Date <> dateValue Then
                     'Date-Type!
                     errorMessage = "Enter a date value"
                     Return False
                 End If
-                excelValue = dtd
+                excelValue = dateValue
                 Return True
             Case DbExcelType.TimeType
-                Dim dtt As Date
-                If Not TryParseDateTime(ribbonValue, dtt) Then
+                Dim timeValue As Date
+                If Not TryParseDateTime(ribbonValue, timeValue) Then
                     errorMessage = "Enter a time value"
                     Return False
                 End If
                 ' Only a date part of DateTime.MinValue or OLE day zero counts as a time. Any
                 ' other date part is rejected.
-                If (dtt.Date <> Nothing) AndAlso (dtt.Date <> OleMinDate) Then
+                If (timeValue.Date <> Nothing) AndAlso (timeValue.Date <> OleMinDate) Then
                     errorMessage = "Enter a time value"
                     Return False
                 End If
-                excelValue = dtt
+                excelValue = timeValue
                 Return True
             Case DbExcelType.BooleanType
                 Dim bool As Boolean = False
@@ -583,7 +581,6 @@ Public NotInheritable Class DbSqlHelper
             Return String.Empty
         End If
         Dim dt As DateTime
-        Dim guid As Guid
         Select Case GetValueExcelType(excelValue)
             Case DbExcelType.StringType
                 Return CType(excelValue, String)
@@ -606,8 +603,7 @@ Public NotInheritable Class DbSqlHelper
             Case DbExcelType.BooleanType
                 Return excelValue.ToString
             Case DbExcelType.GuidType
-                guid = CType(excelValue, Guid)
-                Return guid.ToString
+                Return CType(excelValue, Guid).ToString
             Case DbExcelType.NullType
                 Return String.Empty
         End Select

@@ -464,25 +464,25 @@ Public NotInheritable Class DbSqlParser
             ElseIf s.IndexOf(" ORDER BY ", StringComparison.OrdinalIgnoreCase) > 0 Then
                 s = s.Substring(0, s.IndexOf(" ORDER BY ", StringComparison.OrdinalIgnoreCase))
             End If
-            Dim arr() As String = s.Split(New String() {" AND ", " OR "}, StringSplitOptions.None)
-            For x As Integer = 0 To arr.Length - 1
-                Dim sub2 As String = arr(x)
-                pos = sub2.IndexOf("="c)
-                Dim x1 As Integer = 1
+            Dim conditions() As String = s.Split(New String() {" AND ", " OR "}, StringSplitOptions.None)
+            For i As Integer = 0 To conditions.Length - 1
+                Dim condition As String = conditions(i)
+                pos = condition.IndexOf("="c)
+                Dim separatorLength As Integer = 1
                 If pos < 0 Then
-                    pos = sub2.IndexOf(" IS ", StringComparison.OrdinalIgnoreCase)
-                    ' x1 is the length of the separator skipped before the value.
-                    x1 = 4
+                    pos = condition.IndexOf(" IS ", StringComparison.OrdinalIgnoreCase)
+                    ' separatorLength is the length of the separator skipped before the value.
+                    separatorLength = 4
                 End If
                 If pos > 0 Then
-                    Dim key As String = sub2.Substring(0, pos).Trim()
+                    Dim key As String = condition.Substring(0, pos).Trim()
                     If key.StartsWith("[", StringComparison.Ordinal) OrElse key.StartsWith("""", StringComparison.Ordinal) OrElse key.StartsWith("`", StringComparison.Ordinal) Then
                         ' Removes the first and last character as the quoting pair.
                         key = key.Substring(1, key.Length - 2)
                     End If
-                    values(key) = sub2.Substring(pos + x1).Trim()
+                    values(key) = condition.Substring(pos + separatorLength).Trim()
                 End If
-                sub2 = Nothing
+                condition = Nothing
             Next
         End If
     End Sub
@@ -536,8 +536,8 @@ Public NotInheritable Class DbSqlParser
         If cmd.StartsWith("DISTINCT ", StringComparison.OrdinalIgnoreCase) Then cmd = cmd.Substring("DISTINCT ".Length)
         If cmd = "*" Then Return
 
-        Dim arr() As String = cmd.Split(","c)
-        Dim index As Integer = 0, fragment As String = String.Empty
+        Dim pieces() As String = cmd.Split(","c)
+        Dim openCount As Integer = 0, fragment As String = String.Empty
 
         Dim openBrackets As Dictionary(Of Char, Integer) = New Dictionary(Of Char, Integer)
         openBrackets.Add(""""c, 0)
@@ -546,12 +546,12 @@ Public NotInheritable Class DbSqlParser
         openBrackets.Add("("c, 0)
         openBrackets.Add("["c, 0) 'SQL Server and MS Access
 
-        For Each s As String In arr
+        For Each s As String In pieces
             ' Pieces are rejoined with the comma that Split removed until the open count returns
             ' to zero.
             If Not String.IsNullOrEmpty(fragment) Then fragment = fragment & "," & s Else fragment = s
-            CalculateBrackets(s, openBrackets, index)
-            If index <= 0 Then
+            CalculateBrackets(s, openBrackets, openCount)
+            If openCount <= 0 Then
                 fields.Add(fragment.Trim())
                 fragment = String.Empty
             End If
@@ -568,11 +568,11 @@ Public NotInheritable Class DbSqlParser
     ''' The dictionary and count carry over between calls.
     ''' </summary>
     Private Shared Sub CalculateBrackets(s As String, brackets As IDictionary(Of Char, Integer), ByRef bracketCount As Integer)
-        Dim tmp As Integer = s.IndexOfAny(BracketChars)
+        Dim pos As Integer = s.IndexOfAny(BracketChars)
         Dim c As Char
-        While tmp >= 0
-            c = s.Substring(tmp, 1)
-            tmp = s.IndexOfAny(BracketChars, tmp + 1)
+        While pos >= 0
+            c = s.Substring(pos, 1)
+            pos = s.IndexOfAny(BracketChars, pos + 1)
 
             If brackets("'"c) > 0 AndAlso c <> "'"c Then Continue While
 
@@ -649,34 +649,33 @@ Public NotInheritable Class DbSqlParser
 
         Dim parser As Regex = New Regex(parameterPattern)
         '' add one space char to make sure final word is extracted correctly
-        Dim name, propertyName As String
-        Dim cols As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim name, parameterText As String
+        Dim seenParameters As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each m As Match In parser.Matches(commandFormat & " "c)
-            propertyName = m.Groups(1).Value.Replace("@", "").Replace(":", "").Replace("{", "").Replace("}", "")
-            If declaredNames.Contains(propertyName) Then Continue For
+            parameterText = m.Groups(1).Value.Replace("@", "").Replace(":", "").Replace("{", "").Replace("}", "")
+            If declaredNames.Contains(parameterText) Then Continue For
             ' A name preceded by the word DECLARE, skipping the one character just before it, is a
             ' declared variable. It is remembered so later uses are skipped too. Index > 7 leaves
             ' room for the seven letters of DECLARE.
             If m.Groups(1).Index > 7 AndAlso _
                 commandFormat.Substring(0, m.Groups(1).Index - 1).TrimEnd().EndsWith("DECLARE", StringComparison.OrdinalIgnoreCase) Then
                 ' ignore variable declaration in packages
-                declaredNames.Add(propertyName)
+                declaredNames.Add(parameterText)
                 Continue For
             End If
             ' The duplicate check uses the full text including any default, so "id" and "id=5"
             ' each add "id".
-            If Not cols.Contains(propertyName) Then
-                cols.Add(propertyName)
-                Dim pos As Integer = propertyName.IndexOf("="c)
+            If Not seenParameters.Contains(parameterText) Then
+                seenParameters.Add(parameterText)
+                Dim pos As Integer = parameterText.IndexOf("="c)
                 If pos < 0 Then
-                    name = propertyName
-                ElseIf pos = propertyName.Length - 1 Then
-                    name = propertyName.Substring(0, propertyName.Length - 1)
+                    name = parameterText
+                ElseIf pos = parameterText.Length - 1 Then
+                    name = parameterText.Substring(0, parameterText.Length - 1)
                 Else
-                    name = propertyName.Substring(0, propertyName.IndexOf("="c))
+                    name = parameterText.Substring(0, parameterText.IndexOf("="c))
                     If defaultValues IsNot Nothing Then
-                        Dim value As String = propertyName.Substring(propertyName.IndexOf("="c) + 1)
-                        defaultValues(name) = value
+                        defaultValues(name) = parameterText.Substring(parameterText.IndexOf("="c) + 1)
                     End If
                 End If
                 parameterNames.Add(name)
@@ -713,7 +712,7 @@ Public NotInheritable Class DbSqlParser
 
         If blocks.Count = 0 Then Return
 
-        Dim all As New List(Of String)
+        Dim literals As New List(Of String)
 
         Dim index As Integer
         For Each s As String In blocks
@@ -721,22 +720,22 @@ Public NotInheritable Class DbSqlParser
             ' With padding, the first matched character stays with the preceding literal and the
             ' last with the following one. For the pattern "\{(\w+)\}", "{" ends one literal and
             ' "}" starts the next.
-            all.Add(cmd.Substring(0, index + charPadding))
+            literals.Add(cmd.Substring(0, index + charPadding))
             cmd = cmd.Substring(index + s.Length - charPadding)
         Next
-        all.Add(cmd)
+        literals.Add(cmd)
 
-        If Not src.StartsWith(all(0), StringComparison.Ordinal) Then Return
+        If Not src.StartsWith(literals(0), StringComparison.Ordinal) Then Return
 
         Dim fragment As String = Nothing
-        src = src.Substring(all(0).Length)
+        src = src.Substring(literals(0).Length)
         ' Consumes the leading literal from commandText so the next call starts at the first
         ' value.
-        UncodeCommandTextFragment(commandText, all(0), fragment)
+        TakeCommandTextFragment(commandText, literals(0), fragment)
 
         Dim name As String
-        For i As Integer = 1 To all.Count - 1
-            index = src.IndexOf(all(i), StringComparison.Ordinal)
+        For i As Integer = 1 To literals.Count - 1
+            index = src.IndexOf(literals(i), StringComparison.Ordinal)
             ' Stops at the first literal not found, and values stored for earlier parameters
             ' remain.
             If index < 0 Then Return
@@ -746,14 +745,14 @@ Public NotInheritable Class DbSqlParser
             name = blocks(i - 1).Substring(charPadding, blocks(i - 1).Length - 2 * charPadding).Replace("@", "").Replace(":", "").Replace("{", "").Replace("}", "")
             If name.IndexOf("="c) > 0 Then name = name.Substring(0, name.IndexOf("="c))
 
-            UncodeCommandTextFragment(commandText, src.Substring(0, index), fragment)
+            TakeCommandTextFragment(commandText, src.Substring(0, index), fragment)
             ' Assignment rather than Add, so a parameter that appears twice keeps its last value.
             values(name) = fragment
 
-            src = src.Substring(index + all(i).Length)
+            src = src.Substring(index + literals(i).Length)
             ' Consumes the literal after the value so the next fragment begins at the next value.
             ' The fragment read here is overwritten.
-            UncodeCommandTextFragment(commandText, all(i), fragment)
+            TakeCommandTextFragment(commandText, literals(i), fragment)
         Next
     End Sub
 
@@ -761,12 +760,12 @@ Public NotInheritable Class DbSqlParser
     ''' Maps a fragment whose space runs were collapsed back onto the original text. Each non-space
     ''' character consumes one character, and each space consumes every consecutive space at that
     ''' point, possibly none. The matched prefix goes to fragment and is cut from commandText, so
-    ''' calls must follow the order of the text. Example: fragmentN "a b" on "a   b c" yields "a
-    ''' b" and leaves " c".
+    ''' calls must follow the order of the text. Example: collapsedFragment "a b" on "a   b c"
+    ''' yields "a b" and leaves " c".
     ''' </summary>
-    Private Shared Sub UncodeCommandTextFragment(ByRef commandText As String, fragmentN As String, ByRef fragment As String)
+    Private Shared Sub TakeCommandTextFragment(ByRef commandText As String, collapsedFragment As String, ByRef fragment As String)
         Dim index As Integer = 0
-        For Each c As Char In fragmentN.ToCharArray()
+        For Each c As Char In collapsedFragment.ToCharArray()
             If c = " "c Then
                 While index < commandText.Length AndAlso commandText.Substring(index, 1) = " "
                     index += 1
