@@ -607,7 +607,7 @@ Public NotInheritable Class DbSqlConnect
 
         If commands Is Nothing OrElse commands.Count = 0 Then Exit Sub
 
-        Dim rowCount As Long = 0
+        Dim elapsedMilliseconds As Long = 0
 
         If TraceSQL.Enabled Then TraceStopWatch.Restart()
         Try
@@ -663,7 +663,7 @@ Public NotInheritable Class DbSqlConnect
                     End If
                 End Try
 
-                If TraceSQL.Enabled Then rowCount = TraceStopWatch.ElapsedMilliseconds
+                If TraceSQL.Enabled Then elapsedMilliseconds = TraceStopWatch.ElapsedMilliseconds
 
             Next
 
@@ -1197,19 +1197,19 @@ Public NotInheritable Class DbSqlConnect
                     Dim value = reader(i)
                     Dim typeName = value.GetType.ToString
                     If typeName = "System.DateTime" Then
-                        Dim value2 = CType(value, DateTime)
-                        If DateTime.Compare(value2.Date, minDate) = 0 Then
-                            valueMatrix(i, rowIndex) = value2.ToOADate
+                        Dim dateValue = CType(value, DateTime)
+                        If DateTime.Compare(dateValue.Date, minDate) = 0 Then
+                            valueMatrix(i, rowIndex) = dateValue.ToOADate
                         Else
-                            valueMatrix(i, rowIndex) = value2
+                            valueMatrix(i, rowIndex) = dateValue
                         End If
                     ElseIf typeName = "System.String" Then
                         valueMatrix(i, rowIndex) = value
                     ElseIf typeName = "System.TimeSpan" Then
-                        Dim value2 = CType(value, TimeSpan)
+                        Dim timeSpanValue = CType(value, TimeSpan)
                         ' Days and fractional seconds are dropped. Example: 1.02:03:04.5 gives
                         ' "02:03:04".
-                        valueMatrix(i, rowIndex) = value2.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
+                        valueMatrix(i, rowIndex) = timeSpanValue.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
                     ElseIf typeName = "System.Guid" Then
                         Dim guidValue = CType(value, Guid)
                         valueMatrix(i, rowIndex) = guidValue.ToString
@@ -1276,17 +1276,17 @@ Public NotInheritable Class DbSqlConnect
                 Dim valueType = value.GetType.ToString
 
                 If valueType = "System.DateTime" Then
-                    Dim value2 = CType(value, DateTime)
-                    If DateTime.Compare(value2.Date, minDate) = 0 Then
-                        valueMatrix(i + 1, rowIndex) = value2.ToOADate
+                    Dim dateValue = CType(value, DateTime)
+                    If DateTime.Compare(dateValue.Date, minDate) = 0 Then
+                        valueMatrix(i + 1, rowIndex) = dateValue.ToOADate
                     Else
-                        valueMatrix(i + 1, rowIndex) = value2
+                        valueMatrix(i + 1, rowIndex) = dateValue
                     End If
                 ElseIf valueType = "System.String" Then
                     valueMatrix(i + 1, rowIndex) = value
                 ElseIf valueType = "System.TimeSpan" Then
-                    Dim value2 = CType(value, TimeSpan)
-                    valueMatrix(i + 1, rowIndex) = value2.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
+                    Dim timeSpanValue = CType(value, TimeSpan)
+                    valueMatrix(i + 1, rowIndex) = timeSpanValue.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
                 ElseIf valueType = "System.Guid" Then
                     Dim guidValue = CType(value, Guid)
                     valueMatrix(i + 1, rowIndex) = guidValue.ToString
