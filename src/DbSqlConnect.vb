@@ -85,8 +85,7 @@ Public NotInheritable Class DbSqlConnect
     '---------------------------------------------------------------------------
     Public Shared Function DbExecuteNonQuery(ByVal provider As DbProvider, ByVal connectionString As String,
                                              ByVal query As String) As Boolean
-        Return DbExecuteNonQuery(provider, connectionString, query, DirectCast(Nothing,
-                                           EventHandler(Of DbInfoMessageEventArgs)))
+        Return DbExecuteNonQuery(provider, connectionString, query, Nothing)
     End Function
 
     '---------------------------------------------------------------------------
@@ -162,10 +161,8 @@ Public NotInheritable Class DbSqlConnect
 
     '---------------------------------------------------------------------------
     Private Shared Function GetFactory(ByVal provider As DbProvider) As DbProviderFactory
-        Dim factory As DbProviderFactory = Nothing
         Try
-            factory = DbProviderFactories.GetFactory(provider.ProviderName)
-            Return factory
+            Return DbProviderFactories.GetFactory(provider.ProviderName)
         Catch ex As DbException
             DbLastExecuteStatus.LastMessage = ex.Message
         Catch ex As ArgumentException
@@ -176,7 +173,6 @@ Public NotInheritable Class DbSqlConnect
         End Try
         ' Reached only after a caught DbException or ArgumentException; any other exception is
         ' shown in a message box and rethrown.
-        factory = Nothing
         DbLastExecuteStatus.LastStatus = DbExecuteStatus.UnknownProviderName
         Return Nothing
     End Function
@@ -794,8 +790,7 @@ Public NotInheritable Class DbSqlConnect
                     ' MySql.Data 8 reports a failed logon as number 0 around the server's error.
                     If exNumber = 0 AndAlso TypeOf ex.InnerException Is DbException Then exNumber = CallByName(ex.InnerException, "Number", CallType.Get)
 
-                    Dim exMessage = ex.Message
-                    DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, exNumber, exMessage,
+                    DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, exNumber, ex.Message,
                                                                       IsConnectionOpening)
                 Case "NuoDb.Data.Client.NuoDbSqlException"
 
@@ -825,9 +820,8 @@ Public NotInheritable Class DbSqlConnect
                                               StringComparison.OrdinalIgnoreCase) Then
 
             Dim sqlCeNativeError As Integer = CallByName(ex, "NativeError", CallType.Get)
-            Dim sqlCeNativeMessage As String = ex.Message
             DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, sqlCeNativeError,
-                                                              sqlCeNativeMessage, IsConnectionOpening)
+                                                              ex.Message, IsConnectionOpening)
 
         ElseIf TypeOf ex Is SocketException Then
 
@@ -1149,7 +1143,7 @@ Public NotInheritable Class DbSqlConnect
         ' value it had.
         If reader Is Nothing Then
 
-            context = CType(Nothing, T)
+            context = Nothing
 
         ElseIf reader.Read Then
 
