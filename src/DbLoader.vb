@@ -30,9 +30,9 @@ Friend NotInheritable Class DbLoader
     Friend Shared Function TestConnection(connection As DbObjectConnection, force As Boolean, connectionTimeout As Integer) As DbExecuteStatus
         ' Without queries for the provider, the server is never contacted.
         If connection.Provider.Server.Queries Is Nothing Then Return DbExecuteStatus.UnknownProviderName
-        Dim databaseName = connection.Provider.Server.Queries.GetDatabaseName()
+        Dim databaseNameQuery = connection.Provider.Server.Queries.GetDatabaseName()
         Return DbSqlConnect.TestConnection(connection.DatabaseProvider, connection.DatabaseConnectionString, connection.Encrypt, connection.Trust,
-                                        force, connectionTimeout, databaseName)
+                                        force, connectionTimeout, databaseNameQuery)
 
     End Function
 
