@@ -330,12 +330,12 @@ Public Class DbBatchCommand
       If (String.IsNullOrEmpty(command)) Then Return command
       ' Each "?" becomes a numbered placeholder in order, so "a=? AND b=?" becomes "a={0} AND
       ' b={1}".
-      Dim s = command.Split("?"c)
+      Dim parts = command.Split("?"c)
       Dim strBuilder As New Text.StringBuilder
-      strBuilder.Append(s(0))
-      For p As Integer = 1 To s.Length - 1
+      strBuilder.Append(parts(0))
+      For p As Integer = 1 To parts.Length - 1
          strBuilder.AppendFormat("{{{0}}}", p - 1)
-         strBuilder.Append(s(p))
+         strBuilder.Append(parts(p))
       Next
       Return strBuilder.ToString
    End Function
