@@ -85,8 +85,7 @@ Public NotInheritable Class DbSqlConnect
     '---------------------------------------------------------------------------
     Public Shared Function DbExecuteNonQuery(ByVal provider As DbProvider, ByVal connectionString As String,
                                              ByVal query As String) As Boolean
-        Return DbExecuteNonQuery(provider, connectionString, query, DirectCast(Nothing,
-                                           EventHandler(Of DbInfoMessageEventArgs)))
+        Return DbExecuteNonQuery(provider, connectionString, query, Nothing)
     End Function
 
     '---------------------------------------------------------------------------
@@ -162,10 +161,8 @@ Public NotInheritable Class DbSqlConnect
 
     '---------------------------------------------------------------------------
     Private Shared Function GetFactory(ByVal provider As DbProvider) As DbProviderFactory
-        Dim factory As DbProviderFactory = Nothing
         Try
-            factory = DbProviderFactories.GetFactory(provider.ProviderName)
-            Return factory
+            Return DbProviderFactories.GetFactory(provider.ProviderName)
         Catch ex As DbException
             DbLastExecuteStatus.LastMessage = ex.Message
         Catch ex As ArgumentException
@@ -176,7 +173,6 @@ Public NotInheritable Class DbSqlConnect
         End Try
         ' Reached only after a caught DbException or ArgumentException; any other exception is
         ' shown in a message box and rethrown.
-        factory = Nothing
         DbLastExecuteStatus.LastStatus = DbExecuteStatus.UnknownProviderName
         Return Nothing
     End Function
@@ -607,7 +603,7 @@ Public NotInheritable Class DbSqlConnect
 
         If commands Is Nothing OrElse commands.Count = 0 Then Exit Sub
 
-        Dim rowCount As Long = 0
+        Dim elapsedMilliseconds As Long = 0
 
         If TraceSQL.Enabled Then TraceStopWatch.Restart()
         Try
@@ -663,7 +659,7 @@ Public NotInheritable Class DbSqlConnect
                     End If
                 End Try
 
-                If TraceSQL.Enabled Then rowCount = TraceStopWatch.ElapsedMilliseconds
+                If TraceSQL.Enabled Then elapsedMilliseconds = TraceStopWatch.ElapsedMilliseconds
 
             Next
 
@@ -794,8 +790,7 @@ Public NotInheritable Class DbSqlConnect
                     ' MySql.Data 8 reports a failed logon as number 0 around the server's error.
                     If exNumber = 0 AndAlso TypeOf ex.InnerException Is DbException Then exNumber = CallByName(ex.InnerException, "Number", CallType.Get)
 
-                    Dim exMessage = ex.Message
-                    DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, exNumber, exMessage,
+                    DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, exNumber, ex.Message,
                                                                       IsConnectionOpening)
                 Case "NuoDb.Data.Client.NuoDbSqlException"
 
@@ -825,9 +820,8 @@ Public NotInheritable Class DbSqlConnect
                                               StringComparison.OrdinalIgnoreCase) Then
 
             Dim sqlCeNativeError As Integer = CallByName(ex, "NativeError", CallType.Get)
-            Dim sqlCeNativeMessage As String = ex.Message
             DbLastExecuteStatus.LastStatus = GetExecuteStatus(provider.ProviderType, sqlCeNativeError,
-                                                              sqlCeNativeMessage, IsConnectionOpening)
+                                                              ex.Message, IsConnectionOpening)
 
         ElseIf TypeOf ex Is SocketException Then
 
@@ -1149,7 +1143,7 @@ Public NotInheritable Class DbSqlConnect
         ' value it had.
         If reader Is Nothing Then
 
-            context = CType(Nothing, T)
+            context = Nothing
 
         ElseIf reader.Read Then
 
@@ -1197,19 +1191,19 @@ Public NotInheritable Class DbSqlConnect
                     Dim value = reader(i)
                     Dim typeName = value.GetType.ToString
                     If typeName = "System.DateTime" Then
-                        Dim value2 = CType(value, DateTime)
-                        If DateTime.Compare(value2.Date, minDate) = 0 Then
-                            valueMatrix(i, rowIndex) = value2.ToOADate
+                        Dim dateValue = CType(value, DateTime)
+                        If DateTime.Compare(dateValue.Date, minDate) = 0 Then
+                            valueMatrix(i, rowIndex) = dateValue.ToOADate
                         Else
-                            valueMatrix(i, rowIndex) = value2
+                            valueMatrix(i, rowIndex) = dateValue
                         End If
                     ElseIf typeName = "System.String" Then
                         valueMatrix(i, rowIndex) = value
                     ElseIf typeName = "System.TimeSpan" Then
-                        Dim value2 = CType(value, TimeSpan)
+                        Dim timeSpanValue = CType(value, TimeSpan)
                         ' Days and fractional seconds are dropped. Example: 1.02:03:04.5 gives
                         ' "02:03:04".
-                        valueMatrix(i, rowIndex) = value2.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
+                        valueMatrix(i, rowIndex) = timeSpanValue.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
                     ElseIf typeName = "System.Guid" Then
                         Dim guidValue = CType(value, Guid)
                         valueMatrix(i, rowIndex) = guidValue.ToString
@@ -1276,17 +1270,17 @@ Public NotInheritable Class DbSqlConnect
                 Dim valueType = value.GetType.ToString
 
                 If valueType = "System.DateTime" Then
-                    Dim value2 = CType(value, DateTime)
-                    If DateTime.Compare(value2.Date, minDate) = 0 Then
-                        valueMatrix(i + 1, rowIndex) = value2.ToOADate
+                    Dim dateValue = CType(value, DateTime)
+                    If DateTime.Compare(dateValue.Date, minDate) = 0 Then
+                        valueMatrix(i + 1, rowIndex) = dateValue.ToOADate
                     Else
-                        valueMatrix(i + 1, rowIndex) = value2
+                        valueMatrix(i + 1, rowIndex) = dateValue
                     End If
                 ElseIf valueType = "System.String" Then
                     valueMatrix(i + 1, rowIndex) = value
                 ElseIf valueType = "System.TimeSpan" Then
-                    Dim value2 = CType(value, TimeSpan)
-                    valueMatrix(i + 1, rowIndex) = value2.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
+                    Dim timeSpanValue = CType(value, TimeSpan)
+                    valueMatrix(i + 1, rowIndex) = timeSpanValue.ToString("hh\:mm\:ss", CultureInfo.InvariantCulture)
                 ElseIf valueType = "System.Guid" Then
                     Dim guidValue = CType(value, Guid)
                     valueMatrix(i + 1, rowIndex) = guidValue.ToString
