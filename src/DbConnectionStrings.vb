@@ -259,7 +259,7 @@ Friend NotInheritable Class DbConnectionStrings
     ''' </summary>
     ''' <param name="connectionString">The ConnectionString.</param>
     ''' <returns>True or False value</returns>
-    Friend Shared Function [IntergatedSecurity](connectionString As String) As Boolean
+    Friend Shared Function [IntegratedSecurity](connectionString As String) As Boolean
 
         'Get Integrated Security value from connectionString
         If String.IsNullOrEmpty(connectionString) Then

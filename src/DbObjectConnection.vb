@@ -208,7 +208,7 @@ Public Class DbObjectConnection
         ' rewrite it, so this line has the final say. It is on only when the provider supports
         ' it and either the string asks for it or the provider defaults to it with no user name
         ' and no password parsed.
-        Me.IntegratedSecurity = _Provider.Server.IsIntegratedSecuritySupported AndAlso (DbConnectionStrings.IntergatedSecurity(connectionString) OrElse (_Provider.Server.IsIntegratedSecurityByDefault AndAlso String.IsNullOrEmpty(_UserName) AndAlso String.IsNullOrEmpty(_Password)))
+        Me.IntegratedSecurity = _Provider.Server.IsIntegratedSecuritySupported AndAlso (DbConnectionStrings.IntegratedSecurity(connectionString) OrElse (_Provider.Server.IsIntegratedSecurityByDefault AndAlso String.IsNullOrEmpty(_UserName) AndAlso String.IsNullOrEmpty(_Password)))
         Me.Encrypt = DbConnectionStrings.Encrypt(connectionString)
         Me.Trust = DbConnectionStrings.Trust(connectionString)
         Dim port As String = DbConnectionStrings.Port(connectionString)
