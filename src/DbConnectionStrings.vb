@@ -473,10 +473,9 @@ Friend NotInheritable Class DbConnectionStrings
 
         ' The same check is repeated inside MakeConnectionString.
         If provider Is Nothing Then Return Nothing
-        Dim c As String = MakeConnectionString(provider, server, database, fileName,
-                                               userName, [password], extended, encrypt,
-                                               trust)
-        Return c
+        Return MakeConnectionString(provider, server, database, fileName,
+                                    userName, [password], extended, encrypt,
+                                    trust)
 
     End Function
 
