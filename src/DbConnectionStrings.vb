@@ -493,24 +493,24 @@ Friend NotInheritable Class DbConnectionStrings
                                                    encrypt As Boolean, trust As Boolean) As String
 
         If provider Is Nothing Then Return Nothing
-        Dim c As String = MakeConnectionString(provider, server, database, fileName,
-                                               userName, [password], extended, encrypt,
-                                               trust)
+        Dim connectionString As String = MakeConnectionString(provider, server, database, fileName,
+                                                               userName, [password], extended, encrypt,
+                                                               trust)
         ' Nothing is returned for a provider whose class type is uninitialized or unknown.
-        If c Is Nothing Then
+        If connectionString Is Nothing Then
             Return Nothing
-        ElseIf c.IndexOf("Provider=", StringComparison.OrdinalIgnoreCase) >= 0 Then
+        ElseIf connectionString.IndexOf("Provider=", StringComparison.OrdinalIgnoreCase) >= 0 Then
             ' The Provider= test comes before the Driver/DSN test, so a string holding both keys
             ' is tagged OLEDB.
-            Return "OLEDB" & ";" & c &
+            Return "OLEDB" & ";" & connectionString &
                 ";Persist Security Info=True"
-        ElseIf c.IndexOf("Driver=", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-            c.IndexOf("DSN=", StringComparison.OrdinalIgnoreCase) >= 0 Then
-            Return "ODBC" & ";" & c
-        ElseIf c.StartsWith(provider.ProviderID & ";", StringComparison.Ordinal) Then
-            Return c
+        ElseIf connectionString.IndexOf("Driver=", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+            connectionString.IndexOf("DSN=", StringComparison.OrdinalIgnoreCase) >= 0 Then
+            Return "ODBC" & ";" & connectionString
+        ElseIf connectionString.StartsWith(provider.ProviderID & ";", StringComparison.Ordinal) Then
+            Return connectionString
         Else
-            Return provider.ProviderID & ";" & c
+            Return provider.ProviderID & ";" & connectionString
         End If
 
     End Function
