@@ -56,7 +56,6 @@ Friend NotInheritable Class ODataConnectionStrings
 
     Friend Shared Function HasMetadata(connectionString As String) As Boolean
         Dim term As String
-        Dim value As String
         If String.IsNullOrEmpty(connectionString) Then
             Return False
         End If
@@ -65,8 +64,7 @@ Friend NotInheritable Class ODataConnectionStrings
             If Not String.IsNullOrEmpty(term) Then
                 ' MakeConnectionString writes True as "True", which reads back here as TRUE. Any
                 ' other value means False.
-                value = UCase(term)
-                Select Case value
+                Select Case UCase(term)
                     Case "TRUE", "YES"
                         Return True
                     Case Else
