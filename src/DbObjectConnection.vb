@@ -315,7 +315,7 @@ Public Class DbObjectConnection
       ' Providers count as equal by name and ID ignoring case, so assigning an equal one keeps
       ' the current instance and raises no event. Nothing is replaced by GetProvider(Nothing).
       If Not DbProvider.Equals(_Provider, value) Then
-        _Provider = If(value Is Nothing, DbProviders.GetProvider(CStr(Nothing)), value)
+        _Provider = If(value Is Nothing, DbProviders.GetProvider(Nothing), value)
         NotifyPropertyChanged("Provider")
       End If
     End Set
