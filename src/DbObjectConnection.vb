@@ -208,7 +208,7 @@ Public Class DbObjectConnection
         ' rewrite it, so this line has the final say. It is on only when the provider supports
         ' it and either the string asks for it or the provider defaults to it with no user name
         ' and no password parsed.
-        Me.IntegratedSecurity = _Provider.Server.IsIntegratedSecuritySupported AndAlso (DbConnectionStrings.IntergatedSecurity(connectionString) OrElse (_Provider.Server.IsIntegratedSecurityByDefault AndAlso String.IsNullOrEmpty(_UserName) AndAlso String.IsNullOrEmpty(_Password)))
+        Me.IntegratedSecurity = _Provider.Server.IsIntegratedSecuritySupported AndAlso (DbConnectionStrings.IntegratedSecurity(connectionString) OrElse (_Provider.Server.IsIntegratedSecurityByDefault AndAlso String.IsNullOrEmpty(_UserName) AndAlso String.IsNullOrEmpty(_Password)))
         Me.Encrypt = DbConnectionStrings.Encrypt(connectionString)
         Me.Trust = DbConnectionStrings.Trust(connectionString)
         Dim port As String = DbConnectionStrings.Port(connectionString)
@@ -315,7 +315,7 @@ Public Class DbObjectConnection
       ' Providers count as equal by name and ID ignoring case, so assigning an equal one keeps
       ' the current instance and raises no event. Nothing is replaced by GetProvider(Nothing).
       If Not DbProvider.Equals(_Provider, value) Then
-        _Provider = If(value Is Nothing, DbProviders.GetProvider(CStr(Nothing)), value)
+        _Provider = If(value Is Nothing, DbProviders.GetProvider(Nothing), value)
         NotifyPropertyChanged("Provider")
       End If
     End Set
