@@ -40,7 +40,7 @@ Public NotInheritable Class DbProviders
     ''' "Driver=" plus an ODBC driver name, "DSN=" plus a DSN name, or a managed provider name.
     ''' Unrecognized strings, whose ID is empty, are not kept here.
     ''' </summary>
-    Private Shared _ProviderInfoList As Dictionary(Of String, DbProvider) = New Dictionary(Of String, DbProvider)(StringComparer.OrdinalIgnoreCase)
+    Private Shared _ProviderTable As Dictionary(Of String, DbProvider) = New Dictionary(Of String, DbProvider)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>
     ''' Once this is set, ProviderList answers from the table without reading the installed
     ''' drivers again.
@@ -78,7 +78,7 @@ Public NotInheritable Class DbProviders
         ' "Provider=SQLOLEDB" or "System.Data.SqlClient", is found here without parsing. On a
         ' miss TryGetValue sets LastProvider to Nothing, which keeps the fast path above off
         ' until a provider is stored below.
-        If connectionString IsNot Nothing AndAlso _ProviderInfoList.TryGetValue(connectionString, LastProvider) Then Return LastProvider
+        If connectionString IsNot Nothing AndAlso _ProviderTable.TryGetValue(connectionString, LastProvider) Then Return LastProvider
 
         Dim providerID As String = Nothing, providerClassType As DbProviderClassType, providerType As DbProviderType, serverType As DbServerType
 
@@ -88,12 +88,12 @@ Public NotInheritable Class DbProviders
         ' Every parse branch leaves providerID non-Nothing, which the dictionary needs as a
         ' key. Unrecognized strings get an empty ID, so each gets a provider of its own name
         ' and types that is not stored.
-        If providerID.Length = 0 OrElse Not _ProviderInfoList.TryGetValue(providerID, LastProvider) Then
+        If providerID.Length = 0 OrElse Not _ProviderTable.TryGetValue(providerID, LastProvider) Then
             ' providerName went ByRef through the parsers, so the stored name is the
             ' normalized one, for example "System.Data.OleDb". LastProviderName keeps what the
             ' caller passed.
             LastProvider = New DbProvider(providerName, providerID, providerClassType, providerType, serverType)
-            If providerID.Length > 0 Then _ProviderInfoList.Add(providerID, LastProvider)
+            If providerID.Length > 0 Then _ProviderTable.Add(providerID, LastProvider)
         End If
         Return LastProvider
     End Function
@@ -451,7 +451,7 @@ Public NotInheritable Class DbProviders
         If _ProvidersLoaded Then
             ' Each call returns a fresh list, so callers can change it without altering the
             ' table, though the provider objects in it are shared.
-            Return _ProviderInfoList.Values.ToList()
+            Return _ProviderTable.Values.ToList()
         End If
         ' The flag is set before loading. If loading throws, later calls return whatever the
         ' table then holds without retrying.
@@ -459,8 +459,8 @@ Public NotInheritable Class DbProviders
         ' Clearing drops every entry GetProvider created earlier. An installed provider found
         ' among them is put back below as the same object, so objects handed out before,
         ' including LastProvider and the cached properties, are marked installed too.
-        Dim earlier As New Dictionary(Of String, DbProvider)(_ProviderInfoList, StringComparer.OrdinalIgnoreCase)
-        _ProviderInfoList.Clear()
+        Dim earlier As New Dictionary(Of String, DbProvider)(_ProviderTable, StringComparer.OrdinalIgnoreCase)
+        _ProviderTable.Clear()
 
 
         'ODBC System DSNs
@@ -492,7 +492,7 @@ Public NotInheritable Class DbProviders
         For Each kvp As KeyValuePair(Of String, String) In srcList
 
             'ADD this to the list of known providers from the system OLD DB Providers
-            If Not _ProviderInfoList.TryGetValue(kvp.Key, provider) Then
+            If Not _ProviderTable.TryGetValue(kvp.Key, provider) Then
                 ' kvp.Key is the OleDbMoniker (e.g. "Microsoft.Jet.OLEDB.4.0")
                 ' kvp.Value is the Display Name (e.g. "Microsoft Jet 4.0 OLE DB Provider")
                 providerName = Nothing
@@ -511,7 +511,7 @@ Public NotInheritable Class DbProviders
                 ' The indexer is used rather than Add, so two source entries that parse to the
                 ' same ID do not throw. The later object replaces the earlier one in the
                 ' table.
-                _ProviderInfoList(providerID) = provider
+                _ProviderTable(providerID) = provider
             End If
             providerTypes(providerType) = provider
             provider.Description = kvp.Value
@@ -530,7 +530,7 @@ Public NotInheritable Class DbProviders
 
         ' This loop changes only properties of entries, never the table, so enumerating Values
         ' stays valid.
-        For Each provider In _ProviderInfoList.Values
+        For Each provider In _ProviderTable.Values
             If provider.ProviderClassType = DbProviderClassType.OleDb Then
                 'OLEDB Providers may have a numeric suffix when a provider with the same name is re-installed but an older version of the software does not allow to uninstall it
                 'for which reason microsoft renamed the drivers adding a numeric suffix e.g. Microsoft.Jet.OLEDB.4.0,  and then
@@ -545,14 +545,14 @@ Public NotInheritable Class DbProviders
                     ' "Provider=Microsoft.Jet.OLEDB.4.0.1" is linked to
                     ' "Provider=Microsoft.Jet.OLEDB.4.0".
                     providerID = provider.ProviderID.Substring(0, provider.ProviderID.Length - 2)
-                    If _ProviderInfoList.ContainsKey(providerID) Then
+                    If _ProviderTable.ContainsKey(providerID) Then
                         provider.ProviderGenericID = providerID
                         provider.ShowInConnectionWizard = False
                     End If
                 End If
             End If
         Next
-        Return _ProviderInfoList.Values.ToList()
+        Return _ProviderTable.Values.ToList()
     End Function
 
 End Class
