@@ -304,8 +304,8 @@ Public NotInheritable Class DbProviders
     End Sub
     Private Shared Sub ParseDsnString(ByRef providerName As String, connectionString As String, ByRef providerID As String, ByRef providerClassType As DbProviderClassType, ByRef providerType As DbProviderType, ByRef serverType As DbServerType)
         ' An unregistered DSN still gets providerName "System.Data.Odbc" and Unknown types.
-        Dim dsnFileName As String = GetTerm(connectionString, "DSN="),
-        DriverName As String = OdbcTools.DsnDriver(dsnFileName)
+        Dim dsnName As String = GetTerm(connectionString, "DSN="),
+        DriverName As String = OdbcTools.DsnDriver(dsnName)
         If String.IsNullOrEmpty(DriverName) Then
             'the DSN is not registered
             providerName = "System.Data.Odbc"
@@ -318,7 +318,7 @@ Public NotInheritable Class DbProviders
         ' This is set after the driver parse, so the DSN ID and the Dsn class type replace
         ' whatever ParseOdbcString chose. Each DSN name, registered or not, gets its own
         ' entry. Example: "DSN=Sales;UID=u" gives "DSN=Sales".
-        providerID = "DSN=" + dsnFileName
+        providerID = "DSN=" + dsnName
         providerClassType = DbProviderClassType.Dsn
     End Sub
     Private Shared Sub ParseNetString(ByRef providerName As String, connectionString As String, ByRef providerID As String, ByRef providerClassType As DbProviderClassType, ByRef providerType As DbProviderType, ByRef serverType As DbServerType)
