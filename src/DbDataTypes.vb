@@ -78,9 +78,9 @@ Public Class DbDataTypes
         ' When the formatted name, including size, is registered as its own type, that more
         ' specific entry wins.
         If (Not String.Equals(dataType, formatDataType, StringComparison.OrdinalIgnoreCase)) Then
-            Dim dataTypeProperties2 As DbDataTypeProperties = Nothing
-            If (Me.DataTypeDictionary.TryGetValue(formatDataType, dataTypeProperties2)) Then
-                dataTypeProperties = dataTypeProperties2
+            Dim formatDataTypeProperties As DbDataTypeProperties = Nothing
+            If (Me.DataTypeDictionary.TryGetValue(formatDataType, formatDataTypeProperties)) Then
+                dataTypeProperties = formatDataTypeProperties
             End If
         End If
 
