@@ -328,12 +328,12 @@ Public Class DbDataTypes
                         excelValue = DirectCast(excelValue, Guid).ToString()
                     End If
 
-                    Dim trimmedValue As String
+                    Dim textValue As String
                     Select Case Me.Server.ServerType
                         Case DbServerType.Oracle
                             ' Single quotes are doubled in each piece after the cut, so no cut
                             ' falls inside a doubled quote and the value cannot end the literal.
-                            trimmedValue = CStr(excelValue)
+                            textValue = CStr(excelValue)
                             Dim builder As New StringBuilder()
                             Dim i As Integer = 0
                             Dim count As Integer
@@ -341,13 +341,13 @@ Public Class DbDataTypes
                             ' The value is cut into pieces of at most 4000 characters, each its
                             ' own literal, joined with " || ". For example, 9000 characters give
                             ' pieces of 4000, 4000 and 1000.
-                            While i < trimmedValue.Length
-                                count = trimmedValue.Length - i
+                            While i < textValue.Length
+                                count = textValue.Length - i
                                 If count > 4000 Then
                                     count = 4000
                                 End If
 
-                                If ((i + count) < trimmedValue.Length AndAlso trimmedValue.Substring(i + count, 1) = vbLf AndAlso trimmedValue.Substring(i + count - 1, 1) = vbCr) Then
+                                If ((i + count) < textValue.Length AndAlso textValue.Substring(i + count, 1) = vbLf AndAlso textValue.Substring(i + count - 1, 1) = vbCr) Then
                                     count -= 1
                                 End If
 
@@ -355,7 +355,7 @@ Public Class DbDataTypes
                                     builder.Append(" || ")
                                 End If
 
-                                builder.AppendFormat(CultureInfo.InvariantCulture, dataTypeProperties.SqlValueFormat, trimmedValue.Substring(i, count).Replace("'", "''"))
+                                builder.AppendFormat(CultureInfo.InvariantCulture, dataTypeProperties.SqlValueFormat, textValue.Substring(i, count).Replace("'", "''"))
                                 i += count
                             End While
 
