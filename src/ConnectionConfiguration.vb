@@ -103,21 +103,21 @@ Public NotInheritable Class ConnectionConfiguration
             ' Records, case-insensitively, every section+name that exists in the file after the
             ' first pass, so the second pass adds only what is missing.
             Dim processedConnectionStrings As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-            Dim csParty As ConnectionStringsSection
-            For Each csParty In {csSection, csDisableSection}
-                Dim sectionName As String = csParty.SectionInformation.SectionName
+            Dim section As ConnectionStringsSection
+            For Each section In {csSection, csDisableSection}
+                Dim sectionName As String = section.SectionInformation.SectionName
                 If Not String.IsNullOrEmpty(protectionProviderName) Then
                     ' Both sections always get the same protection. A protected section is
                     ' unprotected when no provider is chosen.
-                    csParty.SectionInformation.ProtectSection(protectionProviderName)
-                ElseIf csParty.SectionInformation.IsProtected Then
-                    csParty.SectionInformation.UnprotectSection()
+                    section.SectionInformation.ProtectSection(protectionProviderName)
+                ElseIf section.SectionInformation.IsProtected Then
+                    section.SectionInformation.UnprotectSection()
                 End If
                 Dim csSetting As ConnectionStringSettings
                 Dim i As Integer
                 ' Walks backwards because RemoveAt shifts the indexes of later entries.
-                For i = csParty.ConnectionStrings.Count - 1 To 0 Step -1
-                    csSetting = csParty.ConnectionStrings(i)
+                For i = section.ConnectionStrings.Count - 1 To 0 Step -1
+                    csSetting = section.ConnectionStrings(i)
                     If String.IsNullOrEmpty(csSetting.ElementInformation.Source) AndAlso Not csSetting.ElementInformation.IsPresent Then
                         ' Este elemento lo hemos heredado de un fichero de configuración de nivel superior en la jerarquía de la aplicación
                         Continue For
@@ -125,19 +125,19 @@ Public NotInheritable Class ConnectionConfiguration
                     ' Mono writes a loaded section only when one of its entries is set, so an
                     ' untouched section would be dropped from the file.
                     csSetting.Name = csSetting.Name
-                    Dim uoRow As DataRow = Nothing
+                    Dim updatedRow As DataRow = Nothing
                     ' An entry with no matching row is kept as it is.
-                    If Not rowsUpdated.TryGetValue("" & sectionName & "+" & csSetting.Name, uoRow) Then
+                    If Not rowsUpdated.TryGetValue("" & sectionName & "+" & csSetting.Name, updatedRow) Then
                         processedConnectionStrings.Add("" & sectionName & "+" & csSetting.Name)
-                    ElseIf uoRow.RowState = DataRowState.Deleted Then
-                        csParty.ConnectionStrings.RemoveAt(i)
-                    ElseIf Not String.Equals(If(CBool(uoRow("Enabled", DataRowVersion.Current)), ConnectionStringsSectionName, DisableConnectionStringsSectionName), sectionName, StringComparison.OrdinalIgnoreCase) Then
-                        csParty.ConnectionStrings.RemoveAt(i)
-                    ElseIf uoRow.RowState = DataRowState.Modified Then
+                    ElseIf updatedRow.RowState = DataRowState.Deleted Then
+                        section.ConnectionStrings.RemoveAt(i)
+                    ElseIf Not String.Equals(If(CBool(updatedRow("Enabled", DataRowVersion.Current)), ConnectionStringsSectionName, DisableConnectionStringsSectionName), sectionName, StringComparison.OrdinalIgnoreCase) Then
+                        section.ConnectionStrings.RemoveAt(i)
+                    ElseIf updatedRow.RowState = DataRowState.Modified Then
                         Try
-                            csSetting.Name = CStr(uoRow("Name"))
-                            csSetting.ProviderName = CStr(uoRow("ProviderName"))
-                            csSetting.ConnectionString = CStr(uoRow("ConnectionString"))
+                            csSetting.Name = CStr(updatedRow("Name"))
+                            csSetting.ProviderName = CStr(updatedRow("ProviderName"))
+                            csSetting.ConnectionString = CStr(updatedRow("ConnectionString"))
                             ' Recorded under the new name so the second pass does not add the row
                             ' again. If an assignment throws, the message is shown and nothing is
                             ' recorded, so the second pass will try to add the row.
@@ -152,7 +152,7 @@ Public NotInheritable Class ConnectionConfiguration
             Next
 
             ' Actualizamos las conexiones que se hayan creado
-            Dim csSectionParty As ConnectionStringsSection
+            Dim targetSection As ConnectionStringsSection
             ' Adds rows that have no entry yet, which are new rows and rows moved between
             ' sections.
             For Each row In dt.Rows
@@ -160,15 +160,15 @@ Public NotInheritable Class ConnectionConfiguration
                     ' La fila ha sido borrada
                     Continue For
                 End If
-                csSectionParty = If(CBool(row("Enabled")), csSection, csDisableSection)
+                targetSection = If(CBool(row("Enabled")), csSection, csDisableSection)
 
-                If processedConnectionStrings.Contains(csSectionParty.SectionInformation.SectionName & "+" & CStr(row("Name"))) OrElse row.RowState = DataRowState.Deleted Then
+                If processedConnectionStrings.Contains(targetSection.SectionInformation.SectionName & "+" & CStr(row("Name"))) OrElse row.RowState = DataRowState.Deleted Then
                     Continue For
                 End If
                 ' Agregar una conexión a la configuración
                 Dim newCS As New ConnectionStringSettings(CStr(row("Name")), CStr(row("ConnectionString")), CStr(row("ProviderName")))
-                csSectionParty.ConnectionStrings.Add(newCS)
-                processedConnectionStrings.Add(csSectionParty.SectionInformation.SectionName & "+" & newCS.Name)
+                targetSection.ConnectionStrings.Add(newCS)
+                processedConnectionStrings.Add(targetSection.SectionInformation.SectionName & "+" & newCS.Name)
             Next
 
             ' An empty disabled section is removed so the file does not keep an empty element.
@@ -237,21 +237,21 @@ Public NotInheritable Class ConnectionConfiguration
         If section.SectionInformation.IsProtected AndAlso String.IsNullOrEmpty(protectionProviderName) Then
             protectionProviderName = section.SectionInformation.ProtectionProvider.Name
         End If
-        Dim csTemp As ConnectionStringSettings
+        Dim csSetting As ConnectionStringSettings
         Dim dr As DataRow
         If section.ConnectionStrings Is Nothing Then
             Return
         End If
-        For Each csTemp In section.ConnectionStrings
+        For Each csSetting In section.ConnectionStrings
             ' Sólo nos interesan las conexiones que vienen desde el fichero de configuración de la aplicación
-            If String.IsNullOrEmpty(csTemp.ElementInformation.Source) AndAlso Not csTemp.ElementInformation.IsPresent Then
+            If String.IsNullOrEmpty(csSetting.ElementInformation.Source) AndAlso Not csSetting.ElementInformation.IsPresent Then
                 Continue For
             End If
             dr = dt.NewRow
             dr("Enabled") = isEnabled
-            dr("Name") = csTemp.Name
-            dr("ProviderName") = csTemp.ProviderName
-            dr("ConnectionString") = csTemp.ConnectionString
+            dr("Name") = csSetting.Name
+            dr("ProviderName") = csSetting.ProviderName
+            dr("ConnectionString") = csSetting.ConnectionString
             ' Rows that break a constraint or hold a null value, such as a missing provider name,
             ' are skipped silently.
             Try
