@@ -127,8 +127,8 @@ Public NotInheritable Class ConnectionConfiguration
                     csSetting.Name = csSetting.Name
                     Dim updatedRow As DataRow = Nothing
                     ' An entry with no matching row is kept as it is.
-                    If Not rowsUpdated.TryGetValue("" & sectionName & "+" & csSetting.Name, updatedRow) Then
-                        processedConnectionStrings.Add("" & sectionName & "+" & csSetting.Name)
+                    If Not rowsUpdated.TryGetValue(sectionName & "+" & csSetting.Name, updatedRow) Then
+                        processedConnectionStrings.Add(sectionName & "+" & csSetting.Name)
                     ElseIf updatedRow.RowState = DataRowState.Deleted Then
                         section.ConnectionStrings.RemoveAt(i)
                     ElseIf Not String.Equals(If(CBool(updatedRow("Enabled", DataRowVersion.Current)), ConnectionStringsSectionName, DisableConnectionStringsSectionName), sectionName, StringComparison.OrdinalIgnoreCase) Then
@@ -141,12 +141,12 @@ Public NotInheritable Class ConnectionConfiguration
                             ' Recorded under the new name so the second pass does not add the row
                             ' again. If an assignment throws, the message is shown and nothing is
                             ' recorded, so the second pass will try to add the row.
-                            processedConnectionStrings.Add("" & sectionName & "+" & csSetting.Name)
+                            processedConnectionStrings.Add(sectionName & "+" & csSetting.Name)
                         Catch ex As ConfigurationErrorsException
                             MsgBox(ex.Message)
                         End Try
                     Else
-                        processedConnectionStrings.Add("" & sectionName & "+" & csSetting.Name)
+                        processedConnectionStrings.Add(sectionName & "+" & csSetting.Name)
                     End If
                 Next
             Next
