@@ -12,9 +12,9 @@ Friend NotInheritable Class ConfigurationHelper
     ''' </summary>
     Friend Shared Function GetAssemblyConfiguration() As System.Configuration.Configuration
         Dim assemblyUri = New Uri(Reflection.Assembly.GetExecutingAssembly().CodeBase)
-        Dim config = New ExeConfigurationFileMap()
-        config.ExeConfigFilename = assemblyUri.LocalPath + ".config"
-        Return ConfigurationManager.OpenMappedExeConfiguration(config, ConfigurationUserLevel.None)
+        Dim fileMap = New ExeConfigurationFileMap()
+        fileMap.ExeConfigFilename = assemblyUri.LocalPath + ".config"
+        Return ConfigurationManager.OpenMappedExeConfiguration(fileMap, ConfigurationUserLevel.None)
     End Function
 
     Friend Shared Function GetAssemblySettingsString(name As String, defaultValue As String) As String
@@ -54,14 +54,14 @@ Friend NotInheritable Class ConfigurationHelper
         Dim value As Boolean
         If Boolean.TryParse(s, value) Then Return value
 
-        Dim value2 As Integer
-        If Integer.TryParse(s, value2) Then Return value2 > 0
+        Dim number As Integer
+        If Integer.TryParse(s, number) Then Return number > 0
 
         Return defaultValue
     End Function
 
     Friend Shared Function GetAppSettingsString(config As System.Configuration.Configuration, name As String, defaultValue As String) As String
-        Dim s As [String]
+        Dim s As String
         Dim appSettings As AppSettingsSection = config.AppSettings
         Dim setting As KeyValueConfigurationElement = appSettings.Settings(name)
         ' A missing key or a Nothing value gives the default. An empty value is returned as an
@@ -141,12 +141,12 @@ Friend NotInheritable Class ConfigurationHelper
             value = settings(name)
             If value Is Nothing OrElse value.Value Is Nothing Then Return defaultValue
 
-            Dim result2 As TimeSpan
+            Dim span As TimeSpan
 
             ' The TimeSpan format is tried first, then a time of day. "01:30" gives 1h30, and
             ' "1:30 PM" fails as a TimeSpan but gives 13:30 from the DateTime parse. Any date
             ' part is discarded.
-            If TimeSpan.TryParse(value.Value, CultureInfo.InvariantCulture, result2) Then Return result2
+            If TimeSpan.TryParse(value.Value, CultureInfo.InvariantCulture, span) Then Return span
 
             Dim result As DateTime
             If DateTime.TryParse(value.Value, CultureInfo.InvariantCulture, DateTimeStyles.None, result) Then Return result.TimeOfDay
