@@ -173,18 +173,15 @@ Friend NotInheritable Class ConfigurationHelper
     Friend Shared Function GetLocalConfigurationFileName() As String
         ' Built from the current directory, which can differ from the assembly folder that
         ' GetConfigurationFileName uses.
-        Dim configFileName = Path.Combine(Environment.CurrentDirectory, Path.GetFileName(Reflection.Assembly.GetExecutingAssembly().Location) + ".config")
-        Return configFileName
+        Return Path.Combine(Environment.CurrentDirectory, Path.GetFileName(Reflection.Assembly.GetExecutingAssembly().Location) + ".config")
     End Function
 
     Friend Shared Function GetConfigurationFileName() As String
-        Dim configFileName = Reflection.Assembly.GetExecutingAssembly().Location + ".config"
-        Return configFileName
+        Return Reflection.Assembly.GetExecutingAssembly().Location + ".config"
     End Function
     Friend Shared Function GetUserConfigurationFileName(appRoot As String) As String
         ' appRoot is joined without a separator, so it must end with "\". "Root\" gives
         ' "...\Root\Tool.exe.config".
-        Dim userconfig = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\" + appRoot + Path.GetFileName(Reflection.Assembly.GetExecutingAssembly().Location) & ".config"
-        Return userconfig
+        Return Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + "\" + appRoot + Path.GetFileName(Reflection.Assembly.GetExecutingAssembly().Location) & ".config"
     End Function
 End Class
