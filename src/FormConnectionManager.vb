@@ -917,14 +917,14 @@ Public Class FormConnectionManager
         Dim lines As String() = text.Split(New Char() {ControlChars.Lf, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries)
         For i As Integer = 0 To lines.Length - 1
             result.Add(New List(Of String))
-            Dim rows As String() = lines(i).Split(New Char() {ControlChars.Tab})
+            Dim fields As String() = lines(i).Split(New Char() {ControlChars.Tab})
 
-            If columnCount < rows.Length Then
-                columnCount = rows.Length
+            If columnCount < fields.Length Then
+                columnCount = fields.Length
             End If
 
-            For r As Integer = 0 To rows.Length - 1
-                result(i).Add(rows(r))
+            For j As Integer = 0 To fields.Length - 1
+                result(i).Add(fields(j))
             Next
         Next
 
