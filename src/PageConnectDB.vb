@@ -223,27 +223,27 @@ Public Class PageConnectDB
 
     Public ReadOnly Property ServerEnabled() As Boolean
         Get
-            Dim _DbProvider As DbProvider = ConnectionData.Connection.Provider
+            Dim provider As DbProvider = ConnectionData.Connection.Provider
             ' A DSN that names the server locks the server field.
-            Return _DbProvider.Server.IsServerSupported AndAlso String.IsNullOrEmpty(_DbProvider.DsnServer)
+            Return provider.Server.IsServerSupported AndAlso String.IsNullOrEmpty(provider.DsnServer)
         End Get
     End Property
 
     Public ReadOnly Property IntegratedSecurityEnabled() As Boolean
         Get
-            Dim _DbProvider As DbProvider = ConnectionData.Connection.Provider
+            Dim provider As DbProvider = ConnectionData.Connection.Provider
             ' Without a DSN only server support counts. With a DSN, this stays enabled only when
             ' the DSN has no integrated security and has both a user name and a password.
-            Return _DbProvider.Server.IsIntegratedSecuritySupported _
-                AndAlso (Not _DbProvider.IsDsn OrElse Not (_DbProvider.DsnIntegratedSecurity OrElse String.IsNullOrEmpty(_DbProvider.DsnUserName) OrElse String.IsNullOrEmpty(_DbProvider.DsnPassword)))
+            Return provider.Server.IsIntegratedSecuritySupported _
+                AndAlso (Not provider.IsDsn OrElse Not (provider.DsnIntegratedSecurity OrElse String.IsNullOrEmpty(provider.DsnUserName) OrElse String.IsNullOrEmpty(provider.DsnPassword)))
         End Get
     End Property
 
     Public ReadOnly Property NativeSecurityEnabled() As Boolean
         Get
-            Dim _DbProvider As DbProvider = ConnectionData.Connection.Provider
-            Return (_DbProvider.Server.IsUserNameSupported OrElse _DbProvider.Server.IsPasswordSupported) _
-                AndAlso (Not _DbProvider.IsDsn OrElse Not (_DbProvider.DsnIntegratedSecurity OrElse String.IsNullOrEmpty(_DbProvider.DsnUserName) OrElse String.IsNullOrEmpty(_DbProvider.DsnPassword)))
+            Dim provider As DbProvider = ConnectionData.Connection.Provider
+            Return (provider.Server.IsUserNameSupported OrElse provider.Server.IsPasswordSupported) _
+                AndAlso (Not provider.IsDsn OrElse Not (provider.DsnIntegratedSecurity OrElse String.IsNullOrEmpty(provider.DsnUserName) OrElse String.IsNullOrEmpty(provider.DsnPassword)))
         End Get
     End Property
 
