@@ -61,8 +61,8 @@ Public NotInheritable Class LocalizationManager
 
         Dim dir As New DirectoryInfo(Path)
 
-        For Each infos As FileInfo In dir.GetFiles(prefix + "*.txt")
-            available.Add(infos.Name)
+        For Each fileInfo As FileInfo In dir.GetFiles(prefix + "*.txt")
+            available.Add(fileInfo.Name)
         Next
 
         ' Only neutral cultures are offered, matched by their name or two-letter code. For
@@ -108,7 +108,7 @@ Public NotInheritable Class LocalizationManager
         End If
 
         Dim separators As Char() = New Char() {"="c}
-        Dim read As String() = Nothing
+        Dim parts As String() = Nothing
 
         Try
             ' UTF-8 is the default, with byte-order-mark detection.
@@ -117,12 +117,12 @@ Public NotInheritable Class LocalizationManager
                 While stream.Peek() >= 0
                     ' Splits only at the first "=", so values may contain "=". For example,
                     ' "Form1.btnOk.Text=a=b" gives key "Form1.btnOk.Text" and value "a=b".
-                    read = stream.ReadLine().Split(separators, 2)
+                    parts = stream.ReadLine().Split(separators, 2)
                     ' Lines without "=" and keys starting with ";" are skipped as comments. A
                     ' repeated key keeps its last value.
-                    If read.Length > 1 And Not read(0).StartsWith(";", StringComparison.Ordinal) Then
+                    If parts.Length > 1 And Not parts(0).StartsWith(";", StringComparison.Ordinal) Then
                         ' A literal \r\n in the file stands for a line break.
-                        dicLoaded(read(0)) = read(1).Replace("\r\n", vbCrLf)
+                        dicLoaded(parts(0)) = parts(1).Replace("\r\n", vbCrLf)
                     End If
                 End While
             Finally
@@ -134,35 +134,35 @@ Public NotInheritable Class LocalizationManager
     End Sub
 
     Public Shared Sub Save()
-        Dim sb As New List(Of String)
+        Dim lines As New List(Of String)
 
-        Dim item, item2 As KeyValuePair(Of String, String)
+        Dim loadedItem, defaultItem As KeyValuePair(Of String, String)
 
         ' Loaded entries win, and defaults are only added for keys the language lacks. Empty
         ' values are dropped.
-        For Each item In dicLoaded
-            If Not String.IsNullOrEmpty(item.Value) Then
+        For Each loadedItem In dicLoaded
+            If Not String.IsNullOrEmpty(loadedItem.Value) Then
                 ' Line breaks are written back as a literal \r\n so each entry stays on one line.
                 ' CRLF is replaced first so it does not become two breaks.
-                sb.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", item.Key, item.Value.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r\n").Replace(vbLf, "\r\n")))
+                lines.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", loadedItem.Key, loadedItem.Value.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r\n").Replace(vbLf, "\r\n")))
             End If
         Next
 
-        For Each item2 In dicDefault
-            If Not dicLoaded.ContainsKey(item2.Key) Then
-                If Not String.IsNullOrEmpty(item2.Value) Then
-                    sb.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", item2.Key, item2.Value.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r\n").Replace(vbLf, "\r\n")))
+        For Each defaultItem In dicDefault
+            If Not dicLoaded.ContainsKey(defaultItem.Key) Then
+                If Not String.IsNullOrEmpty(defaultItem.Value) Then
+                    lines.Add(String.Format(CultureInfo.InvariantCulture, "{0}={1}", defaultItem.Key, defaultItem.Value.Replace(vbCrLf, "\r\n").Replace(vbCr, "\r\n").Replace(vbLf, "\r\n")))
                 End If
             End If
         Next
 
-        sb.Sort()
+        lines.Sort()
 
         ' Written to "<two-letter>_new.txt" without the prefix, so Load does not read it under
         ' this name.
         Dim fileName As String = Path & "\" & CultureInfo.TwoLetterISOLanguageName & "_new.txt"
         Try
-            System.IO.File.WriteAllLines(fileName, sb, Encoding.UTF8)
+            System.IO.File.WriteAllLines(fileName, lines, Encoding.UTF8)
         Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
             AddString("SaveLanguageFileError", "It is an error due the saving of the language file\r\n{0}")
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "SaveLanguageFile")
@@ -375,17 +375,17 @@ Public NotInheritable Class LocalizationManager
                     ' Button groups and galleries hold nested controls that are not in
                     ' Group.Items. Galleries have both Buttons and Items.
                     If item.GetType().ToString() = "Microsoft.Office.Tools.Ribbon.RibbonButtonGroupImpl" Then
-                        For Each itm2 As Object In item.Items
-                            ApplyRibbon(ribbon.Name, itm2, AddressOf ApplyRibbonLoad)
+                        For Each nestedItem As Object In item.Items
+                            ApplyRibbon(ribbon.Name, nestedItem, AddressOf ApplyRibbonLoad)
                         Next
                     End If
 
                     If item.GetType().ToString() = "Microsoft.Office.Tools.Ribbon.RibbonGalleryImpl" Then
-                        For Each itm2 As Object In item.Buttons
-                            ApplyRibbon(ribbon.Name, itm2, AddressOf ApplyRibbonLoad)
+                        For Each nestedItem As Object In item.Buttons
+                            ApplyRibbon(ribbon.Name, nestedItem, AddressOf ApplyRibbonLoad)
                         Next
-                        For Each itm2 As Object In item.Items
-                            ApplyRibbon(ribbon.Name, itm2, AddressOf ApplyRibbonLoad)
+                        For Each nestedItem As Object In item.Items
+                            ApplyRibbon(ribbon.Name, nestedItem, AddressOf ApplyRibbonLoad)
                         Next
                     End If
                 Next
@@ -401,17 +401,17 @@ Public NotInheritable Class LocalizationManager
                 For Each item As Object In Group.Items
                     ApplyRibbon(ribbon.Name, item, AddressOf ApplyRibbonSave)
                     If item.GetType().ToString() = "Microsoft.Office.Tools.Ribbon.RibbonButtonGroupImpl" Then
-                        For Each itm2 As Object In item.Items
-                            ApplyRibbon(ribbon.Name, itm2, AddressOf ApplyRibbonSave)
+                        For Each nestedItem As Object In item.Items
+                            ApplyRibbon(ribbon.Name, nestedItem, AddressOf ApplyRibbonSave)
                         Next
                     End If
 
                     If item.GetType().ToString() = "Microsoft.Office.Tools.Ribbon.RibbonGalleryImpl" Then
-                        For Each itm2 As Object In item.Buttons
-                            ApplyRibbon(ribbon.Name, itm2, AddressOf ApplyRibbonSave)
+                        For Each nestedItem As Object In item.Buttons
+                            ApplyRibbon(ribbon.Name, nestedItem, AddressOf ApplyRibbonSave)
                         Next
-                        For Each itm2 As Object In item.Items
-                            ApplyRibbon(ribbon.Name, itm2, AddressOf ApplyRibbonSave)
+                        For Each nestedItem As Object In item.Items
+                            ApplyRibbon(ribbon.Name, nestedItem, AddressOf ApplyRibbonSave)
                         Next
                     End If
                 Next
@@ -454,12 +454,12 @@ Public NotInheritable Class LocalizationManager
             If itemId.Contains(":") Then
                 itemId = itemId.Substring(InStr(itemId, ":"))
             End If
-            Dim itemID2 As String = Nothing
+            Dim originalId As String = Nothing
             ' A cloned id is mapped to the id it copies, so clones reuse the original's
             ' translation.
             If _CloneIDList Is Nothing Then
-            ElseIf _CloneIDList.TryGetValue(itemId, itemID2) Then
-                itemId = itemID2
+            ElseIf _CloneIDList.TryGetValue(itemId, originalId) Then
+                itemId = originalId
             End If
 
             For Each propertyName In New String() {"label", "screentip", "supertip"}
