@@ -178,8 +178,7 @@ Public NotInheritable Class LocalizationManager
                     func(formName, control, propertyName)
                 Next
             Case "System.Windows.Forms.ListView"
-                Dim c As ListView = CType(control, ListView)
-                For Each item As Object In c.Columns
+                For Each item As Object In CType(control, ListView).Columns
                     ApplyForm(formName, item, func)
                 Next
                 ' Returning skips the second Select, whose Case Else reads a late-bound Controls
@@ -191,8 +190,7 @@ Public NotInheritable Class LocalizationManager
                 Next
                 Return
             Case "System.Windows.Forms.DataGridView"
-                Dim c As DataGridView = CType(control, DataGridView)
-                For Each item As Object In c.Columns
+                For Each item As Object In CType(control, DataGridView).Columns
                     ApplyForm(formName, item, func)
                 Next
                 Return
