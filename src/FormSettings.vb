@@ -48,10 +48,10 @@ Public Class FormSettings : Inherits ApplicationSettingsBase
     End Sub
 
     Private Shared Sub SaveSettingsProperty(propertyName As String, value As Object)
-        Dim test As SettingsProperty = [Default].Properties(propertyName)
+        Dim registered As SettingsProperty = [Default].Properties(propertyName)
         ' Names that were never registered are ignored. SaveFormState therefore writes
         ' WindowState, Location and Size only if LoadFormState has run earlier in the session.
-        If test Is Nothing Then Return
+        If registered Is Nothing Then Return
         [Default](propertyName) = value
     End Sub
 
@@ -104,7 +104,7 @@ Public Class FormSettings : Inherits ApplicationSettingsBase
 
 #Region "Callers for form state"
 
-    Private Shared Sub SetFormSizeAndLocation(f As Form, location As Point, [size] As Size)
+    Private Shared Sub SetFormSizeAndLocation(form As Form, location As Point, [size] As Size)
         ' A zero width or height means nothing is stored (the default is "0, 0"), so the form
         ' keeps its designer bounds.
         If [size].Width = 0 OrElse [size].Height = 0 Then
@@ -121,8 +121,8 @@ Public Class FormSettings : Inherits ApplicationSettingsBase
         [size].Width = Math.Min([size].Width, screenArea.Width)
         [size].Height = Math.Min([size].Height, screenArea.Height)
 
-        f.Location = location
-        f.Size = [size]
+        form.Location = location
+        form.Size = [size]
     End Sub
 
     ''' <summary>
