@@ -8,10 +8,10 @@ Public NotInheritable Class FormService
     Public Shared Sub SetDataGridViewAlignment(ByVal table As DataGridView)
         If table Is Nothing Then Return
 
-        Dim trackRows As Integer = If(table.Rows.Count > 3, 3, table.Rows.Count)
-        Dim trackRows2 As Integer = If(table.Rows.Count > 10, 10, table.Rows.Count)
+        Dim rowsForType As Integer = If(table.Rows.Count > 3, 3, table.Rows.Count)
+        Dim rowsForDecimals As Integer = If(table.Rows.Count > 10, 10, table.Rows.Count)
 
-        If trackRows = 0 Then Return
+        If rowsForType = 0 Then Return
 
         For Each column As DataGridViewColumn In table.Columns
 
@@ -19,7 +19,7 @@ Public NotInheritable Class FormService
 
                 Dim value As Object = Nothing
                 Dim index As Integer
-                For index = 0 To trackRows - 1
+                For index = 0 To rowsForType - 1
                     value = table.Rows(index).Cells(column.Name).Value
                     ' Looks at up to 3 rows for the first value that is neither Nothing nor
                     ' DBNull. If all are DBNull, value stays DBNull and the column is
@@ -44,7 +44,7 @@ Public NotInheritable Class FormService
                         Dim maxDecimals As Integer = 0
                         ' Counts the digits after '.' over up to 10 rows. Example: 3.5 and 12.25
                         ' give 2, so "f2" is used. Any other maximum leaves the format unchanged.
-                        For index = 0 To trackRows2 - 1
+                        For index = 0 To rowsForDecimals - 1
                             value = table.Rows(index).Cells(column.Name).Value
                             If value IsNot Nothing Then
                                 Dim text As String = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
