@@ -1,3 +1,0 @@
-Imports System.Data.OleDb
-Imports System.Data.Odbc
-Imports System.Data.SqlClient
